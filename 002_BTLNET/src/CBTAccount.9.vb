@@ -1,0 +1,311 @@
+Imports BridgeTraderInterfaces
+
+
+Imports btHelpers = BridgeTraderInterfaces.modBridgeTraderHelper
+
+Partial Public Class CBTAccount
+    Implements IBTAccount
+
+
+#Region "private classes"
+
+
+    ''' <summary>
+    ''' Class that manage position for an account
+    ''' </summary>
+    Partial Private Class CBTAccountPositionsCollection
+
+        Public Sub Add(ByRef s As IBTPosition)
+            Dim position As CBTPosition = DirectCast(s, CBTPosition)
+            position.BTL = piAccountInfo
+
+            ' base currency
+            If piBaseCurrency IsNot Nothing Then
+                ' Once two positions disagree, the value becomes "" and any later non-empty
+                ' currency still differs, so it stays "" and BaseCurrency falls back to the
+                ' account's currency.
+                If piBaseCurrency <> s.BaseCurrency Then
+                    piBaseCurrency = ""
+                End If
+            Else
+                piBaseCurrency = s.BaseCurrency
+            End If
+
+            ' Positions with order number 0 skip the order index, groups, products and margins,
+            ' but still register their account and go into the all-positions list.
+            If s.OrderNumber <> 0 Then
+                Dim b As String = s.Product.Trim
+
+                piPositions.Add(s)
+                ' A repeated order number replaces the index entry, while the list above keeps
+                ' both entries.
+                piIndex(s.OrderNumber) = s
+
+                ' grouped open positions
+                If s.GroupOrderNumber > 0 Then
+                    Dim op As IBTOpenPosition = Nothing
+                    If Not piOpensByGroup.TryGetValue(s.GroupOrderNumber, op) Then
+                        ' The first position of a group is copied through an XML round trip into a
+                        ' new open position that takes the group number. Later members add only
+                        ' their quantities, so every other field comes from that first member.
+                        op = CType(DeserializeXmlSerializer(SerializeXmlSerializer(s, GetType(CBTOpenPosition), Nothing), GetType(CBTOpenPosition)), IBTOpenPosition)
+                        DirectCast(op, CBTOpenPosition).BTL = piAccountInfo
+                        op.OrderNumber = s.GroupOrderNumber
+                        piOpens.Add(op)
+                        piOpensByGroup(s.GroupOrderNumber) = op
+                    Else
+                        op.Quantity += s.Quantity
+                        op.StopQuantityAvailable += s.StopQuantityAvailable
+                        op.LimitQuantityAvailable += s.LimitQuantityAvailable
+                    End If
+                End If
+
+                ' products
+                Increment(piProducts, b)
+                If s.isSpot Then
+                    Increment(piSpotProducts, b)
+                    ' Spot positions never carry an expiry. Options fall back to the alternate
+                    ' expiry, which is then cleared for every position.
+                    position.expireDateStr = String.Empty
+                ElseIf s.isOption Then
+                    Increment(piOptionProducts, b)
+                    If String.IsNullOrEmpty(position.expireDateStr) Then
+                        position.expireDateStr = position.alt_expireDateStr
+                    End If
+                End If
+                position.alt_expireDateStr = String.Empty
+
+                AddToCollection(piProduct, b, s)
+
+                ' product margin
+                Dim bStatsKey As New B_Statistics_Key(s.AccountNumber, b)
+                If Not piProductMargins.ContainsKey(bStatsKey) Then
+                    ' Only the first margin seen for an account and product pair is kept. The
+                    ' position's own field is cleared after it is read.
+                    piProductMargins.Add(bStatsKey, ParseDouble(position.product_margin, 0))
+                End If
+                position.product_margin = String.Empty
+            End If
+
+            ' accounts
+            If Not piAccounts.ContainsKey(s.AccountNumber) Then
+                ' Sub-account info is built from the first position of each account. Later
+                ' positions of that account get the account-level fields zeroed, so only the first
+                ' one carries them.
+                piAccounts.Add(s.AccountNumber, New CBTSubAccountInfo(position))
+                If position.isDemo Then
+                    piDemoAccounts.Add(s.AccountNumber)
+                Else
+                    piRealAccounts.Add(s.AccountNumber)
+                End If
+            Else
+                position.isDemoInt = 0
+                position.TotalInitialMargin = 0
+                position.CreditLine = 0
+                position.multiplierStr = String.Empty
+                position.EndBalance = 0
+            End If
+
+            ' Every position is indexed by account, including those with order number 0.
+            AddByAccount(piAccount, s)
+            piAllPositions.Add(s)
+        End Sub
+
+        Public Function GetBalanceInfo(account As String) As IBTAccountBalanceInfo
+            Dim info As IBTAccountBalanceInfo = Nothing
+            ' Only accounts that have positions are cached. An empty account gets a fresh info
+            ' object on each call.
+            If Not piBalanceInfos.TryGetValue(account, info) Then
+                Dim positions As IEnumerable(Of IBTPosition) = GetBySearch(account)
+                If positions IsNot Nothing Then
+                    If positions.Any Then
+                        Dim subAccount As CBTSubAccountInfo = GetSubAccount(account)
+                        info = New CBTAccountBalanceInfo(piAccountInfo, positions, subAccount)
+                        piBalanceInfos(account) = info
+                    Else
+                        info = New CBTAccountBalanceInfo(piAccountInfo, account)
+                    End If
+                End If
+            End If
+            Return info
+        End Function
+
+        Public Function CreateCollection(account As String) As CBTAccountPositionsCollection
+            Return CreateCollection(GetBySearch(account))
+        End Function
+
+        Public Function CreateCollection() As CBTAccountPositionsCollection
+            Return CreateCollection(CType(piPositions, IEnumerable(Of IBTPosition)))
+        End Function
+
+        ''' <summary>
+        ''' Add changes the positions it receives, so a second collection built from the same
+        ''' positions reads fields the first Add already cleared.
+        ''' </summary>
+        Private Function CreateCollection(positions As IEnumerable(Of IBTPosition)) As CBTAccountPositionsCollection
+            Dim result As New CBTAccountPositionsCollection(piAccountInfo)
+            If positions IsNot Nothing Then
+                For Each p As IBTPosition In positions
+                    result.Add(p)
+                Next
+            End If
+            Return result
+        End Function
+
+        Public ReadOnly Property BaseCurrency() As String
+            Get
+                If String.IsNullOrEmpty(piBaseCurrency) Then
+                    Return piAccountInfo.BaseCurrency
+                Else
+                    Return piBaseCurrency
+                End If
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' These getters return the internal collections themselves, so changes made by a caller
+        ''' show up here.
+        ''' </summary>
+        Public Function GetIndex() As Dictionary(Of Long, IBTPosition)
+            Return piIndex
+        End Function
+
+        Public Function GetPositions() As List(Of IBTPosition)
+            Return piPositions
+        End Function
+
+        Public Function GetAccount() As Dictionary(Of String, List(Of IBTPosition))
+            Return piAccount
+        End Function
+
+        Public Function GetAllPositions() As List(Of IBTPosition)
+            Return piAllPositions
+        End Function
+
+        Public Function GetOpens() As List(Of IBTOpenPosition)
+            Return piOpens
+        End Function
+
+        Public Function GetBySearch(search As String) As IEnumerable(Of IBTPosition)
+            Return GetBySearch(search, PositionIndexType.Account)
+        End Function
+
+        Public Function GetBySearch(search As IEnumerable(Of String)) As IEnumerable(Of IBTPosition)
+            Return GetBySearch(search, PositionIndexType.Account)
+        End Function
+
+        Public Function GetByProduct(search As String) As IEnumerable(Of IBTPosition)
+            Return GetBySearch(search, PositionIndexType.Product)
+        End Function
+
+        Public Function GetByProduct(search As IEnumerable(Of String)) As IEnumerable(Of IBTPosition)
+            Return GetBySearch(search, PositionIndexType.Product)
+        End Function
+
+        Private Function GetBySearch(search As String, indexType As PositionIndexType) As IEnumerable(Of IBTPosition)
+            Dim result As List(Of IBTPosition) = Nothing
+            If Not String.IsNullOrEmpty(search) Then
+                Select Case indexType
+                    Case PositionIndexType.Account
+                        piAccount.TryGetValue(search, result)
+                    Case PositionIndexType.Product
+                        piProduct.TryGetValue(search, result)
+                End Select
+            End If
+            ' Never returns Nothing: an empty key or a missing key gives an empty sequence.
+            Return If(result, Enumerable.Empty(Of IBTPosition)())
+        End Function
+
+        Private Function GetBySearch(search As IEnumerable(Of String), indexType As PositionIndexType) As IEnumerable(Of IBTPosition)
+            Dim result As IEnumerable(Of IBTPosition) = Nothing
+            If search IsNot Nothing AndAlso search.Any Then
+                ' A single key uses the dictionary. Several keys scan the lists, and the scan is
+                ' deferred until the result is enumerated.
+                If search.Count = 1 Then
+                    result = GetBySearch(search.First, indexType)
+                Else
+                    Select Case indexType
+                        Case PositionIndexType.Account
+                            result = piAllPositions.Where(Function(p) search.Contains(p.AccountNumber))
+                        Case PositionIndexType.Product
+                            ' Product lookups see only positions with a non-zero order number,
+                            ' while account lookups see all of them. The product index is keyed by
+                            ' the trimmed name, but this scan compares the name untrimmed.
+                            result = piPositions.Where(Function(p) search.Contains(p.Product))
+                        Case Else
+                            result = Enumerable.Empty(Of IBTPosition)()
+                    End Select
+                End If
+            Else
+                ' A null or empty search returns every position of that kind.
+                Select Case indexType
+                    Case PositionIndexType.Account
+                        result = piAllPositions
+                    Case PositionIndexType.Product
+                        result = piPositions
+                    Case Else
+                        result = Enumerable.Empty(Of IBTPosition)()
+                End Select
+            End If
+            Return result
+        End Function
+
+        Public Function GetSubAccount(account As String) As CBTSubAccountInfo
+            Dim result As CBTSubAccountInfo = Nothing
+            If Not String.IsNullOrEmpty(account) Then
+                piAccounts.TryGetValue(account, result)
+            End If
+            Return result
+        End Function
+
+        Public Function Products() As IEnumerable(Of String)
+            Return piProducts.Keys
+        End Function
+
+        Public Function SpotProducts() As IEnumerable(Of String)
+            Return piSpotProducts.Keys
+        End Function
+
+        Public Function OptionProducts() As IEnumerable(Of String)
+            Return piOptionProducts.Keys
+        End Function
+
+        Public Function Accounts() As IEnumerable(Of String)
+            Return piAccounts.Keys
+        End Function
+
+        Public Function ContainsAccount(account As String) As Boolean
+            Return piAccounts.ContainsKey(account)
+        End Function
+
+        Public Function DemoAccounts() As HashSet(Of String)
+            Return piDemoAccounts
+        End Function
+
+        Public Function RealAccounts() As HashSet(Of String)
+            Return piRealAccounts
+        End Function
+
+        Public Function ProductMargins() As Dictionary(Of B_Statistics_Key, Double)
+            Return piProductMargins
+        End Function
+
+        Public Function GetOpenPosition(orderNumber As Long) As IBTOpenPosition
+            Dim position As IBTPosition = Nothing
+            ' This looks in the order index, not the group table, so a group number finds nothing
+            ' unless a position has the same order number and is an open position.
+            piIndex.TryGetValue(orderNumber, position)
+            Return TryCast(position, IBTOpenPosition)
+        End Function
+
+    End Class
+
+    Partial Private Class CBTCoverageSnapshot
+        Public ReadOnly Coverages As BridgeTraderReportCoverages
+        Public ReadOnly Time As DateTime
+        Public ReadOnly Positions As CBTAccountPositionsCollection
+    End Class
+
+#End Region
+
+End Class

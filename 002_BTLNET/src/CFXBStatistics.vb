@@ -1,0 +1,265 @@
+Imports System.Runtime.Serialization
+Imports BridgeTraderInterfaces
+
+<DataContract()> _
+Public Class CFXBStats
+    <DataMember(name:="stats")> _
+    Private _stats As List(Of CFXBStat) = New List(Of CFXBStat)
+    Private _trader As IBridgeTrader
+    Private _readyToSend As Boolean
+    Private _identity As GlVkoWDpEZyMypVQcQthbYcqfClk = Nothing
+
+    Friend Class GlVkoWDpEZyMypVQcQthbYcqfClk
+        Public ReadOnly gKSEcAcwlwEUMfWiPFcfLdkyVQlxA As String
+        Public ReadOnly aisEHyLEiMCKsuPIzJiEwdaxLNuB As String
+        Public ReadOnly pdOcylrwYrFiHHQaAOtvCnWERTOdB As String
+        Public ReadOnly RRoBMPkbSPsCaLYZKwRvhUUSTXGeA As String
+        Public ReadOnly HPtTEYDbcKcJAYZHvirkGkeRKbsx As String
+        Public ReadOnly FpqjvPSQwfToHtOpPcCbjgLtcEbP As String
+        Public ReadOnly VFdnRnpRzadZaPBJRKxWQIdOebyq As String
+        Public ReadOnly UgnFxYKUkfmpNrLzqTXesApmHmHgA As Date
+        Public ReadOnly YzMyfqyjmVxQXdKWAzsCIIXSNgHF As String
+        Public ReadOnly IhpXoAIhKPfTEkoXeAxiBynrkfgfb As String
+        Public ReadOnly JyddokHUiunmOHsgRXrsAADuAExcA As String
+
+        Public Sub New(ByVal s As String, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As String, ByVal dr As String, ByVal ds As Date, ByVal dt As String, ByVal du As String, ByVal dv As String)
+            gKSEcAcwlwEUMfWiPFcfLdkyVQlxA = s
+            aisEHyLEiMCKsuPIzJiEwdaxLNuB = bm
+            pdOcylrwYrFiHHQaAOtvCnWERTOdB = bt
+            RRoBMPkbSPsCaLYZKwRvhUUSTXGeA = [by]
+            HPtTEYDbcKcJAYZHvirkGkeRKbsx = [as]
+            VFdnRnpRzadZaPBJRKxWQIdOebyq = dr
+            FpqjvPSQwfToHtOpPcCbjgLtcEbP = [do]
+            UgnFxYKUkfmpNrLzqTXesApmHmHgA = ds
+            YzMyfqyjmVxQXdKWAzsCIIXSNgHF = dt
+            IhpXoAIhKPfTEkoXeAxiBynrkfgfb = du
+            JyddokHUiunmOHsgRXrsAADuAExcA = dv
+        End Sub
+
+    End Class
+
+
+    ''' <summary>
+    ''' With a trader, the buffer opens with a session-start stat and a heartbeat. ReadyToSend stays
+    ''' False until RefreshStatsPostLogin sets it.
+    ''' </summary>
+    Public Sub New(ByRef s As IBridgeTrader)
+        _trader = s
+        If _trader IsNot Nothing Then
+            AddStat(New CFXBStatSession(_trader, True))
+            SendHeartbeat()
+        End If
+
+        _readyToSend = False
+    End Sub
+    Public Sub New(ByVal s As String, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As String, ByVal dr As String, ByVal ds As Date, ByVal dt As String, ByVal du As String, ByVal dv As String)
+        _trader = Nothing
+        ' Without a trader, every recorded stat is built from this read-only identity record.
+        _identity = New GlVkoWDpEZyMypVQcQthbYcqfClk(s, [by], [as], bm, bt, [do], dr, ds, dt, du, dv)
+
+        ' No login step follows in this mode, so the buffer counts as ready at once.
+        _readyToSend = True
+    End Sub
+    ''' <summary>
+    ''' ToList builds a new list, so clearing the source afterwards leaves this copy intact. The
+    ''' trader, identity and ready flag are not carried over.
+    ''' </summary>
+    Private Sub New(ByRef s As CFXBStats)
+        _stats = s._stats.ToList
+    End Sub
+    Private Sub AddStat(ByVal s As CFXBStat)
+        ' Every read or change of _stats locks this same SyncRoot, so stats recorded from other
+        ' threads cannot interleave with a serialize or clear.
+        SyncLock CType(_stats, ICollection).SyncRoot
+            _stats.Add(s)
+        End SyncLock
+    End Sub
+    Public ReadOnly Property Stats As List(Of CFXBStat)
+        Get
+            ' This returns the live list itself, not a copy.
+            Return _stats
+        End Get
+    End Property
+    Public ReadOnly Property StatCount As Integer
+        Get
+            Dim u As Integer
+            SyncLock CType(_stats, ICollection).SyncRoot
+                u = _stats.Count
+            End SyncLock
+            Return u
+        End Get
+    End Property
+    Public ReadOnly Property ReadyToSend As Boolean
+        Get
+            Return _readyToSend
+        End Get
+    End Property
+    ''' <summary>
+    ''' The trader takes precedence. The identity is used only when there is no trader, and the
+    ''' other Record methods follow the same rule.
+    ''' </summary>
+    Public Sub RecordTiming(ByVal ScreenName As String, ByVal Category As String, ByVal Variable As String, ByVal Label As String, ByVal Time_ms As Integer)
+        If _trader IsNot Nothing Then AddStat(New CFXBStatTiming(_trader, ScreenName, Category, Variable, Label, Time_ms)) : Exit Sub
+        AddStat(New CFXBStatTiming(_identity, ScreenName, Category, Variable, Label, Time_ms))
+    End Sub
+    Public Sub RecordException(ByVal ScreenName As String, ByVal ExMessage As String, ByVal Fatal As Boolean)
+        If _trader IsNot Nothing Then AddStat(New CFXBStatException(_trader, ScreenName, ExMessage, Fatal)) : Exit Sub
+        AddStat(New CFXBStatException(_identity, ScreenName, ExMessage, Fatal))
+    End Sub
+    Public Sub RecordScreenView(ByVal ScreenName As String, ByVal Width As Integer, ByVal Height As Integer)
+        If _trader IsNot Nothing Then AddStat(New CFXBStatScreenView(_trader, ScreenName, Width, Height)) : Exit Sub
+        AddStat(New CFXBStatScreenView(_identity, ScreenName, Width, Height))
+    End Sub
+    Public Sub RecordEvent(ByVal ScreenName As String, ByVal Category As String, ByVal Action As String, ByVal Label As String, ByVal Value As Integer)
+        If _trader IsNot Nothing Then AddStat(New CFXBStatEvent(_trader, ScreenName, Category, Action, Label, Value)) : Exit Sub
+        AddStat(New CFXBStatEvent(_identity, ScreenName, Category, Action, Label, Value))
+    End Sub
+    Public Sub RecordPageView(ByVal locationPath As String, ByVal ScreenName As String)
+        If _trader IsNot Nothing Then AddStat(New CFXBStatPageView(_trader, locationPath, ScreenName)) : Exit Sub
+        AddStat(New CFXBStatPageView(_identity, locationPath, ScreenName))
+    End Sub
+    Public Sub SendHeartbeat()
+        ' This needs _trader to be a CBridgeTrader. The Category holds the app name as it is when
+        ' the heartbeat is recorded, and RefreshStatsPostLogin rewrites it later.
+        RecordEvent("", CType(_trader, CBridgeTrader).AppName, "AppState", "Heartbeat", 1)
+    End Sub
+    Public Function SerializeAndClear(ByVal sessionEnd As Boolean) As String
+        SyncLock CType(_stats, ICollection).SyncRoot
+            If sessionEnd Then
+                ' The session-end stat is added inside the same lock, so it goes into this
+                ' serialization and is cleared with the rest.
+                _stats.Add(New CFXBStatSession(_trader, False))
+            End If
+
+            Return SerializeCore(True)
+        End SyncLock
+    End Function
+    Public Function CopyAndClear() As CFXBStats
+        SyncLock CType(_stats, ICollection).SyncRoot
+            ' The copy and the clear run under one lock, so no stat added in between can be lost
+            ' or duplicated.
+            Dim u = Me
+            Dim v = New CFXBStats(u)
+
+            _stats.Clear()
+
+            Return v
+        End SyncLock
+    End Function
+    Public Function Serialize() As String
+        SyncLock CType(_stats, ICollection).SyncRoot
+            Return SerializeCore(False)
+        End SyncLock
+    End Function
+    Private Function SerializeCore(ByVal clearStats As Boolean) As String
+        Dim st = modBridgeTraderHelper.syydRIjBirDmxIZBdXiXlDWOjkHO(Me, GetType(CFXBStats), modBridgeTraderHelper.NAMvCdXWzbLXIIdqjQQxZmtGYeQK(), True)
+        ' Clearing comes after serializing, so the returned string still holds every stat that was
+        ' buffered.
+        If clearStats Then _stats.Clear()
+        Return st
+    End Function
+    Public Shared Function Deserialize(ByVal str As String) As CFXBStats
+        ' Only the "stats" member is restored. The trader and identity stay Nothing, and
+        ' ReadyToSend is False.
+        Return CType(modBridgeTraderHelper.zhwzTMMJPsnDuZnzOtAKKYZqFcos(str, GetType(CFXBStats), modBridgeTraderHelper.NAMvCdXWzbLXIIdqjQQxZmtGYeQK()), CFXBStats)
+    End Function
+    Public Sub RefreshStatsPostLogin()
+        SyncLock CType(_stats, ICollection).SyncRoot
+            For Each st In _stats
+                ' The flag is overwritten on each pass, so it ends with the last stat's result. An
+                ' empty list leaves it unchanged.
+                _readyToSend = st.ResetPostLogin(_trader)
+                If _readyToSend Then
+                    If TypeOf st Is CFXBStatEvent Then
+                        ' Only heartbeat events use the "AppState" action. Their Category is
+                        ' refreshed only when ResetPostLogin returned True.
+                        If CType(st, CFXBStatEvent).Action = "AppState" Then
+                            CType(st, CFXBStatEvent).Category = CType(_trader, CBridgeTrader).AppName
+                        End If
+                    End If
+                End If
+            Next
+        End SyncLock
+    End Sub
+End Class
+
+<DataContract()> _
+Public Class CFXBStatScreenView
+    Inherits CFXBStat
+
+    <DataMember(Name:="vp")> Public WindowSize As String
+
+    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As String, ByVal bm As Integer, ByVal bt As Integer)
+        MyBase.New(s, [as])
+        ScreenName = [as]
+        ' The size is set only when both sides are positive. For example, 1280 and 720 give
+        ' "1280x720", and a zero leaves WindowSize Nothing.
+        If bm > 0 And bt > 0 Then WindowSize = CStr(bm) & "x" & CStr(bt)
+    End Sub
+    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As String, ByVal bm As Integer, ByVal bt As Integer)
+        MyBase.New(s, [as])
+        ScreenName = [as]
+        If bm > 0 And bt > 0 Then WindowSize = CStr(bm) & "x" & CStr(bt)
+    End Sub
+End Class
+
+<DataContract()> _
+Public Class CFXBStatSession
+    Inherits CFXBStat
+
+    <DataMember(Name:="sessstart")> Public isSessionStart As Boolean
+
+    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As Boolean)
+        ' This overload always passes "start_session", so only isSessionStart tells a start from
+        ' an end.
+        MyBase.New(s, "start_session")
+        isSessionStart = [as]
+    End Sub
+    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As Boolean)
+        MyBase.New(s, "end_session")
+        isSessionStart = [as]
+    End Sub
+End Class
+
+<DataContract()> _
+Public Class CFXBStatTiming
+    Inherits CFXBStat
+
+    <DataMember(Name:="utc")> Public Category As String
+    <DataMember(Name:="utv")> Public Variable As String
+    <DataMember(Name:="utt")> Public Time_ms As Integer
+    <DataMember(Name:="utl")> Public Label As String
+
+    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As Integer)
+        MyBase.New(s, [as])
+        Category = bm
+        Variable = bt
+        Label = [by]
+        Time_ms = [do]
+    End Sub
+    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As Integer)
+        MyBase.New(s, [as])
+        Category = bm
+        Variable = bt
+        Label = [by]
+        Time_ms = [do]
+    End Sub
+End Class
+
+<DataContract()> _
+Public Class CFXBStatPageView
+    Inherits CFXBStat
+
+    <DataMember(Name:="dp")> Public LocationPath As String
+
+    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As String, ByVal bm As String)
+        ' The second argument is the screen name passed to the base class, and the first is the
+        ' path.
+        MyBase.New(s, bm)
+        LocationPath = [as]
+    End Sub
+    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As String, ByVal bm As String)
+        MyBase.New(s, bm)
+        LocationPath = [as]
+    End Sub
+End Class

@@ -1,0 +1,6 @@
+Imports IxroLor
+
+Partial Public Class CCompanyPrices
+    Implements ICompanyPrices, IDisposable
+
+End Class
