@@ -141,12 +141,25 @@ namespace IxroLor
     public enum mibevanOptionType
     {
         /// <summary>
+        /// No type chosen yet.
+        /// </summary>
+        UNDEFINED=0,
+        /// <summary>
         /// Put - Sell just in case option.
         /// </summary>
         Put=1,
         /// <summary>
+        /// Put under the name the price form uses.
+        /// </summary>
+        OptionTypePut=1,
+        /// <summary>
         /// Call - Buy just in case option.
         /// </summary>
-        Call=2
+        Call=2,
+        /// <summary>
+        /// Call under the names the pricing routines and the price form use.
+        /// </summary>
+        mibevanCall=2,
+        OptionTypeCall=2
     }
 }
