@@ -1,8 +1,8 @@
 namespace IxroLor
 {
     /// <summary>
-    /// Which price of a quote is asked for. The pv* and p* names are the same values under the
-    /// names the order screens and the position code use.
+    /// Which price of a quote is asked for. The pv*, p* and _bid/_ask names are the same values
+    /// under the names the order screens, the position code and the option's underlying use.
     /// </summary>
     public enum PriceValueTypes
     {
@@ -25,8 +25,8 @@ namespace IxroLor
         AskSecondary = 16,
         bid_fallthru = 17,
         ask_fallthru = 18,
-        _bid = 19,
-        _ask = 20,
+        _bid = 0,
+        _ask = 1,
         Volatility = 21,
         delta = 22,
         Gamma = 23,

@@ -3,7 +3,7 @@ Imports IxroLor
 Partial Public Class CCompanyPrices
     Implements ICompanyPrices, IDisposable
 
-    Private _accountCache As AccountCache
+    Private _accountCache As AccountCache = New AccountCache()
     Private _cachesReset As CachesResetHandler
 
     ''' <summary>
@@ -16,7 +16,7 @@ Partial Public Class CCompanyPrices
         DirectCast(_prices, CPrices).ClearCache()
         ' Copying the delegate first means a listener removed on another thread between the check
         ' and the call cannot make it Nothing.
-        Dim handler As CachesResetHandler = _cachesReset
+        Dim handler As CachesResetHandler = CachesResetEvent
         If handler IsNot Nothing Then
             handler.Invoke()
         End If
@@ -27,7 +27,7 @@ Partial Public Class CCompanyPrices
     ''' </summary>
     Private Sub NotifyChanged()
         _accountCache.Invalidate()
-        Dim handler As CachesResetHandler = _cachesReset
+        Dim handler As CachesResetHandler = CachesResetEvent
         If handler IsNot Nothing Then
             handler.Invoke()
         End If

@@ -22,11 +22,11 @@ Partial Public Class CCompanyPrices
                         entry.LastUpdatedUtc = DateTime.UtcNow
                     End If
 
-                    Dim settingsStamp As DateTime = CType(SettingsModels(0), CCompanySettings).hvDcOMFlLFaNUFrXjjiJjpiHXNGvb()
+                    Dim settingsStamp As DateTime = CType(SettingsModels(0), CCompanySettings).getLastStartOfDay()
                     Dim calendarDay As Date
                     ' calendarDay is worked out only for text-valued IDs; otherwise it stays the
                     ' default Date, and the day is never compared.
-                    If (ID.DiOovoANTviRIjWybllVLnObJHxeA IsNot Nothing) Then
+                    If (ID.TextValue IsNot Nothing) Then
                         Dim symbolValue As ISymbol = Symbol
                         ' With no remote, Calendar is Nothing; the resulting exception is caught
                         ' and the property returns Nothing.
@@ -34,20 +34,20 @@ Partial Public Class CCompanyPrices
                     End If
 
                     If entry Is Nothing OrElse _
-                        entry.GePjyKRDXSALudidyPHNYWtbCnxP <> settingsStamp OrElse _
-                        (ID.DiOovoANTviRIjWybllVLnObJHxeA IsNot Nothing AndAlso calendarDay <> entry.REWJbwJURcyibAHTTJiJDjYxxtEM) Then
+                        entry.Model0Date <> settingsStamp OrElse _
+                        (ID.TextValue IsNot Nothing AndAlso calendarDay <> entry.REWJbwJURcyibAHTTJiJDjYxxtEM) Then
 
                         Dim settingsCopy As IPricesSettings = Nothing
-                        If (ID.DiOovoANTviRIjWybllVLnObJHxeA Is Nothing) Then
+                        If (ID.TextValue Is Nothing) Then
                             settingsCopy = SettingsModels(0).PricesSettings(ID.DateValue.GetValueOrDefault())
                         Else
-                            settingsCopy = SettingsModels(0).PricesSettings(ID.DiOovoANTviRIjWybllVLnObJHxeA, calendarDay)
+                            settingsCopy = SettingsModels(0).PricesSettings(ID.TextValue, calendarDay)
                         End If
 
                         NotifyConfigChanged("")
                         entry = New AccountCacheEntry
-                        entry.ilXbgNECZAgVFAfmILsLhzOmzElL = CType(settingsCopy, CPricesSettings).GetCachedSettings()
-                        entry.GePjyKRDXSALudidyPHNYWtbCnxP = settingsStamp
+                        entry.Settings = CType(settingsCopy, CPricesSettings).GetCachedSettings()
+                        entry.Model0Date = settingsStamp
                         entry.REWJbwJURcyibAHTTJiJDjYxxtEM = calendarDay
                         ' The replacement is made under accountCacheLock, so concurrent readers
                         ' see either the old entry or the complete new one.
@@ -67,11 +67,11 @@ Partial Public Class CCompanyPrices
 
         Get
             SyncLock _accountCache.accountCacheLock
-                If (_accountCache.pZgSEDJuRoTdkeaHGvsajSsumkLX Is Nothing) Then
+                If (_accountCache.feedIds Is Nothing) Then
                     LoadSettings()
                 End If
 
-                Return _accountCache.pZgSEDJuRoTdkeaHGvsajSsumkLX
+                Return _accountCache.feedIds
             End SyncLock
         End Get
 
@@ -151,9 +151,9 @@ Partial Public Class CCompanyPrices
             strLpIDKey = String.Join("|", (From i As Int32 In feedIds Select idText = i.ToString()).ToArray())
 
             retList = Nothing
-            If (_accountCache.bpNQHveybnSWHARdihgAdhKNIzxdA.TryGetValue(strLpIDKey, retList) = False) Then
+            If (_accountCache.symbolFeeds.TryGetValue(strLpIDKey, retList) = False) Then
 
-                lpTable = _accountCache.TMQcpRbjHcLbHjLgwlPHIhZhyyJTA(Me).vyydmWeHfXRRPpUIGOGyyOWLinaLA
+                lpTable = _accountCache.GetConfigSet(Me).Providers
 
                 If (lpTable Is Nothing) Then
                     retList = feedIds
@@ -219,7 +219,7 @@ Partial Public Class CCompanyPrices
 
                 ' The cached value may be the caller's own list instance, so changing either list
                 ' changes the other.
-                _accountCache.bpNQHveybnSWHARdihgAdhKNIzxdA(strLpIDKey) = retList
+                _accountCache.symbolFeeds(strLpIDKey) = retList
 
             End If
 
@@ -229,7 +229,7 @@ Partial Public Class CCompanyPrices
 
     End Function
 
-    Public Function SettingsFeeds(ByVal displayID As Int32) As OptionFeedInfo Implements ICompanyPrices.SettingsFeeds
+    Public Function SettingsFeeds(ByVal displayID As Int32) As OptionFeedInfo
 
         SyncLock _configOverride.optionCacheLock
 
@@ -279,7 +279,7 @@ Partial Public Class CCompanyPrices
                         retCompanyPrices.SettingsModels.Add(_settingsCollection(lngModels(i)))
                     End If
                 Next
-                CType(retCompanyPrices.SettingsModels, CCompanySettingsCollection).nDRClXeNKHfisHVxTDyJDnAEayyyA()
+                CType(retCompanyPrices.SettingsModels, CCompanySettingsCollection).Refresh()
                 ' The clone is stored only after all its models are added.
                 _accountPrices(AccountNumber) = retCompanyPrices
             End If

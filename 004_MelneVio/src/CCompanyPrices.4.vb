@@ -305,7 +305,10 @@ Partial Public Class CCompanyPrices
         End Get
     End Property
 
-    Friend WriteOnly Property AccountNumber() As String
+    Friend Property AccountNumber() As String
+        Get
+            Return ICompanyPrices_AccountNumber
+        End Get
         Set(ByVal Value As String)
             _accountNumber = Value
             ' The cache is reset so later lookups use the new account.

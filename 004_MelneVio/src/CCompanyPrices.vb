@@ -16,7 +16,11 @@ Partial Public Class CCompanyPrices
     Private _accountPrices As Dictionary(Of String, ICompanyPrices) = New Dictionary(Of String, ICompanyPrices)
 
     Private _configOverride As ConfigOverride
-    Private mCache As AccountCache = New AccountCache()
+    Private ReadOnly Property mCache As AccountCache
+        Get
+            Return _accountCache
+        End Get
+    End Property
     Friend CachedTime As Date? = Nothing
     Private _eventsSubscribed As Boolean
     Public LastUsed As Date = Date.UtcNow
@@ -157,7 +161,7 @@ Partial Public Class CCompanyPrices
     Friend Event CachesReset As CachesResetHandler
 
     Private Sub New(ByRef remote As IMelneVioRemote2, accountNumber As String, _
-                    ByRef [overrides] As ConfigOverride, priceExport As OptionQuoteCache.PriceDataExport, subscribeEvents As Boolean)
+                    ByRef [overrides] As ConfigOverride, priceExport As OptionQuoteCache.PriceSnapshot, subscribeEvents As Boolean)
         _accountNumber = accountNumber
         _prices = New CPrices(Me, priceExport)
         _remote = remote

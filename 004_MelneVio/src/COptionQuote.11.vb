@@ -144,7 +144,7 @@ Partial Public Class COptionQuote
         Public ReadOnly sortPriority As Integer
         Public ReadOnly size As Double
         Public ReadOnly status As PriceDataStatus
-        Public ReadOnly model0Date As [Date]
+        Public ReadOnly model0Date As Date
         Public ReadOnly FilteredOut As Boolean
         Friend ReadOnly TimeToExpiry As Double
         Friend ReadOnly IncludeInCalc As Boolean

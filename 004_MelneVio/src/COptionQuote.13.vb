@@ -6,6 +6,7 @@ Partial Public Class COptionQuote
 
     Public Enum genericStatus
         Failed
+        None = Failed
         Success
         OutOfRange
         InvalidInterpolationData

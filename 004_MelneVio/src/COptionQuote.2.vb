@@ -1,5 +1,5 @@
 Imports IxroLor
-Imports MidebexLogger
+Imports ElsymLogger
 Imports Bridge = BridgeTraderInterfaces
 
 

@@ -1,6 +1,6 @@
 Imports System.Math
 Imports IxroLor
-Imports MidebexLogger.LogCodes
+Imports ElsymLogger.LogCodes
 Imports System.Collections.Generic
 Imports ICSharpCode.SharpZipLib.Zip
 
@@ -223,7 +223,7 @@ Partial Public Class COptionQuote
                         objVolStatus, objVolStatusAlt, AllowOneOfOutRangeMaxDTE)
                 End If
 
-                If objVol.Status = volStatusModelType.volError Then
+                If objVol.Status = genericStatus.Failed Then
 
                     ' Zeroing tauLocal makes the check after the loop return 0.
                     tauLocal = 0.0#

@@ -115,7 +115,7 @@ Partial Public Class COptionQuote
 
     End Function
 
-    Private Function CalculateBlackScholesPrice(ByVal callPut As IxroLor.mibevanOptionType, _
+    Private Function CalculateBlackScholesPrice(ByVal callPut As IxroLor.fxbOptionType, _
                             ByVal StockPrice As Double, _
                             ByVal Strike As Double, _
                             ByVal DaysToExpiration As Double, _
@@ -142,7 +142,7 @@ Partial Public Class COptionQuote
         Dim eForeignT As Double
         Dim eDomesticT As Double
 
-        If callPut = IxroLor.mibevanOptionType.mibevanCall Then
+        If callPut = IxroLor.fxbOptionType.Call Then
             n = 1
         Else
             n = -1
@@ -178,7 +178,7 @@ Partial Public Class COptionQuote
 
     End Function
 
-    Private Function ComputeDigitalPrice(ByVal callPut As IxroLor.mibevanOptionType, _
+    Private Function ComputeDigitalPrice(ByVal callPut As IxroLor.fxbOptionType, _
                          ByVal DaysToExpiration As Double, _
                          ByVal divisor As Integer, _
                          ByVal Interest As InterestRates, _
@@ -187,7 +187,7 @@ Partial Public Class COptionQuote
                          ByVal Strike As Double) As Double
 
         Dim n As Integer
-        If callPut = IxroLor.mibevanOptionType.mibevanCall Then
+        If callPut = IxroLor.fxbOptionType.Call Then
             n = 1
         Else
             n = -1
@@ -234,7 +234,7 @@ Partial Public Class COptionQuote
         End Get
     End Property
 
-    Private Function ComputeOptionPrice(ByVal callPut As IxroLor.mibevanOptionType, _
+    Private Function ComputeOptionPrice(ByVal callPut As IxroLor.fxbOptionType, _
                             ByVal StockPrice As Double, _
                             ByVal Strike As Double, _
                             ByVal DaysToExpiration As Double, _
@@ -285,7 +285,7 @@ Partial Public Class COptionQuote
         End If
     End Function
 
-    Private Function ComputeDelta(ByVal callPut As IxroLor.mibevanOptionType, _
+    Private Function ComputeDelta(ByVal callPut As IxroLor.fxbOptionType, _
                             ByVal StockPrice As Double, _
                             ByVal Strike As Double, _
                             ByVal DaysToExpiration As Double, _
@@ -300,7 +300,7 @@ Partial Public Class COptionQuote
         Dim dSigma As Double
         Dim d1 As Double
 
-        If callPut = IxroLor.mibevanOptionType.mibevanCall Then
+        If callPut = IxroLor.fxbOptionType.Call Then
             n = 1
         Else
             n = -1
@@ -322,7 +322,7 @@ Partial Public Class COptionQuote
         ' Strike equal to spot gives 0.
         If Volatility <> 0 Then
             ComputeDelta = n * eForeignT * NormalCdf(n * d1)
-        ElseIf internalOptionType = IxroLor.mibevanOptionType.mibevanCall Then
+        ElseIf internalOptionType = IxroLor.fxbOptionType.Call Then
             'no volatility, delta is the intrinsic one
             If Strike >= StockPrice Then
                 ComputeDelta = 0
@@ -339,7 +339,7 @@ Partial Public Class COptionQuote
 
     End Function
 
-    Private Function ComputeVega(ByVal callPut As IxroLor.mibevanOptionType, _
+    Private Function ComputeVega(ByVal callPut As IxroLor.fxbOptionType, _
                             ByVal StockPrice As Double, _
                             ByVal Strike As Double, _
                             ByVal DaysToExpiration As Double, _

@@ -11,7 +11,7 @@ Partial Public Class COptionQuote
     ''' <summary>
     ''' Calculates Theta Value
     ''' </summary>
-    ''' <param name="optionType">Type (mibevanOptionType.Call, mibevanOptionType.Put)</param>
+    ''' <param name="optionType">Type (fxbOptionType.Call, fxbOptionType.Put)</param>
     ''' <param name="spot">Spot Price</param>
     ''' <param name="strike">Option Strike</param>
     ''' <param name="daysToExpiry">Exposure Period</param>
@@ -20,11 +20,11 @@ Partial Public Class COptionQuote
     ''' <param name="foreignRate">Int Rate Foreign(%)</param>
     ''' <param name="daysInYear">Calculation Days(250-360-365)</param>
     ''' <returns>Theta Value</returns>
-    Private Function CalcTheta(ByVal optionType As mibevanOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
+    Private Function CalcTheta(ByVal optionType As fxbOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
                                ByVal volatility As Double, ByVal domesticRate As Double, ByVal foreignRate As Double, ByVal daysInYear As Integer) As Double
         Dim sign As Integer
 
-        If optionType = mibevanOptionType.Call Then
+        If optionType = fxbOptionType.Call Then
             sign = 1
         Else
             sign = -1
@@ -59,7 +59,7 @@ Partial Public Class COptionQuote
     ''' <summary>
     ''' Calculates Vega Value
     ''' </summary>
-    ''' <param name="optionType">mibevanOptionType (Call-Put)</param>
+    ''' <param name="optionType">fxbOptionType (Call-Put)</param>
     ''' <param name="spot">Spot Price(Current)</param>
     ''' <param name="strike">Strike</param>
     ''' <param name="daysToExpiry">Date to Expiry</param>
@@ -68,7 +68,7 @@ Partial Public Class COptionQuote
     ''' <param name="foreignRate">Foreign Interest Rate</param>
     ''' <param name="daysInYear">Calculation Days(250-360-365)</param>
     ''' <returns>Vega Value</returns>
-    Private Function CalcVega(ByVal optionType As mibevanOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
+    Private Function CalcVega(ByVal optionType As fxbOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
                               ByVal volatility As Double, ByVal domesticRate As Double, ByVal foreignRate As Double, ByVal daysInYear As Integer) As Double
 
         Dim yearFraction As Double = daysToExpiry / daysInYear
@@ -94,7 +94,7 @@ Partial Public Class COptionQuote
     ''' <summary>
     ''' Calculates Rho Value (domestic interest rate)
     ''' </summary>
-    ''' <param name="optionType">Type (mibevanOptionType.Call, mibevanOptionType.Put)</param>
+    ''' <param name="optionType">Type (fxbOptionType.Call, fxbOptionType.Put)</param>
     ''' <param name="spot">Spot Price</param>
     ''' <param name="strike">Option Strike</param>
     ''' <param name="daysToExpiry">Exposure Period</param>
@@ -103,11 +103,11 @@ Partial Public Class COptionQuote
     ''' <param name="foreignRate">Int Rate Foreign(%)</param>
     ''' <param name="daysInYear">Calculation Days(250-360-365)</param>
     ''' <returns>Rho Value</returns>
-    Private Function CalcRho(ByVal optionType As mibevanOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
+    Private Function CalcRho(ByVal optionType As fxbOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
                              ByVal volatility As Double, ByVal domesticRate As Double, ByVal foreignRate As Double, ByVal daysInYear As Integer) As Double
         Dim sign As Integer
 
-        If optionType = mibevanOptionType.Call Then
+        If optionType = fxbOptionType.Call Then
             sign = 1
         Else
             sign = -1
@@ -134,7 +134,7 @@ Partial Public Class COptionQuote
     ''' <summary>
     ''' Calculates the sensitivity to the foreign interest rate
     ''' </summary>
-    ''' <param name="optionType">Type (mibevanOptionType.Call, mibevanOptionType.Put)</param>
+    ''' <param name="optionType">Type (fxbOptionType.Call, fxbOptionType.Put)</param>
     ''' <param name="spot">Spot Price</param>
     ''' <param name="strike">Option Strike</param>
     ''' <param name="daysToExpiry">Exposure Period</param>
@@ -143,11 +143,11 @@ Partial Public Class COptionQuote
     ''' <param name="foreignRate">Int Rate Foreign(%)</param>
     ''' <param name="daysInYear">Calculation Days(250-360-365)</param>
     ''' <returns>Foreign rate sensitivity</returns>
-    Private Function CalcDelta(ByVal optionType As mibevanOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
+    Private Function CalcDelta(ByVal optionType As fxbOptionType, ByVal spot As Double, ByVal strike As Double, ByVal daysToExpiry As Double, _
                                ByVal volatility As Double, ByVal domesticRate As Double, ByVal foreignRate As Double, ByVal daysInYear As Integer) As Double
         Dim sign As Integer
 
-        If optionType = mibevanOptionType.Call Then
+        If optionType = fxbOptionType.Call Then
             sign = 1
         Else
             sign = -1

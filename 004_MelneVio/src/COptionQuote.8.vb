@@ -17,7 +17,7 @@ Partial Public Class COptionQuote
             levels = Nothing
             ' With no levels for this price type, levels stays Nothing, so the level exception
             ' check below is skipped. The GetRoundedPrice result is discarded.
-            If Not getSortedPriceDepth.PriceLevels.TryGetValue(priceType, levels) Then
+            If Not getSortedPriceDepth.PriceLevelsByType.TryGetValue(priceType, levels) Then
                 GetRoundedPrice(priceType, False, True)
             End If
             optionData = GetAccountOptionData(priceType)
@@ -151,8 +151,8 @@ Partial Public Class COptionQuote
             Dim r As String
             Dim settings As IPricesSettings
             ' Explicit text, even an empty string, overrides the tenor from settings.
-            If _cutTimeSettings.Text IsNot Nothing Then
-                r = _cutTimeSettings.Text
+            If _cutTimeSettings.TextValue IsNot Nothing Then
+                r = _cutTimeSettings.TextValue
             Else
                 settings = lookupModel0Cache
                 If settings IsNot Nothing Then

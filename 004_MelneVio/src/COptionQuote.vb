@@ -216,7 +216,7 @@ Partial Public Class COptionQuote
                     If ss.Count - 1 >= Me.ExpirationDate.Month - 1 Then
                         ' Entries are parsed with the invariant culture, so decimals must use a
                         ' dot whatever the machine locale.
-                        rr = Double.Parse(ss(Me.ExpirationDate.Month - 1).ToString, Globalization.CultureInfo.InvariantCulture)
+                        rr = Double.Parse(ss(Me.ExpirationDate.Month - 1).ToString, System.Globalization.CultureInfo.InvariantCulture)
                     End If
                 End If
             End If
@@ -234,7 +234,7 @@ Partial Public Class COptionQuote
                 ss = _companyPrices2.GetConfigurationArrayList2("CCP_GET_ORIG_SEQNUM", id.ToString, "")
                 If ss IsNot Nothing Then
                     If ss.Count - 1 >= Me.ExpirationDate.Month - 1 Then
-                        rr = Double.Parse(ss(Me.ExpirationDate.Month - 1).ToString, Globalization.CultureInfo.InvariantCulture)
+                        rr = Double.Parse(ss(Me.ExpirationDate.Month - 1).ToString, System.Globalization.CultureInfo.InvariantCulture)
                     End If
                 End If
             End If
@@ -260,7 +260,7 @@ Partial Public Class COptionQuote
                     If ss.Count - 1 >= Me.ExpirationDate.Month - 1 Then
                         ' Any non-zero value for the expiry month counts as linked data; a missing
                         ' month counts as none.
-                        If Double.Parse(ss(Me.ExpirationDate.Month - 1).ToString, Globalization.CultureInfo.InvariantCulture) <> 0 Then
+                        If Double.Parse(ss(Me.ExpirationDate.Month - 1).ToString, System.Globalization.CultureInfo.InvariantCulture) <> 0 Then
                             rr = True
                         End If
                     End If
@@ -368,7 +368,7 @@ Partial Public Class COptionQuote
         Dim rr As accountOptionDataCacheList = Nothing
 
         ' When the price type has no depth entry, rr stays Nothing.
-        getSortedPriceDepth.DepthByPriceType.TryGetValue(pricetype, rr)
+        getSortedPriceDepth.AccountDataByType.TryGetValue(pricetype, rr)
 
         Return rr
     End Function

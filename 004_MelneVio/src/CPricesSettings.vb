@@ -131,7 +131,7 @@ Partial Public Class CPricesSettings
     ''' calendar cut-off 15:00 and expiry at 15:00 gives the cut-off for r, while an expiry at
     ''' 10:30 gives 10:30. Without a calendar it is always the expiry's time of day.
     ''' </summary>
-    Friend ReadOnly Property DefaultCutTime(r As Date) As TimeSpan
+    Default Friend ReadOnly Property DefaultCutTime(r As Date) As TimeSpan
         Get
             Dim calendarCutoff As Date
             Dim cutTime As Date = m_dtExpirationDate

@@ -223,7 +223,7 @@ Public Class CSymbol
         End Set
     End Property
 
-    ReadOnly Property [CCY1] As String
+    ReadOnly Property [CCY1] As String Implements IxroLor.ISymbol.CCY1
         Get
             Dim ret As String = ""
             ' With no "/", the whole long name is the first currency. An empty long name gives "".
@@ -237,7 +237,7 @@ Public Class CSymbol
         End Get
     End Property
 
-    ReadOnly Property [CCY2] As String
+    ReadOnly Property [CCY2] As String Implements IxroLor.ISymbol.CCY2
         Get
             Dim ret As String = ""
             If Not Me.SymbolLongName.Contains("/") Then
@@ -263,7 +263,7 @@ Public Class CSymbol
         End Get
     End Property
 
-    Public ReadOnly Property PipSize As Double
+    Public ReadOnly Property PipSize As Double Implements IxroLor.ISymbol.PipSize
         Get
             ' This is the same formula as GetPipSize(False). Change both together.
             Return 1 / (10 ^ (Me.DecimalPlaces - (Me.DecimalPlaces Mod 2))) * Me.FSMultiplier
@@ -405,7 +405,7 @@ Public Class CSymbol
                 ' The IDs are joined with commas. An item that itself contains a comma will read
                 ' back as two items. On reading, every item comes back as a String, whatever type
                 ' it had before.
-                Call AppendXmlText(r, nodeTmp, XML_ELEM_PROCESS_SOURCE_IDS, Join(Me.ProcessSourceIDs.ToArray(GetType(Object)), ","))
+                Call AppendXmlText(r, nodeTmp, XML_ELEM_PROCESS_SOURCE_IDS, Join(Me.ProcessSourceIDs.ToArray(), ","))
             End If
         Else
             nodeTmp = CreateXmlElement(r, XML_ATTR_SYMBOL_NODE)
@@ -463,7 +463,7 @@ Public Class CSymbol
                 Call SetXmlAttribute(nodeTmp, XML_ATTR_BASE_CURRENCY, Me.BaseCurrency)
             End If
             If Me.ProcessSourceIDs.Count > 0 Then
-                Call SetXmlAttribute(nodeTmp, XML_ATTR_PROCESS_SOURCE_IDS, Join(Me.ProcessSourceIDs.ToArray(GetType(Object)), ","))
+                Call SetXmlAttribute(nodeTmp, XML_ATTR_PROCESS_SOURCE_IDS, Join(Me.ProcessSourceIDs.ToArray(), ","))
             End If
         End If
 

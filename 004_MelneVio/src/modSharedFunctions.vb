@@ -268,7 +268,7 @@ Public Module modSharedFunctions
     End Function
 
     Public Function TryParseDateEnglish(ByVal value As String, ByRef result As Date) As Boolean
-        Return TryParseDateEnglish(value, Globalization.DateTimeStyles.None, result, Nothing)
+        Return TryParseDateEnglish(value, System.Globalization.DateTimeStyles.None, result, Nothing)
     End Function
 
     ''' <summary>
@@ -276,7 +276,7 @@ Public Module modSharedFunctions
     ''' returning False. Other failures, such as a Nothing value, set result to defaultValue and
     ''' return False.
     ''' </summary>
-    Public Function TryParseDateEnglish(ByVal value As String, ByVal styles As Globalization.DateTimeStyles, ByRef result As Date, ByVal defaultValue As Date) As Boolean
+    Public Function TryParseDateEnglish(ByVal value As String, ByVal styles As System.Globalization.DateTimeStyles, ByRef result As Date, ByVal defaultValue As Date) As Boolean
         TryParseDateEnglish = False
         Try
             result = Date.Parse(value, System.Globalization.CultureInfo.InvariantCulture, styles)
