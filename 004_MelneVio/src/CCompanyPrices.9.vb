@@ -28,6 +28,48 @@ Partial Public Class CCompanyPrices
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' Loads the option limits the option quotes read: weekday validation, the days an
+    ''' interpolation may run out of range, aggregate weights and depth, the volatility caps and
+    ''' the feeds that may or may not interpolate. Every value falls back to its open default (no
+    ''' cap, no list) when the account is not resolved or the configuration cannot be read.
+    ''' </summary>
+    Private Sub LoadOptionLimits(ByVal account As String, ByVal sym As ISymbol)
+        Dim resolved As Boolean = account IsNot Nothing AndAlso sym IsNot Nothing AndAlso _remote IsNot Nothing AndAlso _remote.BridgeTraderLink IsNot Nothing
+        mCache.validateExpirationWeekday = ReadOrDefault(resolved, Function() GetConfigurationInt3(account, sym, OptionSection, ValidateWeekdayKey, 1) <> 0, True)
+        mCache.allowOneOfOfRangeMaxDTE = ReadOrDefault(resolved, Function() GetConfigurationInt3(account, sym, OptionSection, OutOfRangeMaxDteKey, 0), 0)
+        mCache.aggregateShowDepth = ReadOrDefault(resolved, Function() GetConfigurationInt3(account, sym, OptionSection, AggregateShowDepthKey, 0) <> 0, False)
+        mCache.maxVolatility = ReadOrDefault(resolved, Function() GetConfigurationDouble(account, sym, OptionSection, MaxVolatilityKey, Double.MaxValue, #9/9/9999#), Double.MaxValue)
+        mCache.maxVolatilityMultipleOfAtm = ReadOrDefault(resolved, Function() GetConfigurationDouble(account, sym, OptionSection, MaxVolatilityAtmKey, Double.MaxValue, #9/9/9999#), Double.MaxValue)
+        mCache.allowFixedInterpolationFeedIDs = ReadOrDefault(resolved, Function() ParseFeedIds(GetConfigurationArrayList3(account, sym, OptionSection, InterpolationFeedsKey, "")), New List(Of Integer))
+        mCache.denyAnyInterpolationFeedIDs = ReadOrDefault(resolved, Function() ParseFeedIds(GetConfigurationArrayList3(account, sym, OptionSection, NoInterpolationFeedsKey, "")), New List(Of Integer))
+        ' Each entry is "feed,weight"; a missing weight counts as 1.
+        mCache.aggregateFeedsWeights = ReadOrDefault(resolved, Function() ParseFeedWeights(GetConfigurationArrayList3(account, sym, OptionSection, AggregateWeightsKey, "")), New Dictionary(Of Integer, Double))
+    End Sub
+
+    Private Shared Function ReadOrDefault(Of T)(ByVal resolved As Boolean, ByVal read As Func(Of T), ByVal defaultValue As T) As T
+        If Not resolved Then Return defaultValue
+        Try
+            Return read()
+        Catch ex As Exception
+            Return defaultValue
+        End Try
+    End Function
+
+    Private Shared Function ParseFeedWeights(ByVal entries As ArrayList) As Dictionary(Of Integer, Double)
+        Dim result As New Dictionary(Of Integer, Double)
+        If entries Is Nothing Then Return result
+        For Each entry As Object In entries
+            Dim parts() As String = CStr(entry).Split(","c)
+            Dim feed As Integer
+            Dim weight As Double = 1
+            If Not Integer.TryParse(parts(0), feed) Then Continue For
+            If parts.Length > 1 AndAlso Not Double.TryParse(parts(1), System.Globalization.NumberStyles.Any, USCULTURE, weight) Then weight = 1
+            result(feed) = weight
+        Next
+        Return result
+    End Function
+
     ''' <summary>The settings of one expiry of model 0, as Model0Cache keeps them.</summary>
     Friend Class AccountCacheEntry
         Public LastUpdatedUtc As DateTime = DateTime.UtcNow

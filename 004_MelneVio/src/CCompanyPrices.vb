@@ -146,6 +146,7 @@ Partial Public Class CCompanyPrices
             mCache.ContractStyle = IxroLor.OptionContractStyle.European
             mCache.CacheDaysEnabled = True
         End If
+        LoadOptionLimits(CompName, Sym)
     End Sub
     ''' <summary>
     ''' The account cache and the price cache are both cleared before CachesReset is raised, so

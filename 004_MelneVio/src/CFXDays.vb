@@ -42,7 +42,7 @@ Public Class CFXDays
         If Right(mDataPath, 1) <> "\" Then mDataPath &= "\"
         ' The application folder is taken from the assembly's code base, so the archive is looked
         ' up next to this library.
-        Dim codeBaseUri As New Uri(System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase) & "\")
+        Dim codeBaseUri As New Uri(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
         mAppPath = System.IO.Directory.GetParent(codeBaseUri.LocalPath).ToString & "\"
         If Init Then Call ReloadDaysList(True)
     End Sub

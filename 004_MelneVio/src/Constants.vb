@@ -32,6 +32,14 @@ Public Module Constants
     Friend Const SizesKey As String = "Sizes"
     Friend Const MaxLimitKey As String = "MaxLimit"
     Friend Const MaxOptionLimitKey As String = "MaxOptionLimit"
+    Friend Const ValidateWeekdayKey As String = "ValidateExpirationWeekday"
+    Friend Const OutOfRangeMaxDteKey As String = "AllowOneOutOfRangeMaxDTE"
+    Friend Const AggregateShowDepthKey As String = "AggregateShowDepth"
+    Friend Const AggregateWeightsKey As String = "AggregateFeedsWeights"
+    Friend Const MaxVolatilityKey As String = "MaxVolatility"
+    Friend Const MaxVolatilityAtmKey As String = "MaxVolatilityMultipleOfAtm"
+    Friend Const InterpolationFeedsKey As String = "AllowFixedInterpolationFeeds"
+    Friend Const NoInterpolationFeedsKey As String = "DenyAnyInterpolationFeeds"
 #End Region
 
 #Region "Company prices and settings models"

@@ -68,7 +68,7 @@ Public Module modSharedFunctions
             FormatDateKey = dateAndTime.ToString("HH:mm:ss")
             Exit Function
         End If
-        FormatDateKey = dateAndTime.ToString("yyyy/MM/dd HH:mm:ss")
+        FormatDateKey = dateAndTime.ToString("MM/dd/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Friend Function ParseDateTimeText(ByVal dateAndTime As String) As Date
