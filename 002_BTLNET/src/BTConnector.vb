@@ -67,7 +67,7 @@ End Interface
                     If OptionQuote IsNot Nothing Then
                         ' Only option prices are rounded, to the decimal places of the security.
                         ' Spot and forward prices are returned as delivered.
-                        dblRetVal = modBridgeTraderHelper.Round(m_option.PriceData(enuType), DirectCast(BTL, CBridgeTrader).Security(Product).DecimalPlaces)
+                        dblRetVal = modBridgeTraderHelper.Round(m_option.PriceData(enuType), DirectCast(BTL, CBridgeTrader).Symbol(Product).DecimalPlaces)
                     Else
                         Throw New Exception("Forward pricing not yet implemented")
                     End If
@@ -103,7 +103,7 @@ End Interface
     End Function
 
     Private Function GreekData(ByVal greekType As IxroLor.GreekValueTypes) As Double Implements IBTOpenPosition.GreekData
-        Return GreekCalculation(greekType, OptionQuote)
+        Return HypotheticalGreekData(greekType, OptionQuote)
     End Function
 
     ''' <summary>
@@ -297,9 +297,9 @@ End Interface
             ' Spot value goes through the change path. Forwards and options use the negated value
             ' change.
             If isSpot Then
-                dblSum = Me.Change(Me.Change(OffsetValue), OffsetExchangeRate(), Me.Quantity)
+                dblSum = Me.SpotValue(Me.Change(OffsetValue), OffsetExchangeRate(), Me.Quantity)
             Else
-                dblSum = -1R * ValueChange(OffsetValue, OffsetExchangeRate(), Me.Quantity)
+                dblSum = -1R * DirectionalSpotValue(OffsetValue, OffsetExchangeRate(), Me.Quantity)
             End If
 
             Return dblSum

@@ -3,9 +3,9 @@ Imports System.Runtime.Remoting
 Imports System.Threading
 Imports System.Xml
 Imports BridgeTraderInterfaces
-Imports MidebexLogger
+Imports ElsymLogger
 Imports IxroLor
-Imports Synchronizer.SynchronizerNS
+Imports SynchronizerNS
 
 Public Class BTRemotingClient
     Inherits FxBRemotingClient.FxBRemotingClient
@@ -29,7 +29,7 @@ Public Class BTRemotingClient
     Public Event DealCreated As DealCreatedEventHandler Implements IBTRemotingClient.DealCreated
     Public Event PersonMarginUpdate As PersonMarginUpdateEventHandler Implements IBTRemotingClient.PersonMarginUpdate
 
-    Private _schedulers As FxBThreadPoolSchedulerCollection
+    Private _schedulers As FxBThreadPoolScheduler
     Private _reconnectSettings As Hashtable
     Private _serverTime As Date = UnknownServerTime
     Private _serverTimeTakenAt As Date = UnknownServerTime
@@ -50,7 +50,7 @@ Public Class BTRemotingClient
         _bridgeTrader = bridgeTrader
         _configuration = New CConfiguration(Me, bridgeTrader)
         _spreads = New CSpreads(Me)
-        _schedulers = New FxBThreadPoolSchedulerCollection(New MidebexLogger.StatFactory)
+        _schedulers = New FxBThreadPoolScheduler(New ElsymLogger.StatFactory)
     End Sub
 
     Private ReadOnly Property FXBStats() As CFXBStats
@@ -111,7 +111,7 @@ Public Class BTRemotingClient
         Return _configuration.GetConfiguration(AccountNumber, Symbol, Category, Tag)
     End Function
 
-    Public ReadOnly Property AccountInfo() As CAccountInfoList Implements IBTRemotingClient.AccountInfo
+    Public ReadOnly Property AccountInfo() As CAccountInfoList
         Get
             Return _accountInfo
         End Get
@@ -216,7 +216,7 @@ Public Class BTRemotingClient
         End Get
     End Property
 
-    Public Function GetConfigRows(ByVal tag As String) As List(Of CConfiguration.CConfigurationRow) Implements IBTRemotingClient.GetConfigRows
+    Public Function GetConfigRows(ByVal tag As String) As List(Of CConfiguration.CConfigurationRow)
         Return _configuration.GetConfigRows(tag)
     End Function
 
@@ -479,7 +479,7 @@ Public Class BTRemotingClient
 
                         Case fxbEventType.file_data
                             Dim fileData As Byte() = Convert.FromBase64String(line)
-                            File.WriteAllBytes(_bridgeTrader.DataFolder() & "", fileData)
+                            File.WriteAllBytes(_bridgeTrader.AppDataPath() & "", fileData)
 
                         Case fxbEventType.liquidity_providers
                             LoadLiquidityProviders(line)
@@ -517,7 +517,7 @@ Public Class BTRemotingClient
                                 executionStatus.UnknownResults = executionOrders.UnknownResults
                             End If
 
-                            _bridgeTrader.ProcessExecutions(executionStatus.Orders, executionStatus.UnknownResults)
+                            _bridgeTrader.ReTranslateEventArgs(executionStatus.Orders, executionStatus.UnknownResults)
 
                         Case fxbEventType.oi
                             quoteOrders = New COrders()
@@ -535,7 +535,7 @@ Public Class BTRemotingClient
                             ' QuoteResponseEventArgs is passed on.
                             If quoteOrders IsNot Nothing Then
                                 quoteResponse.Orders = quoteOrders
-                                _bridgeTrader.ProcessQuoteResponse(quoteResponse)
+                                _bridgeTrader.OnQuoteResponse(quoteResponse)
                             End If
 
                         Case fxbEventType.oq_cancel
@@ -543,8 +543,8 @@ Public Class BTRemotingClient
                             ' and the lines after it in the same item are still processed.
                             If Not String.IsNullOrEmpty(line) Then
                                 Try
-                                    Dim requestStatus As QuoteRequestStatusEventArgs = CType(modBridgeTraderHelper.DeserializeJson(line, GetType(QuoteRequestStatusEventArgs)), QuoteRequestStatusEventArgs)
-                                    _bridgeTrader.ProcessQuoteRequestStatus(requestStatus)
+                                    Dim requestStatus As QuoteRequestStatusEventArgs = CType(modBridgeTraderHelper.DeserializeDataContract(line, GetType(QuoteRequestStatusEventArgs)), QuoteRequestStatusEventArgs)
+                                    _bridgeTrader.OnQuoteRequestStatus(requestStatus)
                                 Catch exSerialization As Exception
                                     WriteExceptionEntry("" & line & "", exSerialization, LogLevel.Debug)
                                 End Try
@@ -603,7 +603,7 @@ Public Class BTRemotingClient
 
     Public Sub LoadSpreads(ByVal SpreadData As String) Implements IBTRemotingClient.LoadSpreads
 
-        _spreads.LoadSpreadLine(SpreadData)
+        _spreads.ImportXML(SpreadData)
 
         RaiseEvent SpreadsEvent()
     End Sub
@@ -655,7 +655,7 @@ Public Class BTRemotingClient
         Dim flagLoaded As Boolean = False
 
         Try
-            flagLoaded = _accountInfo.Load(AccountReader)
+            flagLoaded = _accountInfo.ReadAccounts(AccountReader)
 
             ' AccountUpdateEvent is raised whenever Load does not throw, even when it returns
             ' False. An exception is logged and returns False.
@@ -675,7 +675,7 @@ Public Class BTRemotingClient
 
         Try
 
-            loaded = _liquidityProviders.Load(LPData)
+            loaded = _liquidityProviders.LoadLiquidityProviders(LPData)
 
             ' LPConfigurationEvent is raised whenever Load does not throw. An exception is logged
             ' and returns False.

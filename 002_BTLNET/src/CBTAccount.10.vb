@@ -7,7 +7,7 @@ Partial Public Class CBTAccount
     Partial Private Class bDOfQbbukVHGGUYPnMoQuLVbnTUB
         Public ReadOnly dkDcSemahsQpXYdiwIHYKnFwqEYH As BridgeTraderInterfaces.BridgeTraderReportCoverages
         Public ReadOnly ghbuGHfqLgytgWtfgksChTBhDEXs As Date
-        Public ReadOnly JVKGmJGLrEbivRWExZZzsCtzCNqjA As UsyxWHEINKLcTZpoKBtyUWFsiIkBA
+        Public ReadOnly JVKGmJGLrEbivRWExZZzsCtzCNqjA As CBTAccountPositionsCollection
 
         ''' <summary>
         ''' The report time and coverages are stored as given. The third field is built from the
@@ -16,7 +16,7 @@ Partial Public Class CBTAccount
         Public Sub New(ByVal pReportTime As Date, ByVal pCoverages As BridgeTraderInterfaces.BridgeTraderReportCoverages, ByRef pBridgeTrader As BridgeTraderInterfaces.IBridgeTrader)
             ghbuGHfqLgytgWtfgksChTBhDEXs = pReportTime
             dkDcSemahsQpXYdiwIHYKnFwqEYH = pCoverages
-            JVKGmJGLrEbivRWExZZzsCtzCNqjA = New UsyxWHEINKLcTZpoKBtyUWFsiIkBA(pBridgeTrader)
+            JVKGmJGLrEbivRWExZZzsCtzCNqjA = New CBTAccountPositionsCollection(pBridgeTrader)
         End Sub
     End Class
 
@@ -38,10 +38,10 @@ Partial Public Class CBTAccount
         ''' <summary>
         ''' Positions are matched by IBTPosition's equality, one inner dictionary per position.
         ''' </summary>
-        Private _positionScenarios As Dictionary(Of BridgeTraderInterfaces.IBTPosition, Dictionary(Of Integer, dBWkipOFRtFxCGMvKxgwkBSMXErTA))
+        Private _positionScenarios As Dictionary(Of BridgeTraderInterfaces.IBTPosition, Dictionary(Of Integer, DatedAmount))
 
         Public Sub New()
-            _positionScenarios = New Dictionary(Of BridgeTraderInterfaces.IBTPosition, Dictionary(Of Integer, dBWkipOFRtFxCGMvKxgwkBSMXErTA))
+            _positionScenarios = New Dictionary(Of BridgeTraderInterfaces.IBTPosition, Dictionary(Of Integer, DatedAmount))
         End Sub
 
         Default Public Property MarginReported(ByVal symbol As BridgeTraderInterfaces.IBTPosition, ByVal scenarioIndex As Integer) As Double?
@@ -50,14 +50,14 @@ Partial Public Class CBTAccount
                 ' Non-option positions are never cached. Get returns Nothing and set does nothing.
                 If symbol.isOption Then
                     If _positionScenarios.ContainsKey(symbol) Then
-                        Dim symbolScenarioDictionary As Dictionary(Of Integer, dBWkipOFRtFxCGMvKxgwkBSMXErTA) = _positionScenarios(symbol)
+                        Dim symbolScenarioDictionary As Dictionary(Of Integer, DatedAmount) = _positionScenarios(symbol)
                         If symbolScenarioDictionary.ContainsKey(scenarioIndex) Then
-                            Dim MarginReportedDetails As dBWkipOFRtFxCGMvKxgwkBSMXErTA = symbolScenarioDictionary(scenarioIndex)
+                            Dim MarginReportedDetails As DatedAmount = symbolScenarioDictionary(scenarioIndex)
 
                             ' An expired entry is not removed. It just reads as Nothing until it
                             ' is set again.
-                            If Date.UtcNow <= MarginReportedDetails.udjjIixdCKSDKscwRZwikkwZdDwd Then
-                                result = MarginReportedDetails.GHSRwyAqrOeenIIVjacLcXNPVBYLA
+                            If Date.UtcNow <= MarginReportedDetails.EntryDate Then
+                                result = MarginReportedDetails.Amount
                             End If
                         End If
                     End If
@@ -66,24 +66,24 @@ Partial Public Class CBTAccount
             End Get
             Set(ByVal value As Double?)
                 If symbol.isOption Then
-                    Dim symbolScenarioDictionary As Dictionary(Of Integer, dBWkipOFRtFxCGMvKxgwkBSMXErTA) = Nothing
+                    Dim symbolScenarioDictionary As Dictionary(Of Integer, DatedAmount) = Nothing
                     ' The per-position dictionary is created even when the value being set is
                     ' Nothing. A position can therefore keep an empty dictionary.
                     If Not _positionScenarios.TryGetValue(symbol, symbolScenarioDictionary) Then
-                        symbolScenarioDictionary = New Dictionary(Of Integer, dBWkipOFRtFxCGMvKxgwkBSMXErTA)
+                        symbolScenarioDictionary = New Dictionary(Of Integer, DatedAmount)
                         _positionScenarios.Add(symbol, symbolScenarioDictionary)
                     End If
                     If symbolScenarioDictionary IsNot Nothing Then
                         If value.HasValue Then
-                            Dim MarginReportedDetails As dBWkipOFRtFxCGMvKxgwkBSMXErTA
+                            Dim MarginReportedDetails As DatedAmount
                             If Not symbolScenarioDictionary.TryGetValue(scenarioIndex, MarginReportedDetails) Then
-                                MarginReportedDetails = New dBWkipOFRtFxCGMvKxgwkBSMXErTA
+                                MarginReportedDetails = New DatedAmount
                                 symbolScenarioDictionary.Add(scenarioIndex, MarginReportedDetails)
                             End If
-                            MarginReportedDetails.GHSRwyAqrOeenIIVjacLcXNPVBYLA = value.GetValueOrDefault
+                            MarginReportedDetails.Amount = value.GetValueOrDefault
                             ' Each set restarts the window, so a value written at time t is
                             ' returned up to and including t + 30 seconds.
-                            MarginReportedDetails.udjjIixdCKSDKscwRZwikkwZdDwd = Date.UtcNow.AddSeconds(30)
+                            MarginReportedDetails.EntryDate = Date.UtcNow.AddSeconds(30)
                         Else
                             ' Setting Nothing drops the scenario entry, so the next get returns
                             ' Nothing without waiting for expiry.

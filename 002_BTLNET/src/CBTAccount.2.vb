@@ -14,7 +14,7 @@ Partial Public Class CBTAccount
 
     Private Function GetOpenPositionsImp(filterValues As IEnumerable(Of String), type As PositionsFilter) As List(Of IBTPosition)
         'считываем акки только из кешированного контейнера
-        Dim xmlOpenPositions As CBTAccount.PositionsContainer = OpenPositionsContainer
+        Dim xmlOpenPositions As CBTAccountPositionsCollection = OpenPositionsContainer
         If xmlOpenPositions IsNot Nothing Then
             ' The list is copied while the lock is held, so callers can enumerate it without the
             ' lock. An unhandled filter type returns Nothing.
@@ -22,9 +22,9 @@ Partial Public Class CBTAccount
                 Dim positions As IEnumerable(Of IBTPosition) = Nothing
                 Select Case type
                     Case PositionsFilter.Account
-                        positions = xmlOpenPositions.GetPositionsByAccounts(filterValues)
+                        positions = xmlOpenPositions.GetBySearch(filterValues)
                     Case PositionsFilter.Product
-                        positions = xmlOpenPositions.GetPositionsByProducts(filterValues)
+                        positions = xmlOpenPositions.GetByProduct(filterValues)
                 End Select
                 If positions IsNot Nothing Then
                     Return positions.ToList()
@@ -38,7 +38,7 @@ Partial Public Class CBTAccount
     End Function
 
     Private Function IBTAccount_BalanceInfo(AccountNumber As String) As BridgeTraderInterfaces.IBTAccountBalanceInfo Implements BridgeTraderInterfaces.IBTAccount.BalanceInfo
-        Dim xmlOpenPositions As CBTAccount.PositionsContainer = OpenPositionsContainer
+        Dim xmlOpenPositions As CBTAccountPositionsCollection = OpenPositionsContainer
         If xmlOpenPositions IsNot Nothing Then
             SyncLock xmlOpenPositions.SyncRoot
                 Dim balanceInfo = xmlOpenPositions.GetBalanceInfo(AccountNumber)
@@ -196,12 +196,12 @@ Partial Public Class CBTAccount
             ' show up as slow loads.
             DirectCast(m_btl, CBridgeTrader).RecordTiming("", "LoadAccount", "Reload", detailType, moment0, Date.UtcNow)
         Catch ex As Exception
-            DirectCast(m_btl, CBridgeTrader).RecordError("QueueReload", ex, LogLevel.HIGH)
+            DirectCast(m_btl, CBridgeTrader).LogException("QueueReload", ex, LogLevel.HIGH)
         End Try
     End Sub
 
     Protected Overridable Sub OnUpdate(args As accountUpdateEventArgs)
-        ProcessDelegate(AccountUpdateEvent, New Object() {args})
+        ProcessDelegate(UpdateEvent, New Object() {args})
     End Sub
 
 #End Region ' Reload
@@ -222,7 +222,7 @@ Partial Public Class CBTAccount
         ' The Finally marks the next phase even when deserializing throws, so the benchmark is not
         ' left open.
         Try
-            openPositions = DirectCast(DeserializeXml(opXml, GetType(CBTAccount.XmlOpenPositions)), CBTAccount.XmlOpenPositions)
+            openPositions = DirectCast(DeserializeXmlSerializer(opXml, GetType(CBTAccount.XmlOpenPositions)), CBTAccount.XmlOpenPositions)
         Finally
             If bm IsNot Nothing Then
                 bm.Mark("ImportXml")

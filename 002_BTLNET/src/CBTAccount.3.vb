@@ -7,11 +7,6 @@ Imports ElsymLogger
 Partial Public Class CBTAccount
     Implements IBTAccount
 
-    Private uvjKjRUAYgYIeifjjhEuiYbqgmIAA As String
-    Private mWsRZblYHFkuaMetWZEecyBMwIxD As Dictionary(Of String, IBridgeTraderPerson)
-    Private dcVcFzbreDUPNPwhedqbzppeAGxk As UsyxWHEINKLcTZpoKBtyUWFsiIkBA
-    Private IAFIqPRuNGStFxubSGTOvqXpcHFD As Date
-    Private FseOEXFnJJCOUrOcnUHcApoMAGW As Dictionary(Of String, bDOfQbbukVHGGUYPnMoQuLVbnTUB)
 
     ''' <summary>
     ''' Rebuilds the open-position state from one server snapshot and returns the account numbers
@@ -51,11 +46,11 @@ Partial Public Class CBTAccount
 
             ' Monitor locks are reentrant, so RemoveOpenPositionsForAccounts can take this same
             ' lock again from inside it.
-            SyncLock Me.dcVcFzbreDUPNPwhedqbzppeAGxk.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-                bm?.Mark("3=>4 - SyncLock Me.OpenPositionsContainer.deoqrMRvZSAtfVcVgEczBDLfPnuHA")
+            SyncLock Me.m_openPositions.SyncRoot
+                bm?.Mark("3=>4 - SyncLock Me.OpenPositionsContainer.SyncRoot")
                 Try
                     If reloadAllAccounts Then
-                        dcVcFzbreDUPNPwhedqbzppeAGxk.HlSwAITTRrHcFtgafGvHbBnjYALj()
+                        m_openPositions.ClearAll()
                     Else
                         ' Only accounts present in this snapshot are emptied before their rows are
                         ' added back. This keeps positions from being duplicated.
@@ -65,20 +60,20 @@ Partial Public Class CBTAccount
                     For Each pos As IBTPosition In openPositions.Rows
                         bm?.Mark("6=>7 - For Each pos As IBTPosition In openPositions.Rows")
                         Try
-                            dcVcFzbreDUPNPwhedqbzppeAGxk.wPcvETXVGaWqHnnptfoKAvhtYtMaA(pos)
+                            m_openPositions.Add(pos)
                         Finally
-                            bm?.Mark("7=>8 - OpenPositionsContainer.wPcvETXVGaWqHnnptfoKAvhtYtMaA(pos)")
+                            bm?.Mark("7=>8 - OpenPositionsContainer.Add(pos)")
                         End Try
                     Next
 
                     ' Every position except the first one enumerated loses its
                     ' maxAccountLastUpdatedStr, so exactly one position keeps it. That position
                     ' may belong to an account that was not part of this import.
-                    If dcVcFzbreDUPNPwhedqbzppeAGxk.cYJGuvbKGXjBXuaALFZfHeIEGhshb().Count > 0 Then
+                    If m_openPositions.GetAccount().Count > 0 Then
                         bm?.Mark("9=>10 - If OpenPositionsContainer.OpenPositions.Count > 0 Then")
                         Try
                             Dim firstFlag As Boolean = True
-                            For Each item As List(Of IBTPosition) In dcVcFzbreDUPNPwhedqbzppeAGxk.cYJGuvbKGXjBXuaALFZfHeIEGhshb().Values
+                            For Each item As List(Of IBTPosition) In m_openPositions.GetAccount().Values
                                 For Each pos As IBTPosition In item
                                     If Not firstFlag Then
                                         bm?.Mark("11=>12 - If firstFlag Then")
@@ -97,25 +92,25 @@ Partial Public Class CBTAccount
                     End If
                     ' This is set under the same lock as the container, so the stored timestamp
                     ' matches the loaded rows.
-                    IAFIqPRuNGStFxubSGTOvqXpcHFD = lastUpdated
+                    m_maxAccountLastUpdated = lastUpdated
                 Finally
                     bm?.Mark("15=>16 - End SyncLock")
                 End Try
             End SyncLock
             ' Each collection is locked on its own. A reader can see the new positions before the
             ' account entries below are removed.
-            SyncLock DirectCast(mWsRZblYHFkuaMetWZEecyBMwIxD, ICollection).SyncRoot
+            SyncLock DirectCast(m_persons, ICollection).SyncRoot
                 If reloadAllAccounts Then
-                    mWsRZblYHFkuaMetWZEecyBMwIxD.Clear()
+                    m_persons.Clear()
                 Else
                     ' Entries for imported accounts are removed here and are not added back by
                     ' this method.
-                    RemoveAccounts(mWsRZblYHFkuaMetWZEecyBMwIxD, importedAccounts)
+                    RemoveAccounts(m_persons, importedAccounts)
                 End If
             End SyncLock
             ' Cached closed positions are dropped on every import, even a partial one.
-            SyncLock DirectCast(FseOEXFnJJCOUrOcnUHcApoMAGW, ICollection).SyncRoot
-                FseOEXFnJJCOUrOcnUHcApoMAGW.Clear()
+            SyncLock DirectCast(m_closedPositions, ICollection).SyncRoot
+                m_closedPositions.Clear()
             End SyncLock
             ImportXml = importedAccounts
         Finally
@@ -128,8 +123,8 @@ Partial Public Class CBTAccount
     End Sub
 
     Protected Sub RemoveOpenPositionsForAccounts(ByVal Accounts As IEnumerable(Of String), Optional ByVal bm As Benchmarker = Nothing)
-        SyncLock dcVcFzbreDUPNPwhedqbzppeAGxk.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-            dcVcFzbreDUPNPwhedqbzppeAGxk.eicYAnMZlFkNheCVYrKohNKAIdPk(Accounts, bm)
+        SyncLock m_openPositions.SyncRoot
+            m_openPositions.RemoveAccounts(Accounts, bm)
         End SyncLock
     End Sub
 
@@ -138,8 +133,8 @@ Partial Public Class CBTAccount
     End Sub
 
     Protected Sub RemoveAccounts(ByVal Accounts As IEnumerable(Of String))
-        SyncLock DirectCast(mWsRZblYHFkuaMetWZEecyBMwIxD, ICollection).SyncRoot
-            RemoveAccounts(mWsRZblYHFkuaMetWZEecyBMwIxD, Accounts)
+        SyncLock DirectCast(m_persons, ICollection).SyncRoot
+            RemoveAccounts(m_persons, Accounts)
         End SyncLock
     End Sub
 
@@ -158,18 +153,18 @@ Partial Public Class CBTAccount
     Private Function getExtAppUsername() As String
         ' In VB, a Nothing string compares equal to "", so Nothing also falls back to the login
         ' user.
-        If uvjKjRUAYgYIeifjjhEuiYbqgmIAA = "" Then
+        If m_acct = "" Then
             Return m_btl.UserID
-        ElseIf uvjKjRUAYgYIeifjjhEuiYbqgmIAA = "ExtApp" Then
+        ElseIf m_acct = "ExtApp" Then
             Return m_btl.UserID
         Else
-            Return uvjKjRUAYgYIeifjjhEuiYbqgmIAA
+            Return m_acct
         End If
     End Function
 
     Protected Overridable Function GetOpenPositions() As String
         ' Open positions are always requested for the server's current time with Daily coverage.
-        Return DirectCast(m_btl, CBridgeTrader).wyVrqhzcEtrbGryTqSGCuSjJGDwO("pc_GetOpenPositions", getExtAppUsername, m_btl.ServerDateTime, BridgeTraderReportCoverages.Daily)  ' GetOpenPositions
+        Return DirectCast(m_btl, CBridgeTrader).BridgeTraderReport("pc_GetOpenPositions", getExtAppUsername, m_btl.ServerDateTime, BridgeTraderReportCoverages.Daily)  ' GetOpenPositions
     End Function
 
     Friend Sub tHKbupWRMlXeyEJnpBNCaBLsalST(ByVal RequestDate As Date, ByVal DateCoverage As BridgeTraderInterfaces.BridgeTraderReportCoverages)
@@ -184,44 +179,44 @@ Partial Public Class CBTAccount
             If xmlString?.Trim.Length > 0 Then
                 ' Parsing happens before the lock is taken, so the lock covers only the container
                 ' refill.
-                Dim row As XmlPositions = CType(modBridgeTraderHelper.tGHFPCUxZxDzkakzQuXJGUZHbaBsA(xmlString, GetType(XmlPositions)), XmlPositions)
+                Dim row As XmlPositions = CType(modBridgeTraderHelper.DeserializeXmlSerializer(xmlString, GetType(XmlPositions)), XmlPositions)
                 Dim container As bDOfQbbukVHGGUYPnMoQuLVbnTUB = Nothing
                 Dim key As String = closedPosKey(RequestDate, DateCoverage)
-                SyncLock DirectCast(FseOEXFnJJCOUrOcnUHcApoMAGW, ICollection).SyncRoot
+                SyncLock DirectCast(m_closedPositions, ICollection).SyncRoot
                     ' An existing container is reused, then cleared and refilled under the lock,
                     ' so readers never see it half filled.
-                    If Not FseOEXFnJJCOUrOcnUHcApoMAGW.TryGetValue(key, container) Then
+                    If Not m_closedPositions.TryGetValue(key, container) Then
                         ' è la prima volta che arriva questa request... 
                         container = New bDOfQbbukVHGGUYPnMoQuLVbnTUB(RequestDate, DateCoverage, m_btl)
                     End If
-                    container.JVKGmJGLrEbivRWExZZzsCtzCNqjA.HlSwAITTRrHcFtgafGvHbBnjYALj()
+                    container.JVKGmJGLrEbivRWExZZzsCtzCNqjA.ClearAll()
                     For Each row2 As IBTPosition In row.Rows
-                        container.JVKGmJGLrEbivRWExZZzsCtzCNqjA.wPcvETXVGaWqHnnptfoKAvhtYtMaA(row2)
+                        container.JVKGmJGLrEbivRWExZZzsCtzCNqjA.Add(row2)
                     Next
-                    FseOEXFnJJCOUrOcnUHcApoMAGW(key) = container
+                    m_closedPositions(key) = container
                 End SyncLock
             End If
         End If
     End Sub
 
     Protected Overridable Function GetClosedPositions(ByVal RequestDate As Date, ByVal DateCoverage As BridgeTraderReportCoverages) As String
-        Return DirectCast(m_btl, CBridgeTrader).wyVrqhzcEtrbGryTqSGCuSjJGDwO("pc_GetClosedPositions", getExtAppUsername, RequestDate, DateCoverage)  ' GetClosedPositions
+        Return DirectCast(m_btl, CBridgeTrader).BridgeTraderReport("pc_GetClosedPositions", getExtAppUsername, RequestDate, DateCoverage)  ' GetClosedPositions
     End Function
     Private Function closedPosKey(ByVal d As Date, ByVal dateCoverage As BridgeTraderReportCoverages) As String
         ' The time of day is dropped, so every request on the same calendar day and coverage
         ' shares one cache entry.
-        Return modBridgeTraderHelper.mbaUoZZSTeoQysEdAoxzfJPXBzBQ(dateCoverage) & "-" & Format(d, "yyyy-MM-dd")
+        Return modBridgeTraderHelper.ReportCoverageName(dateCoverage) & "-" & Format(d, "yyyy-MM-dd")
     End Function
 
     Private Function IBTAccount_ClosedCancelledPositions(ByVal RequestDate As Date, ByVal DateCoverage As BridgeTraderReportCoverages) As ArrayList Implements IBTAccount.ClosedCancelledPositions
         Dim key As String = closedPosKey(RequestDate, DateCoverage)
         ' Checks the cache first. On a miss it fetches once from the server and looks the key up
         ' again.
-        Dim res = Me(key)
+        Dim res = ClosedPositions_Positions(key)
         Try
             If res Is Nothing Then
                 tHKbupWRMlXeyEJnpBNCaBLsalST(RequestDate, DateCoverage)
-                res = Me(key)
+                res = ClosedPositions_Positions(key)
             End If
         Catch excpt As Exception
             Throw New Exception("GetUnsettledTxns()", excpt)
@@ -230,20 +225,20 @@ Partial Public Class CBTAccount
     End Function
 
     Private Function IBTAccount_OptionSummary(ByVal Product As String) As List(Of IBTAccountProductSummary) Implements IBTAccount.OptionSummary
-        Return IBTAccount_SpotOptionSummary(TlZEfRiUrlwfhQhBPcAJcYoRdxBDb(Product), Product, BridgeTraderTxnTypes.FXOption)
+        Return IBTAccount_SpotOptionSummary(PositionsByCurrencyForProduct(Product), Product, BridgeTraderTxnTypes.FXOption)
     End Function
 
     Private Function IBTAccount_OptionSummary(ByVal AccountNumber As String, ByVal Product As String) As List(Of IBTAccountProductSummary) Implements IBTAccount.OptionSummary
-        Dim OpenList = oTBfemgnjgBwEbKcHofAAWSAJoXyA(AccountNumber)
+        Dim OpenList = PositionsByCurrencyForAccount(AccountNumber)
         Return IBTAccount_SpotOptionSummary(OpenList, Product, BridgeTraderTxnTypes.FXOption)
     End Function
 
     Private Function IBTAccount_SpotSummary(ByVal Product As String) As List(Of IBTAccountProductSummary) Implements IBTAccount.SpotSummary
-        Return IBTAccount_SpotOptionSummary(TlZEfRiUrlwfhQhBPcAJcYoRdxBDb(Product), Product, BridgeTraderTxnTypes.FXSpot)
+        Return IBTAccount_SpotOptionSummary(PositionsByCurrencyForProduct(Product), Product, BridgeTraderTxnTypes.FXSpot)
     End Function
 
     Private Function IBTAccount_SpotSummary(ByVal AccountNumber As String, ByVal Product As String) As List(Of IBTAccountProductSummary) Implements IBTAccount.SpotSummary
-        Dim OpenList = oTBfemgnjgBwEbKcHofAAWSAJoXyA(AccountNumber)
+        Dim OpenList = PositionsByCurrencyForAccount(AccountNumber)
         Return IBTAccount_SpotOptionSummary(OpenList, Product, BridgeTraderTxnTypes.FXSpot)
     End Function
     Private Function IBTAccount_SpotOptionSummary(ByVal Txns As Dictionary(Of String, List(Of IBTPosition)), ByVal Product As String, ByVal TxnType As BridgeTraderTxnTypes) As List(Of IBTAccountProductSummary)
@@ -268,25 +263,25 @@ Partial Public Class CBTAccount
     End Function
 
     Private Function IBTAccount_OpenPosition(ByVal OrderNumber As Long) As IBTOpenPosition Implements IBTAccount.OpenPosition
-        Dim container As UsyxWHEINKLcTZpoKBtyUWFsiIkBA = Me.OpenPositionsContainer
+        Dim container As CBTAccountPositionsCollection = Me.OpenPositionsContainer
         ' A missing container gives Nothing, not an empty result.
         If container Is Nothing Then
             Return Nothing
         End If
-        SyncLock container.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-            Return container.vvuRZkNZIpmiHubssMkSzEJUurOu(OrderNumber)
+        SyncLock container.SyncRoot
+            Return container.GetOpenPosition(OrderNumber)
         End SyncLock
     End Function
 
     Private Function IBTAccount_OpenPositions() As System.Collections.ArrayList Implements IBTAccount.OpenPositions
-        Dim container As UsyxWHEINKLcTZpoKBtyUWFsiIkBA = Me.OpenPositionsContainer
+        Dim container As CBTAccountPositionsCollection = Me.OpenPositionsContainer
         If container Is Nothing Then
             Return Nothing
         End If
-        SyncLock container.deoqrMRvZSAtfVcVgEczBDLfPnuHA
+        SyncLock container.SyncRoot
             ' The positions are copied into a new ArrayList while the lock is held, so callers can
             ' enumerate the copy without locking.
-            Return New ArrayList(DirectCast(container.ptgiuUSwmtmGLPBjNNpkfFAbPDuB(), ICollection))
+            Return New ArrayList(DirectCast(container.GetPositions(), ICollection))
         End SyncLock
     End Function
 

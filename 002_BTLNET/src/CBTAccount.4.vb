@@ -14,13 +14,13 @@ Partial Public Class CBTAccount
 	Private Function OpenPositionByPositionNumber(ByVal PositionNumber As Long) As IBTOpenPosition Implements IBTAccount.OpenPositionByPositionNumber
 		Dim pos As IBTOpenPosition
 		Dim rtn As IBTOpenPosition
-		Dim container As CBTAccount.PositionsContainer
+		Dim container As CBTAccountPositionsCollection
 		rtn = Nothing
 		' The container is read once, so the null check and the lock use the same instance.
 		container = OpenPositionsContainer
 		If Not container Is Nothing Then
-			SyncLock container.SyncObject
-				For Each pos In container.PositionList
+			SyncLock container.SyncRoot
+				For Each pos In container.GetPositions()
 					' A match needs both the position number and open state; the first match in
 					' list order is returned, or Nothing if none.
 					If pos.PositionNumber = PositionNumber And pos.isOpen Then
@@ -36,14 +36,14 @@ Partial Public Class CBTAccount
 	
 	Private Function IBTAccount_GroupPositions() As ArrayList Implements IBTAccount.GroupPositions
 		Dim rtn As ArrayList
-		Dim container As CBTAccount.PositionsContainer
+		Dim container As CBTAccountPositionsCollection
 		container = OpenPositionsContainer
 		
 		If Not container Is Nothing Then
-			SyncLock container.SyncObject
+			SyncLock container.SyncRoot
 				' The values are copied while the lock is held, so callers can walk the returned
 				' list while the container changes.
-				rtn = New ArrayList(container.ValueList)
+				rtn = New ArrayList(container.GetOpens())
 			End SyncLock
 		Else
 			' With no container the caller gets Nothing, not an empty list, and must check for it.
@@ -56,12 +56,12 @@ Partial Public Class CBTAccount
 	Private Function OpenPositionByGroupOrderNumber(ByVal GroupOrderNumber As Long, ByVal AccountNumber As String) As IBTOpenPosition Implements IBTAccount.OpenPositionByGroupOrderNumber
 		Dim pos As IBTOpenPosition
 		Dim rtn As IBTOpenPosition
-		Dim container As CBTAccount.PositionsContainer
+		Dim container As CBTAccountPositionsCollection
 		rtn = Nothing
 		container = OpenPositionsContainer
 		If Not container Is Nothing Then
-			SyncLock container.SyncObject
-				For Each pos In container.PositionList
+			SyncLock container.SyncRoot
+				For Each pos In container.GetPositions()
 					' A match needs both the group order number and the account number; open state
 					' is not checked here.
 					If pos.GroupOrderNumber = GroupOrderNumber And pos.AccountNumber = AccountNumber Then
@@ -80,7 +80,7 @@ Partial Public Class CBTAccount
 		Dim CustomID As KeyValuePair(Of String, List(Of IBTPosition))
 		Dim Summary As IBTAccountProductSummary
 		Dim customGroupPositions As List(Of IBTPosition)
-		Dim container As CBTAccount.PositionsContainer
+		Dim container As CBTAccountPositionsCollection
 		
 		Dim rtn As New Dictionary(Of String, List(Of IBTAccountProductSummary))
 		container = Me.OpenPositionsContainer
@@ -88,8 +88,8 @@ Partial Public Class CBTAccount
 		If Not container Is Nothing Then
 			' The lock is held for the whole walk, so no position is added or removed while
 			' summaries are built.
-			SyncLock container.SyncObject
-				For Each ProductID In container.KeyList
+			SyncLock container.SyncRoot
+				For Each ProductID In container.Products()
 					CustomIDs = Nothing
 					Try
 						' A failing lookup counts the same as a product with no custom groups, so
@@ -124,11 +124,11 @@ Partial Public Class CBTAccount
 		Dim summaries As List(Of IBTAccountProductSummary)
 		Dim rtn As New List(Of IBTAccountProductSummary)
 		If Not Me.OpenPositionsContainer Is Nothing Then
-			SyncLock Me.OpenPositionsContainer.SyncObject
-				optionProductIDs = Me.OpenPositionsContainer.OptionKeyList.GetEnumerator
+			SyncLock Me.OpenPositionsContainer.SyncRoot
+				optionProductIDs = Me.OpenPositionsContainer.OptionProducts().GetEnumerator
 				While optionProductIDs.MoveNext
 					productID = optionProductIDs.Current
-					summaries = Me.OptionSummary(productID)
+					summaries = Me.IBTAccount_OptionSummary(productID)
 					If summaries.Count > 0 Then
 						rtn.AddRange(summaries)
 					End If
@@ -140,18 +140,18 @@ Partial Public Class CBTAccount
 	End Function
 	
 	Private Function SpotSummaries() As System.Collections.Generic.List(Of IBTAccountProductSummary) Implements IBTAccount.SpotSummaries
-		Dim container As CBTAccount.PositionsContainer
+		Dim container As CBTAccountPositionsCollection
 		Dim spotProductIDs As IEnumerator(Of String)
 		Dim productID As String
 		Dim summaries As List(Of IBTAccountProductSummary)
 		Dim rtn As New List(Of IBTAccountProductSummary)
 		container = Me.OpenPositionsContainer
 		If Not container Is Nothing Then
-			SyncLock Me.OpenPositionsContainer.SyncObject
-				spotProductIDs = Me.OpenPositionsContainer.SpotKeyList.GetEnumerator
+			SyncLock Me.OpenPositionsContainer.SyncRoot
+				spotProductIDs = Me.OpenPositionsContainer.SpotProducts().GetEnumerator
 				While spotProductIDs.MoveNext
 					productID = spotProductIDs.Current
-					summaries = Me.SpotSummary(productID)
+					summaries = Me.IBTAccount_SpotSummary(productID)
 					If summaries.Count > 0 Then
 						rtn.AddRange(summaries)
 					End If
@@ -165,10 +165,10 @@ Partial Public Class CBTAccount
 	Private Function Balances() As System.Collections.ArrayList Implements IBTAccount.Balances
 		Dim rtn As New ArrayList
 		Dim currencyCode As String
-		Dim container As CBTAccount.PositionsContainer
+		Dim container As CBTAccountPositionsCollection
 		container = Me.OpenPositionsContainer
 		If Not container Is Nothing Then
-			SyncLock container.SyncObject
+			SyncLock container.SyncRoot
 				For Each currencyCode In container.CurrencyCodeList
 					' Each currency code in the list adds one balance, in list order.
 					rtn.Add(container.Balance(currencyCode))
@@ -182,13 +182,13 @@ Partial Public Class CBTAccount
 	Private Function GroupOpenPosition(ByVal GroupOrderNumber As Long) As IBTOpenPosition Implements IBTAccount.GroupOpenPosition
 		Dim pos As IBTOpenPosition
 		Dim rtn As IBTOpenPosition
-		Dim container As CBTAccount.PositionsContainer
+		Dim container As CBTAccountPositionsCollection
 		rtn = Nothing
 		container = OpenPositionsContainer
 		If Not container Is Nothing Then
-			SyncLock container.SyncObject
+			SyncLock container.SyncRoot
 				' This searches the value list, not the position list, and the first match wins.
-				For Each pos In container.ValueList
+				For Each pos In container.GetOpens()
 					If pos.GroupOrderNumber = GroupOrderNumber Then
 						rtn = pos
 						Exit For

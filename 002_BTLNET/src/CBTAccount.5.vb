@@ -11,7 +11,7 @@ Partial Public Class CBTAccount
         Dim balanceInfoCalculator As IBTAccountBalanceInfo = Nothing
 
         Try
-            balanceInfoCalculator = Me.BalanceInfo(account)
+            balanceInfoCalculator = Me.IBTAccount_BalanceInfo(account)
         Catch
         End Try
         If balanceInfoCalculator Is Nothing Then
@@ -77,7 +77,7 @@ Partial Public Class CBTAccount
                     Dim op As IOrderOpen = CType(order, IOrderOpen)
 
                     ' An empty intent means the symbol has no mapping, and the order is skipped.
-                    Dim intent As String = CType(Me.m_btl, CBridgeTrader)(op.Symbol)
+                    Dim intent As String = CType(Me.m_btl, CBridgeTrader).SymbolLongName(op.Symbol)
 
                     If intent.Length > 0 Then
 
@@ -98,7 +98,7 @@ Partial Public Class CBTAccount
 
                             ' curCoeff(intent) exists because SetAccountCoefficients ran for this
                             ' intent above.
-                            ps.SetData(op, Me.m_btl, intent, curNYTime, curCoeff(intent), curSym(intent), prevCoeff(intent), slippage)
+                            ps.ImportOpenOrderCore(op, Me.m_btl, intent, curNYTime, curCoeff(intent), curSym(intent), prevCoeff(intent), slippage)
 
                             AddOpenPosition(collPos, ps, BalanceLow, BalanceHi)
 
@@ -116,7 +116,7 @@ Partial Public Class CBTAccount
 
         If Not useOnlyFundsInTBO Then
 
-            Dim container As CBTPositionsContainer = OpenPositionsContainer
+            Dim container As CBTAccountPositionsCollection = OpenPositionsContainer
 
             If container IsNot Nothing Then
 
@@ -128,7 +128,7 @@ Partial Public Class CBTAccount
 
                     For Each kvClose As KeyValuePair(Of Long, IOrderClose) In closeOrders
 
-                        Dim openPos As IBTOpenPosition = container.GetPosition(kvClose.Key)
+                        Dim openPos As IBTOpenPosition = container.GetOpenPosition(kvClose.Key)
 
                         If openPos IsNot Nothing Then
 
@@ -140,7 +140,7 @@ Partial Public Class CBTAccount
                             Dim closedPos As IBTOpenPosition = New CBTOpenPosition
                             Dim closeOrder As IOrderClose = kvClose.Value
 
-                            CType(closedPos, CBTOpenPosition).SetCloseData(closeOrder, openPos, Me.m_btl, curNYTime, curCoeff(closedProduct), curSym(closedProduct))
+                            CType(closedPos, CBTOpenPosition).ImportCloseOrder(closeOrder, openPos, Me.m_btl, curNYTime, curCoeff(closedProduct), curSym(closedProduct))
 
                             AddOpenPosition(collPos, closedPos, BalanceLow, BalanceHi)
 
@@ -148,7 +148,7 @@ Partial Public Class CBTAccount
 
                     Next
 
-                    For Each pos As IBTOpenPosition In container.GetPositions().Where(Function(p) p.Account = account)
+                    For Each pos As IBTOpenPosition In container.GetPositions().Where(Function(p) p.AccountNumber = account)
 
                         Dim orderNumber As Long = pos.OrderNumber
 
@@ -165,7 +165,7 @@ Partial Public Class CBTAccount
                                 ' positions it holds. A failed lookup is ignored and adds nothing.
                                 If processedProducts.Add(posProduct) Then
                                     Try
-                                        container.GetRealizedPL().TryGetValue(New CAccountProductKey(account, posProduct), realizedPL)
+                                        container.ProductMargins().TryGetValue(New CBTCompoundKey(account, posProduct), realizedPL)
                                         closedPL += realizedPL
                                     Catch ex As Exception
                                     End Try
@@ -211,7 +211,7 @@ Partial Public Class CBTAccount
         Next
 
         ' Profit already booked is taken off so it is not counted twice in the floating total.
-        balanceInfoCalculator = CType(balanceInfoCalculator, CBTAccountBalanceInfo).Calculate(BalanceLow, BalanceHi, fltPL - closedPL, fltLastClosedPL)
+        balanceInfoCalculator = CType(balanceInfoCalculator, CBTAccountBalanceInfo).CopyUpdatedWith(BalanceLow, BalanceHi, fltPL - closedPL, fltLastClosedPL)
 
         Return balanceInfoCalculator
 

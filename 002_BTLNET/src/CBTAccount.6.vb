@@ -78,7 +78,7 @@ Partial Public Class CBTAccount
         Dim contractFactor As Double = prices.Settings.GetSAMData(SAMDataValues.ContractSize)
         Dim configuredVolatility As Double = m_btl.RemotingClient.Configuration().GetConfigurationDouble(account, product, "", "", Double.MinValue)
         Dim minimumVolatility As Double = m_btl.RemotingClient.Configuration().GetConfigurationDouble(account, product, "", "", 10)
-        Dim volatilityRange As Double = GetVolatilityRange(account, product) / 100
+        Dim volatilityRange As Double = GetMarginConfiguration(account, product) / 100
         Dim basis As Double = basisPrice
 
         If marginStyle = MarginCalcStyle.SPAN Then
@@ -100,7 +100,7 @@ Partial Public Class CBTAccount
             End If
 
             Dim positionData As New Dictionary(Of IBTPosition, OptionScenarioData)
-            Dim scenarioResults As New ScenarioResultCache
+            Dim scenarioResults As New OptionMarginCache
 
             ' Scenarios 1 to 14 come in pairs that step the price from -1 to +1 range in thirds.
             ' For options, odd scenarios raise volatility and even ones lower it. Scenarios 15 and
@@ -211,7 +211,7 @@ Partial Public Class CBTAccount
 
                                 Dim message As String = "" & statusText & ""
                                 row.Exception = New Exception(message, ex)
-                                CType(m_btl, CBridgeTrader).LogMelneVio(message, ex, ElsymLogger.LogLevel.Normal)
+                                CType(m_btl, CBridgeTrader).LogException(message, ex, ElsymLogger.LogLevel.Normal)
                             End Try
 
                             ' The row is kept with its exception, and this position adds no profit
@@ -289,7 +289,7 @@ Partial Public Class CBTAccount
                         End If
 
                         scenarioUnderlying = modBridgeTraderHelper.Round(scenarioUnderlying, 6)
-                        scenarioResult = CType(position, CBTOpenPosition)(CType(position, CBTPosition).GetPriceChange(data.BasePrice, scenarioUnderlying), totals.ContractSize, data.Quantity)
+                        scenarioResult = CType(position, CBTOpenPosition)(CType(position, CBTPosition).DirectionalPriceDifference(data.BasePrice, scenarioUnderlying), totals.ContractSize, data.Quantity)
 
                         ' The two extreme moves count for 35% of their result.
                         If scenario = 15 Or scenario = 16 Then
@@ -334,14 +334,14 @@ Partial Public Class CBTAccount
             ' and negated so margin is positive. For example, -1234.567 at 2 decimals becomes
             ' 1234.57.
             Dim lowestValue As Double = Math.Min(0, scenarios.MarginValue)
-            Dim container As OpenPositionsData = Me.OpenPositionsContainer
+            Dim container As CBTAccountPositionsCollection = Me.OpenPositionsContainer
             Dim currency As String
             If container IsNot Nothing Then
-                currency = container.DepositCurrency
+                currency = container.BaseCurrency
             Else
                 currency = m_btl.BaseCurrency
             End If
-            result = modBridgeTraderHelper.Round(lowestValue, CType(m_btl, CBridgeTrader).GetCurrencyPrecision(currency))
+            result = modBridgeTraderHelper.Round(lowestValue, CType(m_btl, CBridgeTrader).GetCurrencyDecimals(currency))
 
             If result > 0 Then
                 result = 0

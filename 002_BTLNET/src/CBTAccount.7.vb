@@ -10,7 +10,7 @@ Partial Public Class CBTAccount
 	Protected Overridable Sub OnMarginCalculated(ByVal mgnData As MarginScenarioDataRowCollection)
 
 	End Sub
-	Partial Private Class CBSVM
+	Partial Private Class CBTAccountBalanceInfo
 		Implements IBTAccountBalanceInfo
 
 		Private ReadOnly m_Top As IBridgeTrader
@@ -67,9 +67,9 @@ Partial Public Class CBTAccount
 			End If
 			' This must run after the loop, because the first position may replace the base
 			' currency the rounding digits are looked up for.
-			m_roundDigits = DirectCast(top, CBridgeTrader).BwzczRWxpNBBFDIssxbhXyrlqewU(BaseCurrency)
+			m_roundDigits = DirectCast(top, CBridgeTrader).GetCurrencyDecimals(BaseCurrency)
 		End Sub
-		Private Sub New(ByVal other As CBSVM)
+		Private Sub New(ByVal other As CBTAccountBalanceInfo)
 			m_Top = other.m_Top
 			' The copy shares this snapshot's position list and product set rather than cloning
 			' them. Current values are not carried over; only curValues fills them.
@@ -88,7 +88,7 @@ Partial Public Class CBTAccount
 			Me._Multiplier = other.Multiplier
 		End Sub
 		Friend Function CopyUpdatedWith(ByVal balanceAdjustment As Double, ByVal liquidityAdjustment As Double, ByVal marginAdjustment As Double, ByVal curValues As Dictionary(Of String, Double)) As IBTAccountBalanceInfo
-			Dim r As New CBSVM(Me) With {._BalanceAdjustment = balanceAdjustment,
+			Dim r As New CBTAccountBalanceInfo(Me) With {._BalanceAdjustment = balanceAdjustment,
 										._LiquidityAdjustment = liquidityAdjustment,
 										._MarginAdjustment = marginAdjustment}
 			If curValues IsNot Nothing Then
@@ -135,7 +135,7 @@ Partial Public Class CBTAccount
 
 
 		Public Function GetCurrentLiquidityInfo() As IAccountLiquidityInfo Implements IBTAccountBalanceInfo.GetCurrentLiquidityInfo
-			Return New ReadOnlyAcctBalanceInfoLiquidity(Me)
+			Return New CBTAccountLiquidityInfo(Me)
 		End Function
 
 		Public ReadOnly Property Multiplier As Double Implements IBTAccountBalanceInfo.Multiplier
@@ -203,7 +203,7 @@ Partial Public Class CBTAccount
 	End Class
 
 	Private Function GetMarginConfiguration(ByVal account As Integer, ByVal product As String) As Double
-		Dim h As ISymbol = DirectCast(m_btl, CBridgeTrader).ZaDILMAazzvlSqJWyVcPNqewInlD(product), k As String = "López"
+		Dim h As ISymbol = DirectCast(m_btl, CBridgeTrader).Symbol(product), k As String = "López"
 		Dim bpm As Double = 20
 		' G10 symbols use a different key and 15 instead of 20 in the configuration lookup.
 		If h.IsG10 Then
@@ -215,19 +215,19 @@ Partial Public Class CBTAccount
 	End Function
 
 
-	Private Shared Function SumOpenPositions(ByRef positions As IEnumerable(Of IBTOpenPosition), ByVal BaseCurrency As String) As CRRsYHUSDejaVJHWBzHnnxtMPVkN
-		Dim q As CRRsYHUSDejaVJHWBzHnnxtMPVkN = Nothing
+	Private Shared Function SumOpenPositions(ByRef positions As IEnumerable(Of IBTOpenPosition), ByVal BaseCurrency As String) As PositionTotals
+		Dim q As PositionTotals = Nothing
 		Dim AdjMargin As Double = Nothing, currentAccount As Long = Nothing, openTime As DateTime = #1/1/1000#
 
 		For Each pos As IBTOpenPosition In positions
 			Dim qty As Long, fill As CBTPosition
 			If DirectCast(pos, CBTOpenPosition).NewOrder Then
 				If pos.isSpot Then
-					q.qKzNZpVHzAofXwhnVvgBlTypObZV = pos.RequestedPrice.GetValueOrDefault
+					q.OpenValue = pos.RequestedPrice.GetValueOrDefault
 				Else
-					q.qKzNZpVHzAofXwhnVvgBlTypObZV = DirectCast(pos, CBTOpenPosition).underlying_spot_price
+					q.OpenValue = DirectCast(pos, CBTOpenPosition).underlying_spot_price
 				End If
-				q.PYeenNxMxYvEBEQAviLCRwqFAPBn = pos.OpenExchangeRate
+				q.ClosedValue = pos.OpenExchangeRate
 				' A new order fixes the reference price and rate. The far-future time then fails
 				' the test below, so no later position overwrites them.
 				openTime = #9/9/9999#
@@ -249,15 +249,15 @@ Partial Public Class CBTAccount
 			End If
 
 			If Not pos.isOption Then
-				q.xxZHdEfbUjGpVFvXjphrQQCszqiPA += qty
+				q.NetQuantity += qty
 			End If
 
 			If pos.isSpot Then
-				q.AhUYXEgpisbbCXXGjHbzGPSRdldDA += qty
+				q.BuyCount += qty
 				AdjMargin += qty * fill.Filled
 			ElseIf pos.isOption AndAlso pos.isSell Then
-				q.YRelItruweNTpEyualDqSCmjmspW += qty
-				q.yHHmCKBZkiFotFAwfCsNfToZEDRmA += fill.pOhVsLkxurGZFcWCqwsNUDRRyxH(fill.Filled, fill.OpenExchangeRate, qty)
+				q.SellCount += qty
+				q.SellValue += fill.DirectionalSpotValue(fill.Filled, fill.OpenExchangeRate, qty)
 			End If
 
 			' Otherwise the latest order date with a higher order number supplies the reference
@@ -265,21 +265,21 @@ Partial Public Class CBTAccount
 			If openTime < #9/9/9999# And pos.OrderDate > openTime And pos.OrderNumber > currentAccount Then
 				openTime = pos.OrderDate
 				currentAccount = pos.OrderNumber
-				q.PYeenNxMxYvEBEQAviLCRwqFAPBn = pos.OpenExchangeRate
+				q.ClosedValue = pos.OpenExchangeRate
 				If pos.isOption Then
-					q.qKzNZpVHzAofXwhnVvgBlTypObZV = DirectCast(pos, CBTOpenPosition).underlying_spot_price
+					q.OpenValue = DirectCast(pos, CBTOpenPosition).underlying_spot_price
 				Else
-					q.qKzNZpVHzAofXwhnVvgBlTypObZV = pos.Filled
+					q.OpenValue = pos.Filled
 				End If
 			End If
 		Next
 
-		If q.AhUYXEgpisbbCXXGjHbzGPSRdldDA <> 0 Then
+		If q.BuyCount <> 0 Then
 			' This is the quantity-weighted average spot fill: 100 at 1.10 and 300 at 1.20 give
 			' 470 / 400 = 1.175. A zero total gives 0 instead of dividing by zero.
-			q.qodGkZVQfjVmnYbilleVNzkuBjCV = AdjMargin / q.AhUYXEgpisbbCXXGjHbzGPSRdldDA
+			q.BuyValue = AdjMargin / q.BuyCount
 		Else
-			q.qodGkZVQfjVmnYbilleVNzkuBjCV = 0
+			q.BuyValue = 0
 		End If
 
 		Return q

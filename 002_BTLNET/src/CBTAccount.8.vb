@@ -2,7 +2,7 @@ Imports System.Collections.Concurrent
 Imports BridgeTraderInterfaces
 Imports BridgeTraderInterfaces.BridgeTraderExtensions
 Imports System.Linq
-Imports MidebexLogger
+Imports ElsymLogger
 Imports IxroLor
 Imports Newtonsoft.Json
 
@@ -10,7 +10,7 @@ Partial Public Class CBTAccount
     Implements IBTAccount
 
 
-    Partial Private Class PositionCache
+    Partial Private Class CBTAccountPositionsCollection
         Public ReadOnly SyncRoot As New Object()
         Private m_BridgeTrader As IBridgeTrader
 
@@ -24,11 +24,11 @@ Partial Public Class CBTAccount
         Private OptionCountByProduct As New Dictionary(Of String, Integer)()
         Private SpotCountByProduct As New Dictionary(Of String, Integer)()
         Private SpotPositionCountByProduct As New Dictionary(Of String, Integer)()
-        Private AccountStates As New Dictionary(Of String, AccountState)()
+        Private AccountStates As New Dictionary(Of String, PositionStats)()
         Private LoadedAccounts As New HashSet(Of String)()
 
         Private PendingAccounts As New HashSet(Of String)()
-        Private ValuesByAccountProduct As New Dictionary(Of AccountProductKey, Double)()
+        Private ValuesByAccountProduct As New Dictionary(Of CBTCompoundKey, Double)()
         Private BalanceInfoByAccount As New Dictionary(Of String, IBTAccountBalanceInfo)()
 
         Private m_CurrentAccount As String = Nothing
@@ -71,7 +71,7 @@ Partial Public Class CBTAccount
             Next
             Dim removedPositions As New List(Of IBTPosition)()
 
-            Dim removedKeys As New HashSet(Of AccountProductKey)
+            Dim removedKeys As New HashSet(Of CBTCompoundKey)
 
             ' Contains walks accountNumbers again for every position, so a lazy sequence is
             ' evaluated once per position.
@@ -83,7 +83,7 @@ Partial Public Class CBTAccount
                 Try
 
                     ' The trimmed product is the key for every per-product dictionary and for
-                    ' AccountProductKey.
+                    ' CBTCompoundKey.
                     Dim product As String = position.Product.Trim()
                     removedPositions.Add(position)
                     ' Only positions with a nonzero order number are looked up in the order index.
@@ -96,7 +96,7 @@ Partial Public Class CBTAccount
 
                     ' The HashSet keeps each account/product pair once, even when several
                     ' positions share it.
-                    removedKeys.Add(New AccountProductKey(positionAccount, product))
+                    removedKeys.Add(New CBTCompoundKey(positionAccount, product))
 
                     Dim productPositions As List(Of IBTPosition) = Nothing
                     If PositionsByProduct.TryGetValue(product, productPositions) Then

@@ -1,7 +1,7 @@
 Imports BridgeTraderInterfaces
 
 
-Imports btHelpers = BridgeTraderInterfaces.modBridgeTraderHelper
+Imports btHelpers = BTLNET.modBridgeTraderHelper
 
 Partial Public Class CBTAccount
     Implements IBTAccount
@@ -17,18 +17,18 @@ Partial Public Class CBTAccount
 
         Public Sub Add(ByRef s As IBTPosition)
             Dim position As CBTPosition = DirectCast(s, CBTPosition)
-            position.BTL = piAccountInfo
+            position.BTL = m_BridgeTrader
 
             ' base currency
-            If piBaseCurrency IsNot Nothing Then
+            If m_CurrentAccount IsNot Nothing Then
                 ' Once two positions disagree, the value becomes "" and any later non-empty
                 ' currency still differs, so it stays "" and BaseCurrency falls back to the
                 ' account's currency.
-                If piBaseCurrency <> s.BaseCurrency Then
-                    piBaseCurrency = ""
+                If m_CurrentAccount <> s.BaseCurrency Then
+                    m_CurrentAccount = ""
                 End If
             Else
-                piBaseCurrency = s.BaseCurrency
+                m_CurrentAccount = s.BaseCurrency
             End If
 
             ' Positions with order number 0 skip the order index, groups, products and margins,
@@ -36,23 +36,23 @@ Partial Public Class CBTAccount
             If s.OrderNumber <> 0 Then
                 Dim b As String = s.Product.Trim
 
-                piPositions.Add(s)
+                OrderPositions.Add(s)
                 ' A repeated order number replaces the index entry, while the list above keeps
                 ' both entries.
-                piIndex(s.OrderNumber) = s
+                PositionsByOrderNumber(s.OrderNumber) = s
 
                 ' grouped open positions
                 If s.GroupOrderNumber > 0 Then
                     Dim op As IBTOpenPosition = Nothing
-                    If Not piOpensByGroup.TryGetValue(s.GroupOrderNumber, op) Then
+                    If Not OpenPositionsByGroupOrder.TryGetValue(s.GroupOrderNumber, op) Then
                         ' The first position of a group is copied through an XML round trip into a
                         ' new open position that takes the group number. Later members add only
                         ' their quantities, so every other field comes from that first member.
                         op = CType(DeserializeXmlSerializer(SerializeXmlSerializer(s, GetType(CBTOpenPosition), Nothing), GetType(CBTOpenPosition)), IBTOpenPosition)
-                        DirectCast(op, CBTOpenPosition).BTL = piAccountInfo
+                        DirectCast(op, CBTOpenPosition).BTL = m_BridgeTrader
                         op.OrderNumber = s.GroupOrderNumber
-                        piOpens.Add(op)
-                        piOpensByGroup(s.GroupOrderNumber) = op
+                        OpenPositions.Add(op)
+                        OpenPositionsByGroupOrder(s.GroupOrderNumber) = op
                     Else
                         op.Quantity += s.Quantity
                         op.StopQuantityAvailable += s.StopQuantityAvailable
@@ -61,42 +61,42 @@ Partial Public Class CBTAccount
                 End If
 
                 ' products
-                Increment(piProducts, b)
+                Increment(SpotPositionCountByProduct, b)
                 If s.isSpot Then
-                    Increment(piSpotProducts, b)
+                    Increment(SpotCountByProduct, b)
                     ' Spot positions never carry an expiry. Options fall back to the alternate
                     ' expiry, which is then cleared for every position.
                     position.expireDateStr = String.Empty
                 ElseIf s.isOption Then
-                    Increment(piOptionProducts, b)
+                    Increment(OptionCountByProduct, b)
                     If String.IsNullOrEmpty(position.expireDateStr) Then
                         position.expireDateStr = position.alt_expireDateStr
                     End If
                 End If
                 position.alt_expireDateStr = String.Empty
 
-                AddToCollection(piProduct, b, s)
+                AddToCollection(PositionsByProduct, b, s)
 
                 ' product margin
-                Dim bStatsKey As New B_Statistics_Key(s.AccountNumber, b)
-                If Not piProductMargins.ContainsKey(bStatsKey) Then
+                Dim bStatsKey As New CBTCompoundKey(s.AccountNumber, b)
+                If Not ValuesByAccountProduct.ContainsKey(bStatsKey) Then
                     ' Only the first margin seen for an account and product pair is kept. The
                     ' position's own field is cleared after it is read.
-                    piProductMargins.Add(bStatsKey, ParseDouble(position.product_margin, 0))
+                    ValuesByAccountProduct.Add(bStatsKey, ParseDouble(position.product_margin, 0))
                 End If
                 position.product_margin = String.Empty
             End If
 
             ' accounts
-            If Not piAccounts.ContainsKey(s.AccountNumber) Then
+            If Not AccountStates.ContainsKey(s.AccountNumber) Then
                 ' Sub-account info is built from the first position of each account. Later
                 ' positions of that account get the account-level fields zeroed, so only the first
                 ' one carries them.
-                piAccounts.Add(s.AccountNumber, New CBTSubAccountInfo(position))
+                AccountStates.Add(s.AccountNumber, New PositionStats(position))
                 If position.isDemo Then
-                    piDemoAccounts.Add(s.AccountNumber)
+                    PendingAccounts.Add(s.AccountNumber)
                 Else
-                    piRealAccounts.Add(s.AccountNumber)
+                    LoadedAccounts.Add(s.AccountNumber)
                 End If
             Else
                 position.isDemoInt = 0
@@ -107,23 +107,23 @@ Partial Public Class CBTAccount
             End If
 
             ' Every position is indexed by account, including those with order number 0.
-            AddByAccount(piAccount, s)
-            piAllPositions.Add(s)
+            AddByAccount(PositionsByAccount, s)
+            Positions.Add(s)
         End Sub
 
         Public Function GetBalanceInfo(account As String) As IBTAccountBalanceInfo
             Dim info As IBTAccountBalanceInfo = Nothing
             ' Only accounts that have positions are cached. An empty account gets a fresh info
             ' object on each call.
-            If Not piBalanceInfos.TryGetValue(account, info) Then
+            If Not BalanceInfoByAccount.TryGetValue(account, info) Then
                 Dim positions As IEnumerable(Of IBTPosition) = GetBySearch(account)
                 If positions IsNot Nothing Then
                     If positions.Any Then
-                        Dim subAccount As CBTSubAccountInfo = GetSubAccount(account)
-                        info = New CBTAccountBalanceInfo(piAccountInfo, positions, subAccount)
-                        piBalanceInfos(account) = info
+                        Dim subAccount As PositionStats = GetSubAccount(account)
+                        info = New CBTAccountBalanceInfo(m_BridgeTrader, positions, subAccount)
+                        BalanceInfoByAccount(account) = info
                     Else
-                        info = New CBTAccountBalanceInfo(piAccountInfo, account)
+                        info = New CBTAccountBalanceInfo(m_BridgeTrader, account)
                     End If
                 End If
             End If
@@ -135,7 +135,7 @@ Partial Public Class CBTAccount
         End Function
 
         Public Function CreateCollection() As CBTAccountPositionsCollection
-            Return CreateCollection(CType(piPositions, IEnumerable(Of IBTPosition)))
+            Return CreateCollection(CType(OrderPositions, IEnumerable(Of IBTPosition)))
         End Function
 
         ''' <summary>
@@ -143,7 +143,7 @@ Partial Public Class CBTAccount
         ''' positions reads fields the first Add already cleared.
         ''' </summary>
         Private Function CreateCollection(positions As IEnumerable(Of IBTPosition)) As CBTAccountPositionsCollection
-            Dim result As New CBTAccountPositionsCollection(piAccountInfo)
+            Dim result As New CBTAccountPositionsCollection(m_BridgeTrader)
             If positions IsNot Nothing Then
                 For Each p As IBTPosition In positions
                     result.Add(p)
@@ -154,10 +154,10 @@ Partial Public Class CBTAccount
 
         Public ReadOnly Property BaseCurrency() As String
             Get
-                If String.IsNullOrEmpty(piBaseCurrency) Then
-                    Return piAccountInfo.BaseCurrency
+                If String.IsNullOrEmpty(m_CurrentAccount) Then
+                    Return m_BridgeTrader.BaseCurrency
                 Else
-                    Return piBaseCurrency
+                    Return m_CurrentAccount
                 End If
             End Get
         End Property
@@ -167,56 +167,56 @@ Partial Public Class CBTAccount
         ''' show up here.
         ''' </summary>
         Public Function GetIndex() As Dictionary(Of Long, IBTPosition)
-            Return piIndex
+            Return PositionsByOrderNumber
         End Function
 
         Public Function GetPositions() As List(Of IBTPosition)
-            Return piPositions
+            Return OrderPositions
         End Function
 
         Public Function GetAccount() As Dictionary(Of String, List(Of IBTPosition))
-            Return piAccount
+            Return PositionsByAccount
         End Function
 
         Public Function GetAllPositions() As List(Of IBTPosition)
-            Return piAllPositions
+            Return Positions
         End Function
 
         Public Function GetOpens() As List(Of IBTOpenPosition)
-            Return piOpens
+            Return OpenPositions
         End Function
 
         Public Function GetBySearch(search As String) As IEnumerable(Of IBTPosition)
-            Return GetBySearch(search, PositionIndexType.Account)
+            Return GetBySearch(search, PositionsFilter.Account)
         End Function
 
         Public Function GetBySearch(search As IEnumerable(Of String)) As IEnumerable(Of IBTPosition)
-            Return GetBySearch(search, PositionIndexType.Account)
+            Return GetBySearch(search, PositionsFilter.Account)
         End Function
 
         Public Function GetByProduct(search As String) As IEnumerable(Of IBTPosition)
-            Return GetBySearch(search, PositionIndexType.Product)
+            Return GetBySearch(search, PositionsFilter.Product)
         End Function
 
         Public Function GetByProduct(search As IEnumerable(Of String)) As IEnumerable(Of IBTPosition)
-            Return GetBySearch(search, PositionIndexType.Product)
+            Return GetBySearch(search, PositionsFilter.Product)
         End Function
 
-        Private Function GetBySearch(search As String, indexType As PositionIndexType) As IEnumerable(Of IBTPosition)
+        Private Function GetBySearch(search As String, indexType As PositionsFilter) As IEnumerable(Of IBTPosition)
             Dim result As List(Of IBTPosition) = Nothing
             If Not String.IsNullOrEmpty(search) Then
                 Select Case indexType
-                    Case PositionIndexType.Account
-                        piAccount.TryGetValue(search, result)
-                    Case PositionIndexType.Product
-                        piProduct.TryGetValue(search, result)
+                    Case PositionsFilter.Account
+                        PositionsByAccount.TryGetValue(search, result)
+                    Case PositionsFilter.Product
+                        PositionsByProduct.TryGetValue(search, result)
                 End Select
             End If
             ' Never returns Nothing: an empty key or a missing key gives an empty sequence.
             Return If(result, Enumerable.Empty(Of IBTPosition)())
         End Function
 
-        Private Function GetBySearch(search As IEnumerable(Of String), indexType As PositionIndexType) As IEnumerable(Of IBTPosition)
+        Private Function GetBySearch(search As IEnumerable(Of String), indexType As PositionsFilter) As IEnumerable(Of IBTPosition)
             Dim result As IEnumerable(Of IBTPosition) = Nothing
             If search IsNot Nothing AndAlso search.Any Then
                 ' A single key uses the dictionary. Several keys scan the lists, and the scan is
@@ -225,13 +225,13 @@ Partial Public Class CBTAccount
                     result = GetBySearch(search.First, indexType)
                 Else
                     Select Case indexType
-                        Case PositionIndexType.Account
-                            result = piAllPositions.Where(Function(p) search.Contains(p.AccountNumber))
-                        Case PositionIndexType.Product
+                        Case PositionsFilter.Account
+                            result = Positions.Where(Function(p) search.Contains(p.AccountNumber))
+                        Case PositionsFilter.Product
                             ' Product lookups see only positions with a non-zero order number,
                             ' while account lookups see all of them. The product index is keyed by
                             ' the trimmed name, but this scan compares the name untrimmed.
-                            result = piPositions.Where(Function(p) search.Contains(p.Product))
+                            result = OrderPositions.Where(Function(p) search.Contains(p.Product))
                         Case Else
                             result = Enumerable.Empty(Of IBTPosition)()
                     End Select
@@ -239,10 +239,10 @@ Partial Public Class CBTAccount
             Else
                 ' A null or empty search returns every position of that kind.
                 Select Case indexType
-                    Case PositionIndexType.Account
-                        result = piAllPositions
-                    Case PositionIndexType.Product
-                        result = piPositions
+                    Case PositionsFilter.Account
+                        result = Positions
+                    Case PositionsFilter.Product
+                        result = OrderPositions
                     Case Else
                         result = Enumerable.Empty(Of IBTPosition)()
                 End Select
@@ -250,51 +250,51 @@ Partial Public Class CBTAccount
             Return result
         End Function
 
-        Public Function GetSubAccount(account As String) As CBTSubAccountInfo
-            Dim result As CBTSubAccountInfo = Nothing
+        Public Function GetSubAccount(account As String) As PositionStats
+            Dim result As PositionStats = Nothing
             If Not String.IsNullOrEmpty(account) Then
-                piAccounts.TryGetValue(account, result)
+                AccountStates.TryGetValue(account, result)
             End If
             Return result
         End Function
 
         Public Function Products() As IEnumerable(Of String)
-            Return piProducts.Keys
+            Return SpotPositionCountByProduct.Keys
         End Function
 
         Public Function SpotProducts() As IEnumerable(Of String)
-            Return piSpotProducts.Keys
+            Return SpotCountByProduct.Keys
         End Function
 
         Public Function OptionProducts() As IEnumerable(Of String)
-            Return piOptionProducts.Keys
+            Return OptionCountByProduct.Keys
         End Function
 
         Public Function Accounts() As IEnumerable(Of String)
-            Return piAccounts.Keys
+            Return AccountStates.Keys
         End Function
 
         Public Function ContainsAccount(account As String) As Boolean
-            Return piAccounts.ContainsKey(account)
+            Return AccountStates.ContainsKey(account)
         End Function
 
         Public Function DemoAccounts() As HashSet(Of String)
-            Return piDemoAccounts
+            Return PendingAccounts
         End Function
 
         Public Function RealAccounts() As HashSet(Of String)
-            Return piRealAccounts
+            Return LoadedAccounts
         End Function
 
-        Public Function ProductMargins() As Dictionary(Of B_Statistics_Key, Double)
-            Return piProductMargins
+        Public Function ProductMargins() As Dictionary(Of CBTCompoundKey, Double)
+            Return ValuesByAccountProduct
         End Function
 
         Public Function GetOpenPosition(orderNumber As Long) As IBTOpenPosition
             Dim position As IBTPosition = Nothing
             ' This looks in the order index, not the group table, so a group number finds nothing
             ' unless a position has the same order number and is an open position.
-            piIndex.TryGetValue(orderNumber, position)
+            PositionsByOrderNumber.TryGetValue(orderNumber, position)
             Return TryCast(position, IBTOpenPosition)
         End Function
 

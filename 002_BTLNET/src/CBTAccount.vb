@@ -14,10 +14,10 @@ Partial Public Class CBTAccount
     Protected m_btl As IBridgeTrader
     Protected m_blnReloadedOnce As Boolean
 
-    Private m_scheduler As SynchronizerNS.MibeVanThreadPoolScheduler
+    Private m_scheduler As SynchronizerNS.FxBThreadPoolScheduler
     Private m_persons As Dictionary(Of String, IBridgeTraderPerson)
 
-    Private m_openPositions As UsyxWHEINKLcTZpoKBtyUWFsiIkBA
+    Private m_openPositions As CBTAccountPositionsCollection
 
     Private m_maxAccountLastUpdated As Date
 
@@ -48,8 +48,8 @@ Partial Public Class CBTAccount
 
         ' The open-positions container needs the connection, so it is built only after
         ' InitializeAccount has stored m_btl.
-        m_openPositions = New UsyxWHEINKLcTZpoKBtyUWFsiIkBA(btl)
-        m_scheduler = New SynchronizerNS.MibeVanThreadPoolScheduler(t(1377441723), w(2170460381), New MidebexLogger.StatFactory())
+        m_openPositions = New CBTAccountPositionsCollection(btl)
+        m_scheduler = New SynchronizerNS.FxBThreadPoolScheduler(t(1377441723), w(2170460381), New ElsymLogger.StatFactory())
 
         ' Only root accounts subscribe here. These handlers use m_btl, so InitializeAccount must
         ' run before them.
@@ -105,7 +105,7 @@ Partial Public Class CBTAccount
 
 
 #Region "Container references"
-    Private ReadOnly Property OpenPositionsContainer() As UsyxWHEINKLcTZpoKBtyUWFsiIkBA
+    Private ReadOnly Property OpenPositionsContainer() As CBTAccountPositionsCollection
         Get
             If m_parentAcct Is Nothing Then
                 ' The first access on a root account loads data from the server. Until that
@@ -117,8 +117,8 @@ Partial Public Class CBTAccount
                 If parentContainer Is Nothing Then Return Nothing
                 ' A child account holds no container of its own. It reads its slice from the
                 ' parent while holding the parent container's lock.
-                SyncLock parentContainer.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-                    Return parentContainer.mVNEWAccimsvePkyueNrwDZoMRFK(m_acct)
+                SyncLock parentContainer.SyncRoot
+                    Return parentContainer.CreateCollection(m_acct)
                 End SyncLock
             End If
         End Get
@@ -135,8 +135,8 @@ Partial Public Class CBTAccount
         Get
             Dim container = Me.OpenPositionsContainer
             If container IsNot Nothing Then
-                SyncLock container.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-                    Return New HashSet(Of String)(container.HAAetiQyavCbeTozmwAXHQwfoDAl)
+                SyncLock container.SyncRoot
+                    Return New HashSet(Of String)(container.Accounts())
                 End SyncLock
             Else
                 Return Nothing
@@ -147,7 +147,7 @@ Partial Public Class CBTAccount
 
     Public ReadOnly Property MaxAccountLastUpdated() As Date
         Get
-            SyncLock m_openPositions.deoqrMRvZSAtfVcVgEczBDLfPnuHA
+            SyncLock m_openPositions.SyncRoot
                 Return m_maxAccountLastUpdated
             End SyncLock
         End Get
@@ -157,8 +157,8 @@ Partial Public Class CBTAccount
         Get
             Dim container = Me.OpenPositionsContainer
             If container IsNot Nothing Then
-                SyncLock container.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-                    Return New HashSet(Of String)(container.ovsWtUmtuLDjMcyJKDKkIoPzdyYx)
+                SyncLock container.SyncRoot
+                    Return New HashSet(Of String)(container.DemoAccounts())
                 End SyncLock
             Else
                 Return Nothing
@@ -170,8 +170,8 @@ Partial Public Class CBTAccount
         Get
             Dim container = Me.OpenPositionsContainer
             If container IsNot Nothing Then
-                SyncLock container.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-                    Return New HashSet(Of String)(container.gBAeeTgpWOjuiOtLnpSRfmvKxdyEc)
+                SyncLock container.SyncRoot
+                    Return New HashSet(Of String)(container.RealAccounts())
                 End SyncLock
             Else
                 Return Nothing
@@ -206,7 +206,7 @@ Partial Public Class CBTAccount
                 hash.TryGetValue(accountNumber, cp)
             End SyncLock
             If cp IsNot Nothing Then
-                SyncLock cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.deoqrMRvZSAtfVcVgEczBDLfPnuHA
+                SyncLock cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.SyncRoot
 
                     Dim ienum As IEnumerable(Of IBTPosition)
                     ienum = Nothing
@@ -214,9 +214,9 @@ Partial Public Class CBTAccount
 
                     'FIX: copy as list so that the caller owns the array if m_parent not set
                     If m_parentAcct Is Nothing Then
-                        ienum = cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.ptgiuUSwmtmGLPBjNNpkfFAbPDuB
+                        ienum = cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.GetPositions
                     Else
-                        ienum = cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.ipygGsqxJIfZNUNvjaOnISndaCIhA(QVbpyfjWdfDTdBdHdhEgDWmDyyeLA())
+                        ienum = cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.GetBySearch(Accounts())
                     End If
                     If ienum Is Nothing Then Return Nothing
                     ' The copy is made inside the lock, so the caller gets a snapshot that later
@@ -239,17 +239,17 @@ Partial Public Class CBTAccount
         If Not modBridgeTraderHelper.IsNullOrWhiteSpace(xmlData) Then
             Dim dt As XmlPositions
             Try
-                dt = DirectCast(modBridgeTraderHelper.tGHFPCUxZxDzkakzQuXJGUZHbaBsA(xmlData, GetType(XmlPositions)), XmlPositions)
+                dt = DirectCast(modBridgeTraderHelper.DeserializeXmlSerializer(xmlData, GetType(XmlPositions)), XmlPositions)
 
                 Dim co = Me.OpenPositionsContainer
                 If co Is Nothing Then Exit Sub
                 If dt.Rows.Count > 0 Then
-                    SyncLock co.deoqrMRvZSAtfVcVgEczBDLfPnuHA
+                    SyncLock co.SyncRoot
                         For Each dtr As IBTPosition In dt.Rows
                             ' One row for an account not in the container is enough to force a
                             ' full reload. The reload happens once, after the loop and outside the
                             ' lock.
-                            If Not co.EfZerVroUsEEJqYjOlbIfmpbuojM(dtr.AccountNumber) Then
+                            If Not co.ContainsAccount(dtr.AccountNumber) Then
                                 blnForceReload = True
                             End If
                         Next
@@ -272,8 +272,8 @@ Partial Public Class CBTAccount
     Friend Function ContainsAccount(ByVal s As String) As Boolean
         Dim co = OpenPositionsContainer
         If co IsNot Nothing Then
-            SyncLock co.deoqrMRvZSAtfVcVgEczBDLfPnuHA
-                Return co.EfZerVroUsEEJqYjOlbIfmpbuojM(s)
+            SyncLock co.SyncRoot
+                Return co.ContainsAccount(s)
             End SyncLock
         Else
             Return False
@@ -299,7 +299,7 @@ Partial Public Class CBTAccount
     End Function
 
     Protected Function AllPositionsForAccounts(ByVal AccountNumberFilter As IEnumerable(Of String)) As List(Of IBTPosition)
-        Return sEHgplGtWqCyGayYDIXSfWGdJRzUb(AccountNumberFilter, piTEZczhQlThGRkLnvyWYfjrOsrJ.Account)
+        Return GetOpenPositionsImp(AccountNumberFilter, PositionsFilter.Account)
     End Function
 
     Private Function AllPositionsByProduct(ByVal s As String) As List(Of IBTPosition)
@@ -307,7 +307,7 @@ Partial Public Class CBTAccount
     End Function
 
     Protected Function AllPositionsForProducts(ByVal Products As IEnumerable(Of String)) As List(Of IBTPosition)
-        Return sEHgplGtWqCyGayYDIXSfWGdJRzUb(Products, piTEZczhQlThGRkLnvyWYfjrOsrJ.Product)
+        Return GetOpenPositionsImp(Products, PositionsFilter.Product)
     End Function
 
     Private Function PositionsByCurrencyForAccount(ByVal s As String) As Dictionary(Of String, List(Of IBTPosition))

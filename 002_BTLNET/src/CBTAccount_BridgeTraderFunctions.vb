@@ -27,8 +27,6 @@ Partial Public Class CBTAccount
     Partial Private Class CBTAccountBalanceInfo
         Implements IBTAccountBalanceInfo
 
-        Private ReadOnly kvsMhQzpapvKPQfZUrEVaMlwbBAA As IBridgeTrader
-        Private ReadOnly ifaBBxafgWgMWUNfnXsQcwPcDfbK As Dictionary(Of String, Double)
 
 #Region "Overridden Methods"
 
@@ -131,14 +129,14 @@ Partial Public Class CBTAccount
             XMLCreateAttribute(xmlDoc, summaryNode, "InitialMarginRatio", $"{initialMarginRatio * 100.0}")
             XMLCreateAttribute(xmlDoc, summaryNode, "CallMarginStatus", callMarginStatus)
 
-            If ifaBBxafgWgMWUNfnXsQcwPcDfbK.Count > 0 Then
+            If m_CurrentValues.Count > 0 Then
 
-                For Each liquidityAdjustment As KeyValuePair(Of String, Double) In ifaBBxafgWgMWUNfnXsQcwPcDfbK
+                For Each liquidityAdjustment As KeyValuePair(Of String, Double) In m_CurrentValues
 
                     adjustmentNode = XMLCreateNodeElement(xmlDoc, "LiquidityAdjustment")
                     ' Each key is mapped to a symbol ID through the bridge trader, giving one
                     ' child node per adjustment.
-                    XMLCreateAttribute(xmlDoc, adjustmentNode, "SymbolID", CType(kvsMhQzpapvKPQfZUrEVaMlwbBAA, CBridgeTrader).ZaDILMAazzvlSqJWyVcPNqewInlD(liquidityAdjustment.Key).ID)
+                    XMLCreateAttribute(xmlDoc, adjustmentNode, "SymbolID", CType(m_Top, CBridgeTrader).Symbol(liquidityAdjustment.Key).ID)
                     XMLCreateAttribute(xmlDoc, adjustmentNode, "Adjustment", liquidityAdjustment.Value)
                     summaryNode.AppendChild(adjustmentNode)
 
@@ -210,7 +208,7 @@ Partial Public Class CBTAccount
                 optionSuccess = True
                 ' Only filled positions count. Filled positions that are neither spot nor option
                 ' add nothing.
-                For Each position As IBTPosition In balanceInfo.TUxJrmYAfhfWebWoxFgWJtYiiFEC.Where(Function(x As IBTPosition) x.isFilled)
+                For Each position As IBTPosition In balanceInfo.m_Positions.Where(Function(x As IBTPosition) x.isFilled)
 
                     openPosition = CType(position, IBTOpenPosition)
 
@@ -226,7 +224,7 @@ Partial Public Class CBTAccount
 
                             Catch ex As Exception
 
-                                CType(balanceInfo.kvsMhQzpapvKPQfZUrEVaMlwbBAA, CBridgeTrader).fOTrdanwpsYfkjnXIwNlxKjYdmXA("Error calculating day cash P/L in CBTAccount_BridgeTraderFunctions.vb", ex, LogLevel.Error)
+                                CType(balanceInfo.m_Top, CBridgeTrader).LogException("Error calculating day cash P/L in CBTAccount_BridgeTraderFunctions.vb", ex, LogLevel.Error)
 
                                 success = False
                                 ' NaN marks the figure as unavailable. The rounding below skips
@@ -247,7 +245,7 @@ Partial Public Class CBTAccount
 
                             Catch ex As Exception
 
-                                CType(balanceInfo.kvsMhQzpapvKPQfZUrEVaMlwbBAA, CBridgeTrader).fOTrdanwpsYfkjnXIwNlxKjYdmXA("Error calculating option value in CBTAccount_BridgeTraderFunctions.vb", ex, LogLevel.Error)
+                                CType(balanceInfo.m_Top, CBridgeTrader).LogException("Error calculating option value in CBTAccount_BridgeTraderFunctions.vb", ex, LogLevel.Error)
 
                                 ' Option failures are tracked apart from spot failures, but either
                                 ' one makes net liquidity NaN.
@@ -260,7 +258,7 @@ Partial Public Class CBTAccount
                     End If
                 Next
 
-                rounding = balanceInfo.yFXmgnedsaicpcdEZnsMzQSclGlF
+                rounding = balanceInfo.m_roundDigits
 
                 ' This reads the field, which is NaN only if a Catch above set it; otherwise the
                 ' rounded total replaces the initial 0.
@@ -316,7 +314,7 @@ Partial Public Class CBTAccount
 
                     ' The maintenance threshold is also given in percent; for example, 25 flags
                     ' ratios under 0.25.
-                    If IsBelowThreshold(MarginPercent, balanceInfo.TeOTHCPAregTvgrLWGQovTUXqNTFA) Then
+                    If IsBelowThreshold(MarginPercent, balanceInfo.m_fraction) Then
 
                         _inMaintMarginDeficit = True
 
@@ -567,7 +565,7 @@ Partial Public Class CBTAccount
         Private _positionCounts As Dictionary(Of String, Integer)
         Private _openPositionCounts As Dictionary(Of String, Integer)
         Private _closedPositionCounts As Dictionary(Of String, Integer)
-        Private _symbolInfos As Dictionary(Of String, CBTAccount.YSwmuywrMEbdBtLmaOkNkoTfeiko)
+        Private _symbolInfos As Dictionary(Of String, CBTAccount.PositionStats)
         Private _accountNumbers As HashSet(Of String)
         Private _symbols As HashSet(Of String)
         Private _liquidityAdjustments As Dictionary(Of CBTCompoundKey, Double)

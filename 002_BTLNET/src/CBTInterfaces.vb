@@ -111,55 +111,55 @@ Public Class CBTPerson
     ''' </summary>
     Private ReadOnly Property myBroker() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.Broker
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_BROKER)
+            Return GetNodeText(myXmlDoc, NAME_BROKER)
         End Get
     End Property
 
     Private ReadOnly Property myClerk() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.Clerk
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_CLERK)
+            Return GetNodeText(myXmlDoc, NAME_CLERK)
         End Get
     End Property
 
     Private ReadOnly Property myFee() As Double Implements BridgeTraderInterfaces.IBridgeTraderPerson.Fee
         Get
-            Return GetNodeDoubleByElementName(myXmlDoc, NAME_FEE, 0.0#)
+            Return GetNodeDouble(myXmlDoc, NAME_FEE, 0.0#)
         End Get
     End Property
 
     Private ReadOnly Property myFirstName() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.FirstName
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_FIRSTNAME)
+            Return GetNodeText(myXmlDoc, NAME_FIRSTNAME)
         End Get
     End Property
 
     Private ReadOnly Property myLastName() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.LastName
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_LASTNAME)
+            Return GetNodeText(myXmlDoc, NAME_LASTNAME)
         End Get
     End Property
 
     Private ReadOnly Property myMiddleName() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.MiddleName
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_MIDDLENAME)
+            Return GetNodeText(myXmlDoc, NAME_MIDDLENAME)
         End Get
     End Property
 
     Private ReadOnly Property myOfficeNumber() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.OfficeNumber
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_OFFICENUMBER)
+            Return GetNodeText(myXmlDoc, NAME_OFFICENUMBER)
         End Get
     End Property
 
     Private ReadOnly Property myPersonLevel() As Integer Implements BridgeTraderInterfaces.IBridgeTraderPerson.PersonLevel
         Get
-            Return GetNodeIntegerByAttribute(myXmlDoc, NAME_ATTRIBUTE_PERSONLEVEL, 0)
+            Return GetNodeInteger(myXmlDoc, NAME_ATTRIBUTE_PERSONLEVEL, 0)
         End Get
     End Property
 
     Private ReadOnly Property myPersonNumber() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.PersonNumber
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_PERSONNUMBER)
+            Return GetNodeText(myXmlDoc, NAME_PERSONNUMBER)
         End Get
     End Property
 
@@ -167,25 +167,25 @@ Public Class CBTPerson
         Get
             ' The integer is cast without a range check, so any value in the attribute passes
             ' through as a person type.
-            Return CType(GetNodeIntegerByAttribute(myXmlDoc, NAME_ATTRIBUTE_PERSONTYPE, 0), BridgeTraderPersonTypes)
+            Return CType(GetNodeInteger(myXmlDoc, NAME_ATTRIBUTE_PERSONTYPE, 0), BridgeTraderPersonTypes)
         End Get
     End Property
 
     Private ReadOnly Property mySuffix() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.Suffix
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_SUFFIX)
+            Return GetNodeText(myXmlDoc, NAME_SUFFIX)
         End Get
     End Property
 
     Private ReadOnly Property myTitle() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.Title
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_TITLE)
+            Return GetNodeText(myXmlDoc, NAME_TITLE)
         End Get
     End Property
 
     Private ReadOnly Property myIBridgeTraderPerson_EMail() As String Implements BridgeTraderInterfaces.IBridgeTraderPerson.Email
         Get
-            Return GetNodeStringByElementName(myXmlDoc, NAME_EMAIL)
+            Return GetNodeText(myXmlDoc, NAME_EMAIL)
         End Get
     End Property
 

@@ -45,7 +45,7 @@ Imports BridgeTraderInterfaces
             If String.IsNullOrEmpty(Me.maxAccountLastUpdatedStr) Then
                 Return New Date(1900, 1, 1)
             Else
-                Return modBridgeTraderHelper.fxssouSlPsEIIHYMZJwnCmBhaMNLA(Me.maxAccountLastUpdatedStr)
+                Return modBridgeTraderHelper.ParseEnglishDate(Me.maxAccountLastUpdatedStr)
             End If
         End Get
     End Property
@@ -101,17 +101,17 @@ Imports BridgeTraderInterfaces
                 If String.IsNullOrEmpty(expireDateStr) Then
                     Return New Date(1900, 1, 1)
                 Else
-                    Return modBridgeTraderHelper.fxssouSlPsEIIHYMZJwnCmBhaMNLA(Me.expireDateStr)
+                    Return modBridgeTraderHelper.ParseEnglishDate(Me.expireDateStr)
                 End If
             Catch ex As FormatException
                 If Me.m_btl IsNot Nothing Then
-                    DirectCast(Me.m_btl, CBridgeTrader).fOTrdanwpsYfkjnXIwNlxKjYdmXA("GetExpirationDate", ex, MidebexLogger.LogLevel.Error)
+                    DirectCast(Me.m_btl, CBridgeTrader).LogException("GetExpirationDate", ex, ElsymLogger.LogLevel.Error)
                 End If
                 Throw New FormatException("GetExpirationDate", ex)
             End Try
         End Get
         Set(value As Date)
-            Me.expireDateStr = modBridgeTraderHelper.pUrMHSUjmWlSsbhqtVhtmQfmvJZt(value)
+            Me.expireDateStr = modBridgeTraderHelper.DateToText(value)
         End Set
     End Property
     Private Function SpecificCommission() As Double
@@ -236,7 +236,7 @@ Imports BridgeTraderInterfaces
     End Property
     Public Property GroupLimitOrderNumber As Long Implements IBTPosition.GroupLimitOrderNumber
         Get
-            Return modBridgeTraderHelper.MzUSwratgkcVeYVmIxqenrHgsXYv(Me.grpLimitOrderNumber)
+            Return modBridgeTraderHelper.ParseLong(Me.grpLimitOrderNumber)
         End Get
         Set(Value As Long)
             Me.grpLimitOrderNumber = Value
@@ -252,7 +252,7 @@ Imports BridgeTraderInterfaces
     End Property
     Public Property GroupStopOrderNumber As Long Implements IBTPosition.GroupStopOrderNumber
         Get
-            Return modBridgeTraderHelper.MzUSwratgkcVeYVmIxqenrHgsXYv(Me.grpStpOrderNumber)
+            Return modBridgeTraderHelper.ParseLong(Me.grpStpOrderNumber)
         End Get
         Set(value As Long)
             Me.grpStpOrderNumber = value
@@ -387,7 +387,7 @@ Imports BridgeTraderInterfaces
     End Property
     Public Property LimitOrderNumber As Long Implements IBTPosition.LimitOrderNumber
         Get
-            Return modBridgeTraderHelper.MzUSwratgkcVeYVmIxqenrHgsXYv(Me.lmtOrderNumber)
+            Return modBridgeTraderHelper.ParseLong(Me.lmtOrderNumber)
         End Get
         Set(value As Long)
             Me.lmtOrderNumber = value
@@ -403,21 +403,21 @@ Imports BridgeTraderInterfaces
     End Property
     Public Property LimitRequestedPrice As Double Implements IBTPosition.LimitRequestedPrice
         Get
-            Return modBridgeTraderHelper.DtbKTJdIhREMczhtGBBwRHKRBdlHA(Me.lmtRequestedPrice, 0)
+            Return modBridgeTraderHelper.ParseDouble(Me.lmtRequestedPrice, 0)
         End Get
         Set(value As Double)
-            Me.lmtRequestedPrice = modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(value, 0)
+            Me.lmtRequestedPrice = modBridgeTraderHelper.FormatNullableDouble(value, 0)
         End Set
     End Property
     Public Property LimitTimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce
         Get
             If (IsNumeric(Me.lmtPosType)) Then
-                Return modBridgeTraderHelper.vWUUwkPACHdOlQDDacLhJDsrkelJ(CType(CInt(Me.lmtPosType), BridgeTraderPositionType))
+                Return modBridgeTraderHelper.PositionTypeToTimeInForce(CType(CInt(Me.lmtPosType), BridgeTraderPositionType))
             End If
-            Return modBridgeTraderHelper.vWUUwkPACHdOlQDDacLhJDsrkelJ(Me.lmtPosType)
+            Return modBridgeTraderHelper.PositionTypeToTimeInForce(Me.lmtPosType)
         End Get
         Set(value As BridgeTraderInterfaces.BridgeTraderTimeInForce)
-            Me.lmtPosType = modBridgeTraderHelper.QWDdXdzMUjmlCdQJziEqBtuZYwtS(BridgeTraderOrderType.Limit, value).ToString
+            Me.lmtPosType = modBridgeTraderHelper.ToPositionType(BridgeTraderOrderType.Limit, value).ToString
         End Set
     End Property
     Public Property OrderDate As Date Implements IBTPosition.OrderDate
@@ -425,16 +425,16 @@ Imports BridgeTraderInterfaces
             ' There is no empty check here, unlike ExpirationDate, so empty text goes straight to
             ' the parser.
             Try
-                Return modBridgeTraderHelper.fxssouSlPsEIIHYMZJwnCmBhaMNLA(Me.orderDateStr)
+                Return modBridgeTraderHelper.ParseEnglishDate(Me.orderDateStr)
             Catch ex As FormatException
                 If Me.m_btl IsNot Nothing Then
-                    DirectCast(Me.m_btl, CBridgeTrader).fOTrdanwpsYfkjnXIwNlxKjYdmXA("GetOrderDate", ex, MidebexLogger.LogLevel.Error)
+                    DirectCast(Me.m_btl, CBridgeTrader).LogException("GetOrderDate", ex, ElsymLogger.LogLevel.Error)
                 End If
                 Throw New FormatException("GetOrderDate", ex)
             End Try
         End Get
         Set(value As Date)
-            Me.orderDateStr = modBridgeTraderHelper.pUrMHSUjmWlSsbhqtVhtmQfmvJZt(value)
+            Me.orderDateStr = modBridgeTraderHelper.DateToText(value)
         End Set
     End Property
     Public Property OrderNumber As Long Implements IBTPosition.OrderNumber
@@ -460,10 +460,10 @@ Imports BridgeTraderInterfaces
     ''' </summary>
     Public Property OrderType As BridgeTraderOrderType Implements IBTPosition.OrderType
         Get
-            Return modBridgeTraderHelper.vAOMoHAkZNziIBVBlUoazLHkjxcZ(CType(CInt(Me.trade_type) + 1, BridgeTraderPositionType))
+            Return modBridgeTraderHelper.PositionTypeToOrderType(CType(CInt(Me.trade_type) + 1, BridgeTraderPositionType))
         End Get
         Set(value As BridgeTraderOrderType)
-            Me.trade_type = (CInt(modBridgeTraderHelper.QWDdXdzMUjmlCdQJziEqBtuZYwtS(value, Me.TimeInForce)) - 1).ToString
+            Me.trade_type = (CInt(modBridgeTraderHelper.ToPositionType(value, Me.TimeInForce)) - 1).ToString
         End Set
     End Property
     Public Property PositionNumber As Long Implements IBTPosition.PositionNumber
@@ -496,15 +496,15 @@ Imports BridgeTraderInterfaces
             If String.IsNullOrEmpty(Me.reqPriceStr) Then
                 Return Nothing
             End If
-            Return modBridgeTraderHelper.DtbKTJdIhREMczhtGBBwRHKRBdlHA(Me.reqPriceStr, 0)
+            Return modBridgeTraderHelper.ParseDouble(Me.reqPriceStr, 0)
         End Get
         Set(value As Double?)
-            Me.reqPriceStr = modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(value, 0)
+            Me.reqPriceStr = modBridgeTraderHelper.FormatNullableDouble(value, 0)
         End Set
     End Property
     Public Property StopOrderNumber As Long Implements IBTPosition.StopOrderNumber
         Get
-            Return modBridgeTraderHelper.MzUSwratgkcVeYVmIxqenrHgsXYv(Me.stpOrderNumber)
+            Return modBridgeTraderHelper.ParseLong(Me.stpOrderNumber)
         End Get
         Set(value As Long)
             Me.stpOrderNumber = value
@@ -520,21 +520,21 @@ Imports BridgeTraderInterfaces
     End Property
     Public Property StopRequestedPrice As Double Implements IBTPosition.StopRequestedPrice
         Get
-            Return modBridgeTraderHelper.DtbKTJdIhREMczhtGBBwRHKRBdlHA(Me.stpRequestedPrice, 0)
+            Return modBridgeTraderHelper.ParseDouble(Me.stpRequestedPrice, 0)
         End Get
         Set(value As Double)
-            Me.stpRequestedPrice = modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(value, 0)
+            Me.stpRequestedPrice = modBridgeTraderHelper.FormatNullableDouble(value, 0)
         End Set
     End Property
     Public Property StopTimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce
         Get
             If (IsNumeric(Me.stopPosType)) Then
-                Return modBridgeTraderHelper.vWUUwkPACHdOlQDDacLhJDsrkelJ(CType(CInt(Me.stopPosType), BridgeTraderPositionType))
+                Return modBridgeTraderHelper.PositionTypeToTimeInForce(CType(CInt(Me.stopPosType), BridgeTraderPositionType))
             End If
-            Return modBridgeTraderHelper.vWUUwkPACHdOlQDDacLhJDsrkelJ(Me.stopPosType)
+            Return modBridgeTraderHelper.PositionTypeToTimeInForce(Me.stopPosType)
         End Get
         Set(value As BridgeTraderInterfaces.BridgeTraderTimeInForce)
-            Me.stopPosType = modBridgeTraderHelper.QWDdXdzMUjmlCdQJziEqBtuZYwtS(BridgeTraderOrderType.Stop, value).ToString
+            Me.stopPosType = modBridgeTraderHelper.ToPositionType(BridgeTraderOrderType.Stop, value).ToString
         End Set
     End Property
     Public Property Strike As Double Implements IBTPosition.Strike
@@ -548,16 +548,16 @@ Imports BridgeTraderInterfaces
     Public Property TimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce Implements IBTPosition.TimeInForce
         Get
             If (IsNumeric(Me.trade_type)) Then
-                Return modBridgeTraderHelper.vWUUwkPACHdOlQDDacLhJDsrkelJ(CType(CInt(Me.trade_type) + 1, BridgeTraderPositionType))
+                Return modBridgeTraderHelper.PositionTypeToTimeInForce(CType(CInt(Me.trade_type) + 1, BridgeTraderPositionType))
             End If
             ' Non-numeric trade_type yields -1 instead of throwing.
             Return CType(-1, BridgeTraderTimeInForce)
         End Get
         Set(value As BridgeTraderInterfaces.BridgeTraderTimeInForce)
-            Me.trade_type = (CInt(modBridgeTraderHelper.QWDdXdzMUjmlCdQJziEqBtuZYwtS(Me.OrderType, value)) - 1).ToString
+            Me.trade_type = (CInt(modBridgeTraderHelper.ToPositionType(Me.OrderType, value)) - 1).ToString
         End Set
     End Property
-    Public ReadOnly Property TransactionType As BridgeTraderInterfaces.BridgeTraderTxnTypes
+    Public ReadOnly Property TransactionType As BridgeTraderInterfaces.BridgeTraderTxnTypes Implements IBTPosition.TransactionType
         Get
             If (IsNumeric(Me.txn_type)) Then
                 Return CType(CInt(Me.txn_type), BridgeTraderTxnTypes)
@@ -569,7 +569,7 @@ Imports BridgeTraderInterfaces
         Get
             ' Empty or non-numeric text reads as 1.
             If (IsNumeric(Me.multiplierStr)) Then
-                Return modBridgeTraderHelper.DtbKTJdIhREMczhtGBBwRHKRBdlHA(Me.multiplierStr, 0)
+                Return modBridgeTraderHelper.ParseDouble(Me.multiplierStr, 0)
             End If
             Return 1
         End Get
@@ -639,12 +639,12 @@ Imports BridgeTraderInterfaces
             Me.m_blnCommissionOverride = True
         End If
         Me.Product = OpenPosition.Product
-        Me.trade_type = modBridgeTraderHelper.QWDdXdzMUjmlCdQJziEqBtuZYwtS(OrderClose.OrderType, OrderClose.TimeInForce).ToString
+        Me.trade_type = modBridgeTraderHelper.ToPositionType(OrderClose.OrderType, OrderClose.TimeInForce).ToString
     End Sub
     Public Sub ImportOpenOrder(ByRef OpenOrder As BridgeTraderInterfaces.IOrderOpen, ByRef BTL As BridgeTraderInterfaces.IBridgeTrader, ByVal OrderDate As Date, ByVal ExchangeRate As Double, ByVal TransactionCurrency As String, ByVal ContractSize As Double, ByVal UnderlyingSpotPrice As Double)
         ' Resolves the product name from the symbol through CBridgeTrader's default property, so
         ' BTL must be a CBridgeTrader.
-        Dim str As String = DirectCast(BTL, CBridgeTrader)(OpenOrder.Symbol)
+        Dim str As String = DirectCast(BTL, CBridgeTrader).SymbolLongName(OpenOrder.Symbol)
         Me.ImportOpenOrderCore(OpenOrder, BTL, str, OrderDate, ExchangeRate, TransactionCurrency, ContractSize, UnderlyingSpotPrice)
     End Sub
     Friend Sub ImportOpenOrderCore(ByVal OpenOrder As BridgeTraderInterfaces.IOrderOpen, ByVal BTL As BridgeTraderInterfaces.IBridgeTrader, ByVal ProductName As String, ByVal OrderDate As Date, ByVal ExchangeRate As Double, ByVal TransactionCurrency As String, ByVal ContractSize As Double, ByVal UnderlyingSpotPrice As Double)
@@ -690,7 +690,7 @@ Imports BridgeTraderInterfaces
             Me.m_blnCommissionOverride = True
         End If
         Me.Product = ProductName
-        Me.trade_type = modBridgeTraderHelper.QWDdXdzMUjmlCdQJziEqBtuZYwtS(OpenOrder.OrderType, OpenOrder.TimeInForce).ToString
+        Me.trade_type = modBridgeTraderHelper.ToPositionType(OpenOrder.OrderType, OpenOrder.TimeInForce).ToString
     End Sub
     ''' <summary>
     ''' Converts a price into cash. Below a contract size of 1000, the quantity is multiplied in
@@ -722,7 +722,7 @@ Imports BridgeTraderInterfaces
         End If
         Return (intDirection * Me.SpotValue(Filled, Rate, Quantity))
     End Function
-    Public ReadOnly Property BaseCurrency As String
+    Public ReadOnly Property BaseCurrency As String Implements IBTPosition.BaseCurrency
         Get
             Return Me.value_currency
         End Get
@@ -748,7 +748,7 @@ Imports BridgeTraderInterfaces
             Return dblRet
         End Get
         Set(value As Double)
-            Me.lp_filled = modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(value, 0)
+            Me.lp_filled = modBridgeTraderHelper.FormatNullableDouble(value, 0)
         End Set
     End Property
     Public Property LPOrderId As String Implements IBTPosition.LPOrderId
@@ -768,7 +768,7 @@ Imports BridgeTraderInterfaces
     Public ReadOnly Property CashRoundingLength As Integer Implements IBTPosition.CashRoundingLength
         Get
             ' m_btl must hold a CBridgeTrader; the number of decimals depends on BaseCurrency.
-            Return DirectCast(Me.m_btl, CBridgeTrader).BwzczRWxpNBBFDIssxbhXyrlqewU(Me.BaseCurrency)
+            Return DirectCast(Me.m_btl, CBridgeTrader).GetCurrencyDecimals(Me.BaseCurrency)
         End Get
     End Property
     Protected Overridable ReadOnly Property PnL() As Double

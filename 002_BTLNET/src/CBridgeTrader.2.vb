@@ -13,20 +13,19 @@ Partial Public Class CBridgeTrader
     Private m_TimeoutReports As Integer
     Private m_serverVersion As String
     Private m_supportedLocales() As IBridgeTraderLocale
-    Private log As ThreadLogger
     Private m_Symbols As ISymbolCollection
     Private m_melneVio As IMelneVioRemote2
     Private bridgeTraderHighLevelConnector As IBTConnector
 
     Private ReadOnly Property ChatURL() As String Implements IBridgeTrader.ChatURL
         Get
-            Return BTConfigElementValue(CBTconfig, modBridgeTraderHelper.CHATURL)
+            Return GetNodeText(CBTconfig, modBridgeTraderHelper.CHATURL)
         End Get
     End Property
 
     Private ReadOnly Property ChatSupportID() As String Implements IBridgeTrader.ChatSupportID
         Get
-            Return BTConfigElementValue(CBTconfig, modBridgeTraderHelper.CHATSUPPORTID)
+            Return GetNodeText(CBTconfig, modBridgeTraderHelper.CHATSUPPORTID)
         End Get
     End Property
 
@@ -38,11 +37,11 @@ Partial Public Class CBridgeTrader
             ReDim result(0)
             Dim offerURL As String
 
-            offerURL = BTConfigElementValue(CBTconfig, PRICINGSERVER)
+            offerURL = GetNodeText(CBTconfig, PRICINGSERVER)
             If Len(offerURL) > 0 Then
                 result(0) = offerURL
             End If
-            offerURL = BTConfigElementValue(CBTconfig, PRICINGSERVER0)
+            offerURL = GetNodeText(CBTconfig, PRICINGSERVER0)
             If Len(offerURL) > 0 Then
                 If Len(result(0)) > 0 Then
                     ReDim Preserve result(1)
@@ -58,25 +57,25 @@ Partial Public Class CBridgeTrader
 
     Private ReadOnly Property ReportCategories() As IReportCategoryCollection Implements IBridgeTrader.ReportCategories
         Get
-            Return m_reportCategories
+            Return m_ReportCats
         End Get
     End Property
 
     Private ReadOnly Property ServerVersion() As String Implements IBridgeTrader.ServerVersion
         Get
-            Return m_serverVersion
+            Return _BridgeTraderVersion
         End Get
     End Property
 
     Private ReadOnly Property SessionID() As String Implements IBridgeTrader.SessionID
         Get
-            Return BTConfigElementValue(CBTconfig, BTSESSIONID)
+            Return GetNodeText(CBTconfig, BTSESSIONID)
         End Get
     End Property
 
     Private ReadOnly Property SiteName() As String Implements IBridgeTrader.SiteName
         Get
-            Return BTConfigElementValue(CBTconfig, modBridgeTraderHelper.SITENAME)
+            Return GetNodeText(CBTconfig, modBridgeTraderHelper.SITENAME)
         End Get
     End Property
 
@@ -84,7 +83,7 @@ Partial Public Class CBridgeTrader
         Get
             Dim result As String
 
-            result = BTConfigElementValue(CBTconfig, BTURL)
+            result = GetNodeText(CBTconfig, BTURL)
             If Len(result) = 0 Then
                 result = m_SiteURL
             End If
@@ -98,7 +97,7 @@ Partial Public Class CBridgeTrader
 
     Private ReadOnly Property SupportedLocales() As IBridgeTraderLocale() Implements IBridgeTrader.SupportedLocales
         Get
-            Return m_supportedLocales
+            Return m_bridgeTraderLocales
         End Get
     End Property
 
@@ -121,31 +120,31 @@ Partial Public Class CBridgeTrader
     Private ReadOnly Property TraderType() As BridgeTraderTraderTypes Implements IBridgeTrader.TraderType
         Get
             ' Falls back to 0 when BTTYPE is absent.
-            Return CType(ConfigElementType(CBTconfig, BTTYPE, 0), BridgeTraderTraderTypes)
+            Return CType(GetNodeInteger(CBTconfig, BTTYPE, 0), BridgeTraderTraderTypes)
         End Get
     End Property
 
     Private ReadOnly Property UseExchangeRate() As Boolean Implements IBridgeTrader.UseExchangeRate
         Get
-            Return BTConfigElementBoolean(CBTconfig, EXCHANGERATES, False)
+            Return GetNodeBoolean(CBTconfig, EXCHANGERATES, False)
         End Get
     End Property
 
     Private ReadOnly Property UserID() As String Implements IBridgeTrader.UserID
         Get
-            Return BTConfigElementValue(CBTconfig, BTUSERID)
+            Return GetNodeText(CBTconfig, BTUSERID)
         End Get
     End Property
 
     Private ReadOnly Property OptionsWorksURL() As String Implements IBridgeTrader.OptionsWorksURL
         Get
-            Return BTConfigElementValue(CBTconfig, modBridgeTraderHelper.OPTIONSWORKSURL)
+            Return GetNodeText(CBTconfig, modBridgeTraderHelper.OPTIONSWORKSURL)
         End Get
     End Property
 
     Private ReadOnly Property OptionsWorksName() As String Implements IBridgeTrader.OptionsWorksName
         Get
-            Return BTConfigElementValue(CBTconfig, modBridgeTraderHelper.OPTIONSWORKSNAME)
+            Return GetNodeText(CBTconfig, modBridgeTraderHelper.OPTIONSWORKSNAME)
         End Get
     End Property
 
@@ -178,7 +177,7 @@ Partial Public Class CBridgeTrader
             ' Nothing and the next call tries again.
             If (Me.m_Symbols Is Nothing) Then
                 Try
-                    Me.m_Symbols = Me.bridgeTraderHighLevelConnector.GetAllSymbols
+                    Me.m_Symbols = Me.BTConnector.GetAllSymbols
                 Catch ex As Exception
                     Throw New Exception("Cannot get Symbols", ex)
                 End Try
@@ -208,8 +207,8 @@ Partial Public Class CBridgeTrader
         If (Me.m_melneVio Is Nothing) Then
             ' The remote is built only once, and only when at least one pricing server is
             ' configured. Otherwise Nothing is returned and the check repeats on the next call.
-            If Len(BTConfigElementValue(CBTconfig, PRICINGSERVER0)) > 0 _
-               Or Len(BTConfigElementValue(CBTconfig, PRICINGSERVER)) > 0 Then
+            If Len(GetNodeText(CBTconfig, PRICINGSERVER0)) > 0 _
+               Or Len(GetNodeText(CBTconfig, PRICINGSERVER)) > 0 Then
                 Me.m_melneVio = New MelneVio.CPricesRemote(getPricingServers, 300000, Me, Calendar)
                 CType(Me, IBridgeTrader).ConfigureFxBRemoteByRef(Me.m_melneVio)
             End If
@@ -222,10 +221,10 @@ Partial Public Class CBridgeTrader
         Dim w As String
         Dim sPort As String
         Dim wPort As String
-        s = BTConfigElementValue(CBTconfig, PRICINGSERVER0)
-        w = BTConfigElementValue(CBTconfig, PRICINGSERVER)
-        sPort = BTConfigElementValue(CBTconfig, PRICINGSERVER0PORT)
-        wPort = BTConfigElementValue(CBTconfig, PRICINGSERVERPORT)
+        s = GetNodeText(CBTconfig, PRICINGSERVER0)
+        w = GetNodeText(CBTconfig, PRICINGSERVER)
+        sPort = GetNodeText(CBTconfig, PRICINGSERVER0PORT)
+        wPort = GetNodeText(CBTconfig, PRICINGSERVERPORT)
 
         Dim result As New List(Of Uri)
         Dim addr As Uri = Nothing
@@ -246,7 +245,7 @@ Partial Public Class CBridgeTrader
     Private Sub ConfigureFxBRemoteByRef(ByRef FxBRemote As IMelneVioRemote2) Implements IBridgeTrader.ConfigureFxBRemoteByRef
         ' The flag is read before the Nothing check, so _asisms is refreshed even when there is no
         ' remote to configure.
-        _asisms = BTConfigElementBoolean(CBTconfig, ASISMS, False)
+        _asisms = GetNodeBoolean(CBTconfig, ASISMS, False)
 
         If FxBRemote Is Nothing Then
             Exit Sub
@@ -254,7 +253,7 @@ Partial Public Class CBridgeTrader
         ' Both casts require a CPricesRemote; any other IMelneVioRemote2 throws
         ' InvalidCastException.
         Dim pr As FxBRemotingClient.FxBRemotingClient = CType(FxBRemote, MelneVio.CPricesRemote)
-        pr.ExternalLogger = log
+        pr.ExternalLogger = m_Logger
         Dim p As MelneVio.CPricesRemote = CType(FxBRemote, MelneVio.CPricesRemote)
         p.AskAboveBidIsMinimumSpread = _asisms
 
@@ -302,8 +301,8 @@ Partial Public Class CBridgeTrader
     Private Function GetPerson(ByVal personNumber As String) As IBridgeTraderPerson Implements IBridgeTrader.GetPerson
         Dim p As New CBTPerson
         Dim response As String
-        response = bridgeTraderHighLevelConnector.GetPerson(personNumber)
-        p.setNewPerson247(response)
+        response = BTConnector.GetPerson(personNumber)
+        p.SetSessionXML(response)
         Return p
     End Function
     Private Function GetPersonString(ByVal s As String) As String Implements IBTConnector.GetPerson
@@ -313,9 +312,9 @@ Partial Public Class CBridgeTrader
         Dim response As String = ""
         ' Every page request is a POST using Timeout. The response argument is a local that is not
         ' returned.
-        Return Me.privateGetPage(Me.SiteURL, URI, queryString, btlGetPost.POST, Me.Timeout, response, True)
+        Return Me.GetWebPage(Me.SiteURL, URI, queryString, btlGetPost.POST, Me.Timeout, response, True)
     End Function
-    Private Sub Login(ByVal AppName As String, ByVal UserID As String, ByVal Password As String) Implements IBridgeTrader.Login
+    Private Sub IBridgeTrader_Login(ByVal AppName As String, ByVal UserID As String, ByVal Password As String) Implements IBridgeTrader.Login
         Me.privateLogin(AppName, "", UserID, Password)
         ' This is set only after privateLogin returns, so a login that throws leaves the flag
         ' unchanged.
@@ -340,7 +339,7 @@ Partial Public Class CBridgeTrader
     Private Sub privateLogin(ByVal AppName As String, ByVal SessionID As String, ByVal UserID As String, ByVal Password As String)
         ' An empty SessionID selects user and password login, while empty credentials go with a
         ' session login.
-        Me.LoginToServer("", AppName, getServerName(AppName), SessionID, UserID, Password, True)
+        Me.Li("", AppName, getServerName(AppName), SessionID, UserID, Password, True)
     End Sub
 
 End Class

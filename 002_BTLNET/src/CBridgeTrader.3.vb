@@ -31,7 +31,7 @@ Partial Public Class CBridgeTrader
 
         ' Without remoting the stats are dropped, which skips the post-login refresh.
         If Not ConnectToBTRemoting Then
-            m_stats = Nothing
+            m_appStats = Nothing
         End If
 
         Connect(False)
@@ -52,7 +52,7 @@ Partial Public Class CBridgeTrader
             m_siteURL = url
 
             Try
-                xResponse = btRemote.Login(UserID, Password, SessionID)
+                xResponse = BTConnector.Login(UserID, Password, SessionID)
             Catch ex As Exception
                 xResponse = Nothing
                 WriteLogError("btRemote.Login", ex, ElsymLogger.LogLevel.Info)
@@ -69,12 +69,12 @@ Partial Public Class CBridgeTrader
                 End Try
 
                 start_time_loadcat = Date.UtcNow
-                ConnectPriceStream(ConnectToBTRemoting)
+                ConnectData(ConnectToBTRemoting)
                 WriteLog("   connect pricestream elapsed: " & CStr(Date.UtcNow.Subtract(start_time_loadcat).TotalMilliseconds), ElsymLogger.LogLevel.Info, False)
 
                 Try
                     start_time_prefetch = Date.UtcNow
-                    CType(m_ReportCats, CReportCatCol).PrefetchReportCategories()
+                    CType(m_ReportCats, CReportCatCol).AttendreRafraichirAsync()
                     WriteLog("   prefetch cats elapsed: " & CStr(Date.UtcNow.Subtract(start_time_prefetch).TotalMilliseconds), ElsymLogger.LogLevel.Info, False)
                 Catch ex As Exception
                     WriteLogError("   prefetch", ex, ElsymLogger.LogLevel.Info)
@@ -86,8 +86,8 @@ Partial Public Class CBridgeTrader
         End If
 
         ' Runs before the failure check, so stats refresh after failed logins too.
-        If Not m_stats Is Nothing Then
-            m_stats.RefreshStatsPostLogin()
+        If Not m_appStats Is Nothing Then
+            m_appStats.RefreshStatsPostLogin()
         End If
 
         ' Clears the app and site fields before raising error vbObjectError + 10003.
@@ -118,7 +118,7 @@ Partial Public Class CBridgeTrader
             ' session id, and the reply carries a user id and a session id longer than 5
             ' characters. In a refresh, the reply's session id equals the non-empty session id
             ' passed in. VB And/Or evaluate every XPath lookup.
-            If (Len(UserId) > 0 And Len(sessionid) = 0 And Len(GetXPathText(m_xBTDom, USER_ID_XPATH)) > 0 And Len(GetXPathText(m_xBTDom, SESSION_ID_XPATH)) > 5) Or (GetXPathText(m_xBTDom, SESSION_ID_XPATH) = sessionid And Len(sessionid) > 0) Then
+            If (Len(UserId) > 0 And Len(sessionid) = 0 And Len(GetNodeText(m_xBTDom, USER_ID_XPATH)) > 0 And Len(GetNodeText(m_xBTDom, SESSION_ID_XPATH)) > 5) Or (GetNodeText(m_xBTDom, SESSION_ID_XPATH) = sessionid And Len(sessionid) > 0) Then
                 If Len(appPrefix) > 0 Then
                     m_AppPrefix = appPrefix
                 End If
@@ -163,14 +163,14 @@ Partial Public Class CBridgeTrader
 
     Private Sub LoadReportCats()
         m_ReportCats = New CReportCatCol
-        CType(m_ReportCats, CReportCatCol).InitReportCats(Me)
+        CType(m_ReportCats, CReportCatCol).RafraichirAsync(Me)
     End Sub
 
     Private Sub Logout() Implements IBridgeTrader.Logout
         WriteLog("logout", ElsymLogger.LogLevel.Info, False)
         If (Not m_xBTDom Is Nothing) And Len(Me.SiteURL) > 0 Then
             Try
-                btRemote.Logoff()
+                BTConnector.Logoff()
             Catch ex As Exception
             Finally
                 ' Runs even when Logoff throws. That exception is swallowed.
@@ -183,7 +183,7 @@ Partial Public Class CBridgeTrader
 
     Friend ReadOnly Property Stats() As CFXBStats
         Get
-            Return m_stats
+            Return m_appStats
         End Get
     End Property
 
@@ -205,12 +205,12 @@ Partial Public Class CBridgeTrader
 
         ' Categories are rebuilt only on a real change and only after a login reply has been
         ' loaded.
-        If m_BTLocale.Country <> Country Or m_BTLocale.Language <> Language Then
-            m_BTLocale.Country = Country
-            m_BTLocale.Language = Language
+        If m_currentLocale.Country <> Country Or m_currentLocale.Language <> Language Then
+            m_currentLocale.Country = Country
+            m_currentLocale.Language = Language
             If Not m_xBTDom Is Nothing Then
                 LoadReportCats()
-                CType(m_ReportCats, CReportCatCol).PrefetchReportCategories()
+                CType(m_ReportCats, CReportCatCol).AttendreRafraichirAsync()
             End If
         End If
 
@@ -221,7 +221,7 @@ Partial Public Class CBridgeTrader
         ret = ""
         Try
             Dim t_node As XmlNode
-            t_node = FindNodeById(m_xBTCfgDom, PUBLIC_TAB_XPATH, CStr(tab_id))
+            t_node = FindParentNodeByText(m_xdConf, PUBLIC_TAB_XPATH, CStr(tab_id))
             ret = GetNodeText(t_node, "menu_url", "")
             ' A path such as "/a.aspx" becomes m_siteURL & "/a.aspx". An empty value for tab 7
             ' gives "FTXLink.InitNewReportSet.aspx?pgtab=7". Other values are returned unchanged.

@@ -87,8 +87,8 @@ Partial Public Class CBridgeTrader
 
     Public ReadOnly Property Calendar() As IFXCalendar
         Get
-            If m_fxbCalendar Is Nothing Then Throw New System.Exception("Calendar is not initialized")
-            Return m_fxbCalendar
+            If m_calendar Is Nothing Then Throw New System.Exception("Calendar is not initialized")
+            Return m_calendar
         End Get
     End Property
 
@@ -98,7 +98,7 @@ Partial Public Class CBridgeTrader
         Log("CBridgeTrader.UpdateCalendarVersion on server to version " & CalendarVersion.ToString & "", LogLevel.Info, False)
         Try
             If Not m_btRemote Is Nothing Then
-                m_btRemote.UpdateFxBCalendar()
+                m_btRemote.CheckCalendarVersion()
             End If
         Catch ex As Exception
             Log("ForceServerCalendar", ex, LogLevel.Info)
@@ -111,7 +111,7 @@ Partial Public Class CBridgeTrader
     ''' </summary>
     Public Function OpeningDateTime(ByVal referenceDate As DateTime) As DateTime Implements BridgeTraderInterfaces.IBridgeTrader.OpeningDateTime
         ' The configured new-day hour is the shift applied across a daylight saving change.
-        Dim ndh As Integer = GetXmlInt(_xmlConfigFile, NEWDAY_HOUR_TAG, 0)
+        Dim ndh As Integer = GetNodeInteger(_xmlConfigFile, NEWDAY_HOUR_TAG, 0)
 
         ' Opening is the closing computed from the previous day. When that day and the reference
         ' differ in DST, ndh is added or removed to keep the same wall-clock hour.
@@ -138,8 +138,8 @@ Partial Public Class CBridgeTrader
         Dim aTimeZone As System.TimeZoneInfo
         Dim aTimeZoneCurrentisInDST As Boolean
         Dim hourOffset, minutesOffset, secondsOffset As Integer
-        Dim select0 As String = GetXmlValue(_xmlConfigFile, WEEKINDEX_GMTFILETIME)
-        Dim ndh As Integer = GetXmlInt(_xmlConfigFile, NEWDAY_HOUR_TAG, 0)
+        Dim select0 As String = GetNodeText(_xmlConfigFile, WEEKINDEX_GMTFILETIME)
+        Dim ndh As Integer = GetNodeInteger(_xmlConfigFile, NEWDAY_HOUR_TAG, 0)
 
         Try
             ' Starts at midnight of the reference day, plus any configured offset.
@@ -219,10 +219,10 @@ Partial Public Class CBridgeTrader
         Dim oVersionDoc As New XmlDocument
         Dim compatibleVersion As Boolean = False
         Dim ret$ = ""
-        Dim versionFromServer$ = _connector.Version(s, ret$)
+        Dim versionFromServer$ = BTConnector.Version(s, ret$)
         Try
             oVersionDoc.LoadXml(versionFromServer$)
-            _BridgeTraderVersion = GetXmlValue(oVersionDoc, AVERSIONBYBRIDGE_TAG)
+            _BridgeTraderVersion = GetNodeText(oVersionDoc, AVERSIONBYBRIDGE_TAG)
 
             If Len(_BridgeTraderVersion) > 0 Then
                 Dim split1$() = Split(_BridgeTraderVersion$, ".")
@@ -287,33 +287,33 @@ Partial Public Class CBridgeTrader
         Dim oLocaleF As New XmlDocument
         Try
             ' Empty input fetches the locale XML from the connector.
-            If Len(s$) = 0 Then s$ = _connector.Locales
+            If Len(s$) = 0 Then s$ = BTConnector.Locales
             oLocaleF.LoadXml(s$)
 
             Dim aLanguageItem As System.Xml.XmlNode
 
 
             ' Each child of the first root node becomes one locale. If there are none,
-            ' _MultiLanguage keeps its previous contents.
+            ' m_bridgeTraderLocales keeps its previous contents.
             For Each aLanguageItem In oLocaleF.ChildNodes(0).ChildNodes
                 If ii = 0 Then
-                    ReDim _MultiLanguage(0)
+                    ReDim m_bridgeTraderLocales(0)
                 Else
-                    ReDim Preserve _MultiLanguage(ii)
+                    ReDim Preserve m_bridgeTraderLocales(ii)
                 End If
 
                 oTerminal = New CLocale
 
-                oTerminal.Country = GetXmlValue(aLanguageItem, COUNTRY_TAG, "")
+                oTerminal.Country = GetNodeText(aLanguageItem, COUNTRY_TAG, "")
 
-                selectedLanguage = GetXmlValue(aLanguageItem, TERMINALLANGUAGE_TAG, "")
+                selectedLanguage = GetNodeText(aLanguageItem, TERMINALLANGUAGE_TAG, "")
                 If selectedLanguage = "" Then
                     selectedLanguage = ""
                 End If
 
                 oTerminal.Language = selectedLanguage
 
-                _MultiLanguage(ii) = oTerminal
+                m_bridgeTraderLocales(ii) = oTerminal
 
                 ' ii is a Short, so more than 32767 items overflows. As with any error, the
                 ' failure is only logged and earlier entries stay loaded.

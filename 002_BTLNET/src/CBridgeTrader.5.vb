@@ -2,12 +2,12 @@ Imports System.IO
 Imports System.Net
 Imports System.Reflection
 Imports BridgeTraderInterfaces
-Imports BridgeTraderInterfaces.modBridgeTraderHelper
-Imports MidebexLogger
+Imports BTLNET.modBridgeTraderHelper
+Imports ElsymLogger
 
 Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTrader, IDisposable, IBTConnector
     ''' <summary>
-    ''' Byte count of each BeginRead; state.BufferRead must hold at least this many bytes.
+    ''' Byte count of each BeginRead; state.myBuffer must hold at least this many bytes.
     ''' </summary>
     Private Const BUFSIZ As Integer = 1024
 
@@ -104,20 +104,20 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
             End Try
         End If
 
-        Dim state As New btlUserState()
+        Dim state As New CBTAsyncState()
         state.WebReq = request
         request.BeginGetResponse(New AsyncCallback(AddressOf btl.ResponseCallback), state)
         requestStart = Now()
         ' Polls every 5 ms until the callback marks the state finished or lngTimeout_ms has passed
         ' since BeginGetResponse. For a POST, the time spent writing the body is not counted here.
-        Do While Not state.eventCBridgeStateFinishedGetWebPage And Now().Subtract(requestStart).TotalMilliseconds <= lngTimeout_ms
+        Do While Not state.Completed And Now().Subtract(requestStart).TotalMilliseconds <= lngTimeout_ms
             System.Threading.Thread.Sleep(5)
         Loop
 
         Try
             ' If no body was stored, ToString throws here. An error is raised only when the
             ' callback recorded no exception of its own; otherwise the status checks below decide.
-            Result = state.GetWebPageByServer.ToString()
+            Result = state.myData.ToString()
             Dim endTime As DateTime = Now()
             ' Despite the name, this holds milliseconds.
             Dim secondsElapsed As Integer = CInt(endTime.Subtract(startTime).TotalMilliseconds)
@@ -131,7 +131,7 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
             End If
             btl.RecordTiming("", "connect", method.ToString(), URI, secondsElapsed)
         Catch ex As Exception
-            If state.objException Is Nothing Then
+            If state.LastError Is Nothing Then
                 btl.Write1Lvl("GetWebPage#5-mainError = ex ", ex, LogLevel.Level1)
                 btl.RecordException("", ex.Message, False)
                 Err.Raise(vbObjectError + 10001, ERR_SOURCE, NO_BT_WEB_PAGE)
@@ -140,13 +140,13 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
 
         ' A 404 is logged but not raised, so Result, which may be empty, still goes on to the
         ' error-tag check.
-        If Not state.objException Is Nothing AndAlso state.objStatusCode <> HttpStatusCode.NotFound Then
-            btl.Write1Lvl("GetWebPage#6-objStatusCode " & state.objStatusCode.ToString() & " webException.Response", state.objException, LogLevel.Level1)
-            btl.RecordException("", state.objException.Message, False)
-            Err.Raise(vbObjectError + 10001, ERR_SOURCE, NO_BT_WEB_PAGE & ": " & state.objException.Message)
-        ElseIf Not state.objException Is Nothing Then
-            btl.RecordException("", state.objException.Message, False)
-            btl.Write1Lvl("status code Result ", state.objException, LogLevel.Level1)
+        If Not state.LastError Is Nothing AndAlso state.objStatusCode <> HttpStatusCode.NotFound Then
+            btl.Write1Lvl("GetWebPage#6-objStatusCode " & state.objStatusCode.ToString() & " webException.Response", state.LastError, LogLevel.Level1)
+            btl.RecordException("", state.LastError.Message, False)
+            Err.Raise(vbObjectError + 10001, ERR_SOURCE, NO_BT_WEB_PAGE & ": " & state.LastError.Message)
+        ElseIf Not state.LastError Is Nothing Then
+            btl.RecordException("", state.LastError.Message, False)
+            btl.Write1Lvl("status code Result ", state.LastError, LogLevel.Level1)
         End If
 
         If Left(Result.Trim(), Len(PAGE_ERROR_TAG)) = PAGE_ERROR_TAG Then
@@ -157,7 +157,7 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
     End Function
 
     Private Sub ResponseCallback(ByVal asResult As IAsyncResult)
-        Dim state As btlUserState = DirectCast(asResult.AsyncState, btlUserState)
+        Dim state As CBTAsyncState = DirectCast(asResult.AsyncState, CBTAsyncState)
         Dim streamResponse As Stream
 
         Try
@@ -165,12 +165,12 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
             state.objStatusCode = response.StatusCode
             'Get the stream object containing the HTML response.
             streamResponse = response.GetResponseStream()
-            state.StreamResponse = streamResponse
+            state.mySourceStream = streamResponse
             'Begin the Asynchronous read operation.  ReadCallback will be called with
             'the same state object that was passed in.
-            streamResponse.BeginRead(state.BufferRead, 0, BUFSIZ, New AsyncCallback(AddressOf ReadCallBack), state)
+            streamResponse.BeginRead(state.myBuffer, 0, BUFSIZ, New AsyncCallback(AddressOf ReadCallBack), state)
         Catch ex As Exception
-            state.objException = ex
+            state.LastError = ex
             If TypeOf ex Is WebException Then
                 '  In this case an exception occurred where data is coming back over
                 '  a valid connection to the server.  For example, a 404.
@@ -186,7 +186,7 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
             End If
             ' Set last, so the waiting loop already sees the exception and status code. On success
             ' this flag is not set here; the read path continues.
-            state.eventCBridgeStateFinishedGetWebPage = True
+            state.Completed = True
         End Try
     End Sub
 

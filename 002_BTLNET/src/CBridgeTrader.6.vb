@@ -58,7 +58,7 @@ Partial Public Class CBridgeTrader
         ' No resolver, so external DTDs and entities are not fetched.
         m_xdConf.XmlResolver = Nothing
         ' An empty string falls back to the remote TabPrivs text.
-        If Len(s) = 0 Then s = m_btlRemote.TabPrivs
+        If Len(s) = 0 Then s = BTConnector.TabPrivs
         m_xdConf.LoadXml(s)
     End Sub
 
@@ -114,11 +114,11 @@ Partial Public Class CBridgeTrader
                 ClientOrdersID = s.ClientOrdersID
             End If
             ' If s is Nothing the key stays Guid.Empty.
-            If m_dictWaitingRequests.ContainsKey(ClientOrdersID) Then
-                With m_dictWaitingRequests.Item(ClientOrdersID)
+            If m_waitHandles.ContainsKey(ClientOrdersID) Then
+                With m_waitHandles.Item(ClientOrdersID)
                     ' The result is stored before Set so the woken waiter can find it.
-                    m_dictProcessedRequests(ClientOrdersID) = s
-                    m_dictWaitingRequests.Remove(s.ClientOrdersID)
+                    m_orders(ClientOrdersID) = s
+                    m_waitHandles.Remove(s.ClientOrdersID)
                     .Set()
                 End With
             End If
@@ -155,7 +155,7 @@ Partial Public Class CBridgeTrader
                 ' The wait handle is registered before the remote call, so a result that arrives
                 ' before WaitOne still finds it, and the AutoResetEvent stays set until waited on.
                 mreWakeup = New System.Threading.AutoResetEvent(False)
-                m_dictWaitingRequests.Item(s.ClientOrdersID) = mreWakeup
+                m_waitHandles.Item(s.ClientOrdersID) = mreWakeup
             End If
             CType(s, COrders).PerformanceLabel &= ""
             RemotingClient.ExecuteAsync(s)
@@ -163,8 +163,8 @@ Partial Public Class CBridgeTrader
                 If mreWakeup.WaitOne(Timeout, False) Then
                     ' TryGetValue writes through the ByRef parameter, so the caller gets back the
                     ' processed collection instead of the one it sent.
-                    If m_dictProcessedRequests.TryGetValue(s.ClientOrdersID, s) Then
-                        m_dictProcessedRequests.Remove(s.ClientOrdersID)
+                    If m_orders.TryGetValue(s.ClientOrdersID, s) Then
+                        m_orders.Remove(s.ClientOrdersID)
                     Else
                         PrintLog("", ElsymLogger.LogLevel.[Error], False)
                         Throw New Exception("")

@@ -44,9 +44,9 @@ Partial Public Class CBridgeTrader
 
                 If TypeOf order Is IOrderOpenOption Or TypeOf order Is IOrderOpenSpot Then
                     Dim ordOpen As IOrderOpen = CType(order, IOrderOpen)
-                    tmp = tmp & ",""OrderType"":" & QWDdXdzMUjmlCdQJziEqBtuZYwtS(ordOpen.OrderType, ordOpen.TimeInForce)
+                    tmp = tmp & ",""OrderType"":" & ToPositionType(ordOpen.OrderType, ordOpen.TimeInForce)
                     tmp = tmp & ",""Symbol"":""" & ordOpen.Symbol
-                    tmp = tmp & """,""RequestedPrice"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordOpen.RequestedPrice, 0)
+                    tmp = tmp & """,""RequestedPrice"":" & modBridgeTraderHelper.FormatNullableDouble(ordOpen.RequestedPrice, 0)
                     tmp = tmp & ",""Quantity"":" & ordOpen.Quantity
                     tmp = tmp & ",""PersonNumber"":""" & ordOpen.PersonNumber
                     tmp = tmp & """,""BuySell"":" & ordOpen.BuyIndicator
@@ -63,17 +63,17 @@ Partial Public Class CBridgeTrader
                     ' A contingent stop is sent only when its TimeInForce is nonzero. The same
                     ' holds for the limit below.
                     If ordOpen.ContingentStop.TimeInForce <> 0 Then
-                        tmp = tmp & ",""StopTimeInForce"":" & QWDdXdzMUjmlCdQJziEqBtuZYwtS(BridgeTraderOrderType.Stop, ordOpen.ContingentStop.TimeInForce)
-                        tmp = tmp & ",""StopPrice"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordOpen.ContingentStop.RequestedPrice, 0)
+                        tmp = tmp & ",""StopTimeInForce"":" & ToPositionType(BridgeTraderOrderType.Stop, ordOpen.ContingentStop.TimeInForce)
+                        tmp = tmp & ",""StopPrice"":" & modBridgeTraderHelper.FormatNullableDouble(ordOpen.ContingentStop.RequestedPrice, 0)
                     End If
 
                     If ordOpen.ContingentLimit.TimeInForce <> 0 Then
-                        tmp = tmp & ",""LimitTimeInForce"":" & QWDdXdzMUjmlCdQJziEqBtuZYwtS(BridgeTraderOrderType.Limit, ordOpen.ContingentLimit.TimeInForce)
-                        tmp = tmp & ",""LimitPrice"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordOpen.ContingentLimit.RequestedPrice, 0)
+                        tmp = tmp & ",""LimitTimeInForce"":" & ToPositionType(BridgeTraderOrderType.Limit, ordOpen.ContingentLimit.TimeInForce)
+                        tmp = tmp & ",""LimitPrice"":" & modBridgeTraderHelper.FormatNullableDouble(ordOpen.ContingentLimit.RequestedPrice, 0)
                     End If
 
                     If ordOpen.CommissionOverride.HasValue Then
-                        tmp = tmp & ",""Commission"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordOpen.CommissionOverride, 0)
+                        tmp = tmp & ",""Commission"":" & modBridgeTraderHelper.FormatNullableDouble(ordOpen.CommissionOverride, 0)
                     End If
 
                     If ordOpen.ClerkOverride IsNot Nothing AndAlso ordOpen.ClerkOverride.Length > 0 Then
@@ -82,7 +82,7 @@ Partial Public Class CBridgeTrader
 
                     ' Nothing maps to -1 and is left out, while an override of 0 is still sent.
                     If ordOpen.ContractSizeOverride.GetValueOrDefault(-1) >= 0 Then
-                        tmp = tmp & ",""ContractSizeOverride"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordOpen.ContractSizeOverride, 0)
+                        tmp = tmp & ",""ContractSizeOverride"":" & modBridgeTraderHelper.FormatNullableDouble(ordOpen.ContractSizeOverride, 0)
                     End If
 
                     If TypeOf order Is IOrderOpenSpot Then
@@ -92,9 +92,9 @@ Partial Public Class CBridgeTrader
 
                     If TypeOf order Is IOrderOpenOption Then
                         Dim ordOrderOptionItem As IOrderOpenOption = CType(order, IOrderOpenOption)
-                        tmp = tmp & ",""Strike"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordOrderOptionItem.Strike, 0)
+                        tmp = tmp & ",""Strike"":" & modBridgeTraderHelper.FormatNullableDouble(ordOrderOptionItem.Strike, 0)
                         tmp = tmp & ",""OptionType"":" & ordOrderOptionItem.OptionType
-                        tmp = tmp & ",""ExpireDate"":""" & modBridgeTraderHelper.pUrMHSUjmWlSsbhqtVhtmQfmvJZt(ordOrderOptionItem.ExpireDate)
+                        tmp = tmp & ",""ExpireDate"":""" & modBridgeTraderHelper.DateToText(ordOrderOptionItem.ExpireDate)
                         tmp = tmp & """"
                         tmp = tmp & vbCrLf
                         If ordOrderOptionItem.HedgeType <> 0 Then
@@ -106,13 +106,13 @@ Partial Public Class CBridgeTrader
                     If TypeOf s Is IOrdersGroupClose Then
                         tmp = tmp & ",""GroupNumber"":""" & CType(s, IOrdersGroupClose).GroupNumber
                     End If
-                    tmp = tmp & ",""OrderType"":" & QWDdXdzMUjmlCdQJziEqBtuZYwtS(CType(s, IOrdersClose).OrderType, CType(s, IOrdersClose).TimeInForce)
+                    tmp = tmp & ",""OrderType"":" & ToPositionType(CType(s, IOrdersClose).OrderType, CType(s, IOrdersClose).TimeInForce)
                     tmp = tmp & vbCrLf
                     If Not modBridgeTraderHelper.IsNullOrWhiteSpace(CType(s, IOrdersClose).ClerkOverride) Then
                         tmp = tmp & ",""GroupOrderNumberOverride"":""" & CType(s, IOrdersClose).ClerkOverride.Trim()
                     End If
                     If CType(s, IOrdersClose).CommissionOverride.HasValue Then
-                        tmp = tmp & ",""GroupCommissionOverride"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(CType(s, IOrdersClose).CommissionOverride, 0)
+                        tmp = tmp & ",""GroupCommissionOverride"":" & modBridgeTraderHelper.FormatNullableDouble(CType(s, IOrdersClose).CommissionOverride, 0)
                     End If
 
                     For Each closeItem As IOrder In CType(s, IEnumerable)
@@ -125,7 +125,7 @@ Partial Public Class CBridgeTrader
                             Else
                                 tmp = tmp & ","
                             End If
-                            tmp = tmp & "}" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(itemClose.RequestedPrice, 0)
+                            tmp = tmp & "}" & modBridgeTraderHelper.FormatNullableDouble(itemClose.RequestedPrice, 0)
                             tmp = tmp & "},"
                         ElseIf TypeOf closeItem Is IOrderCancel Then
                             Dim itemCancel As IOrderCancel = CType(closeItem, IOrderCancel)
@@ -138,9 +138,9 @@ Partial Public Class CBridgeTrader
 
                 ElseIf TypeOf order Is IOrderClose Then
                     Dim ordClose As IOrderClose = CType(order, IOrderClose)
-                    tmp = tmp & ",""OrderType"":" & QWDdXdzMUjmlCdQJziEqBtuZYwtS(ordClose.OrderType, ordClose.TimeInForce)
+                    tmp = tmp & ",""OrderType"":" & ToPositionType(ordClose.OrderType, ordClose.TimeInForce)
                     tmp = tmp & vbCrLf
-                    tmp = tmp & ",""RequestedPrice"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordClose.RequestedPrice, 0) & ",""MarketPrice"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordClose.RequestedPrice, 0)
+                    tmp = tmp & ",""RequestedPrice"":" & modBridgeTraderHelper.FormatNullableDouble(ordClose.RequestedPrice, 0) & ",""MarketPrice"":" & modBridgeTraderHelper.FormatNullableDouble(ordClose.RequestedPrice, 0)
                     If ordClose.Quantity.HasValue Then
                         tmp = tmp & ",""Quantity"":" & ordClose.Quantity
                     End If
@@ -149,7 +149,7 @@ Partial Public Class CBridgeTrader
                         tmp = tmp & ",""OrderNumberOverride"":""" & ordClose.ClerkOverride.Trim()
                     End If
                     If ordClose.CommissionOverride.HasValue Then
-                        tmp = tmp & ",""CommissionOverride"":" & modBridgeTraderHelper.ocLqHawJtSWFptPRuIBvnmuQBEsx(ordClose.CommissionOverride, 0)
+                        tmp = tmp & ",""CommissionOverride"":" & modBridgeTraderHelper.FormatNullableDouble(ordClose.CommissionOverride, 0)
                     End If
 
                 ElseIf TypeOf order Is IOrderCancel Then
@@ -162,7 +162,7 @@ Partial Public Class CBridgeTrader
                 Else
                     ' An unknown order type raises here. The Catch below turns it into this
                     ' order's stored error.
-                    Err.Raise(-2147211493, modBridgeTraderHelper.jmSFPtgZfwXPVpHPgNzaxJrjMMKq, modBridgeTraderHelper.fLfgMYgxYDvIkGJokQwNNsFZNKVHA, Nothing, Nothing)
+                    Err.Raise(-2147211493, modBridgeTraderHelper.ErrorSource, modBridgeTraderHelper.UnsupportedOrderTypeMessage, Nothing, Nothing)
                 End If
 
                 If (order.ExtraData.Count > 0) Then
@@ -188,11 +188,11 @@ Partial Public Class CBridgeTrader
 
                 SetState("ExecuteOrders request: [***" & tmp.Substring(("[" & SessionID).Length), LogLevel.LOGLEVEL_ERROR, True)
 
-                str = uIpepTsWggNfpbKuyezqboGoLgRaA(Me.SiteURL, modBridgeTraderHelper.zpNovIthjGjwonTDhSIksRAnckWy, tmp, modBridgeTraderHelper.btlGetPost.btGET, Me.Timeout, "", True)
+                str = GetWebPage(Me.SiteURL, modBridgeTraderHelper.bt_ExecuteOrders, tmp, modBridgeTraderHelper.btlGetPost.btGET, Me.Timeout, "", True)
                 SetState("ExecuteOrders response: " & str, LogLevel.LOGLEVEL_ERROR, True)
             Catch ex As Exception
                 SetState("ExecuteOrders failed", LogLevel.LOGLEVEL_ERROR, False)
-                fOTrdanwpsYfkjnXIwNlxKjYdmXA("ExecuteOrders", ex, LogLevel.LOGLEVEL_ERROR)
+                LogException("ExecuteOrders", ex, LogLevel.LOGLEVEL_ERROR)
                 exc = ex
             End Try
             ' This runs for every order, including failed ones. On failure str is still "" and exc

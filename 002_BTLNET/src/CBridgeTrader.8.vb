@@ -35,7 +35,7 @@ Partial Public Class CBridgeTrader
         Dim iPos As Integer
         Dim _sw As DateTime
 
-        Dim Port As Integer = modBridgeTraderHelper.GetNodeInteger(Me.m_xPrivs, modBridgeTraderHelper.NODE_NOTIFY_PORT, 0)
+        Dim Port As Integer = modBridgeTraderHelper.GetNodeInteger(Me.m_xdConf, modBridgeTraderHelper.NODE_NOTIFY_PORT, 0)
 
         Dim natv As System.Collections.Generic.List(Of System.Uri)
         Dim p As System.Uri
@@ -97,7 +97,7 @@ Partial Public Class CBridgeTrader
     Public Function ServerDateTime() As Date Implements IBridgeTrader.ServerDateTime
         ' Throws instead of returning a default when no remoting client exists.
         If Me.m_btRemote Is Nothing Then Throw New Exception("The remoting client is not connected.")
-        Return Me.m_btRemote.GetBTServerDateTime
+        Return Me.m_btRemote.ServerTime()
     End Function
 
 
@@ -105,7 +105,7 @@ Partial Public Class CBridgeTrader
         Dispose(True)
         ' Cleared after Dispose(True). From then on the Record methods find no stats recorder.
         Me.m_btConnector = Nothing
-        Me.m_btStat = Nothing
+        Me.m_appStats = Nothing
     End Sub
 
     Private Sub Dispose(ByVal isDisposing As Boolean)
@@ -116,9 +116,9 @@ Partial Public Class CBridgeTrader
         ' CFXCalendar here, or the cast throws.
         If isDisposing Then
             Me.LogData("Dispose Implementation: Logout", LogLevel.Exception, False)
-            Call IBridgeTrader_Logout()
+            Call Logout()
             Me.LogData("Dispose Implementation: Calendar", LogLevel.Exception, False)
-            RemoveHandler CType(Me.Calendar, MelneVio.CFXCalendar).FXDays.DaysReloaded, AddressOf Me.FXDays_DaysReloaded
+            RemoveHandler CType(Me.Calendar, MelneVio.CFXCalendar).FXDays.DaysReloaded, AddressOf Me.GetAndApplyCalendar
         End If
 
         ' Each resource is released in its own Try, so one failure is logged and the rest are
@@ -151,14 +151,14 @@ Partial Public Class CBridgeTrader
             End Try
         End If
 
-        If Not Me.m_Prices Is Nothing Then
+        If Not Me.m_melneVio Is Nothing Then
             Try
                 Me.LogData("Dispose Implementation: remoteprices disposing", LogLevel.Exception, False)
-                CType(Me.m_Prices, IxroLor.IRemotingClient).Dispose()
+                CType(Me.m_melneVio, IxroLor.IRemotingClient).Dispose()
             Catch ex As Exception
-                Me.LogException("EvtaTroTrader.Dispose(m_Prices)", ex, LogLevel.Exception)
+                Me.LogException("EvtaTroTrader.Dispose(m_melneVio)", ex, LogLevel.Exception)
             End Try
-            Me.m_Prices = Nothing
+            Me.m_melneVio = Nothing
         End If
         Me.LogData("Dispose Implementation: END", LogLevel.Exception, False)
 
@@ -194,36 +194,36 @@ Partial Public Class CBridgeTrader
             sData = sUSERID & UserID & sPWD & System.Web.HttpUtility.UrlEncode(Password)
         End If
 
-        Return Me.HttpPost(Me.SiteURL, modBridgeTraderHelper.sLOGIN, sData, modBridgeTraderHelper.btlGetPost.btlPOST, Me.Timeout, "", True)
+        Return Me.GetWebPage(Me.SiteURL, modBridgeTraderHelper.sLOGIN, sData, modBridgeTraderHelper.btlGetPost.btlPOST, Me.Timeout, "", True)
 
     End Function
 
 
     Public Function Locales() As String Implements IBTConnector.Locales
-        Return IBridgeTrader_GetPage(modBridgeTraderHelper.bt_Locales, "")
+        Return GetPage(modBridgeTraderHelper.bt_Locales, "")
     End Function
 
     Public Function Version(ByVal Host As String, ByRef HostOut As String) As String Implements IBTConnector.Version
-        Return Me.HttpPost(Host, modBridgeTraderHelper.bt_Version, "", modBridgeTraderHelper.btlGetPost.btlGET, Me.Timeout, HostOut, True)
+        Return Me.GetWebPage(Host, modBridgeTraderHelper.bt_Version, "", modBridgeTraderHelper.btlGetPost.btlGET, Me.Timeout, HostOut, True)
     End Function
 
     Private Function Logoff() As String Implements IBTConnector.Logoff
-        Return IBridgeTrader_GetPage(modBridgeTraderHelper.bt_Logoff, sSESSIONID & Me.SessionID)
+        Return GetPage(modBridgeTraderHelper.bt_Logoff, sSESSIONID & Me.SessionID)
     End Function
 
     Private Function TabPrivs() As String Implements IBTConnector.TabPrivs
-        Return IBridgeTrader_GetPage(modBridgeTraderHelper.bt_TabPrivs, sSESSIONID & Me.SessionID)
+        Return GetPage(modBridgeTraderHelper.bt_TabPrivs, sSESSIONID & Me.SessionID)
     End Function
 
     Private Function Reports() As String Implements IBTConnector.Reports
-        Return IBridgeTrader_GetPage(modBridgeTraderHelper.bt_Reports, sSESSIONID & Me.SessionID & sALL)
+        Return GetPage(modBridgeTraderHelper.bt_Reports, sSESSIONID & Me.SessionID & sALL)
     End Function
 
     Friend Function BridgeTraderReport(ByVal ReportName As String, ByVal UserID As String, ByVal _Date As Date, ByVal ReportCoverage As BridgeTraderReportCoverages) As String
         Dim sCoverage As String
         Dim sDate As String
 
-        sCoverage = modBridgeTraderHelper.BridgeTraderReportCoverage(ReportCoverage)
+        sCoverage = modBridgeTraderHelper.ReportCoverageName(ReportCoverage)
         ' The server takes the date as eight digits, year then month then day, zero-padded.
         ' Reports are always requested as XML.
         sDate = Microsoft.VisualBasic.Format(_Date, "yyyyMMdd")
@@ -245,8 +245,8 @@ Partial Public Class CBridgeTrader
     End Function
 
     Public Sub RecordException(ByVal ScreenName As String, ByVal exMessage As String, ByVal Fatal As Boolean) Implements IBridgeTrader.RecordException
-        If Me.m_btStat IsNot Nothing Then
-            Me.m_btStat.RecordException(ScreenName, exMessage, Fatal)
+        If Me.m_appStats IsNot Nothing Then
+            Me.m_appStats.RecordException(ScreenName, exMessage, Fatal)
         ElseIf Fatal Then
             If Not Me.m_btRemote Is Nothing Then
                 Me.m_btRemote.Disconnect(False)
@@ -259,9 +259,9 @@ Partial Public Class CBridgeTrader
         Dim ex As Exception
         ' With no stats recorder the call does nothing. A recorder failure is logged, not
         ' rethrown.
-        If Not Me.m_btStat Is Nothing Then
+        If Not Me.m_appStats Is Nothing Then
             Try
-                Me.m_btStat.RecordTiming(ScreenName, Category, Variable, Label, Time_ms)
+                Me.m_appStats.RecordTiming(ScreenName, Category, Variable, Label, Time_ms)
             Catch ex
                 Me.LogException("BridgeTraderx4ah:RecordTiming failed (Category:'" & Category & "')", ex, LogLevel.Exception)
             End Try
@@ -281,14 +281,14 @@ Partial Public Class CBridgeTrader
     End Sub
 
     Public Sub RecordScreenView(ByVal ScreenName As String, ByVal Width As Integer, ByVal Height As Integer) Implements IBridgeTrader.RecordScreenView
-        If Not Me.m_btStat Is Nothing Then
-            Me.m_btStat.RecordScreenView(ScreenName, Width, Height)
+        If Not Me.m_appStats Is Nothing Then
+            Me.m_appStats.RecordScreenView(ScreenName, Width, Height)
         End If
     End Sub
 
     Public Sub RecordEvent(ByVal ScreenName As String, ByVal Category As String, ByVal Action As String, ByVal Label As String, ByVal Value As Integer) Implements IBridgeTrader.RecordEvent
-        If Not Me.m_btStat Is Nothing Then
-            Me.m_btStat.RecordEvent(ScreenName, Category, Action, Label, Value)
+        If Not Me.m_appStats Is Nothing Then
+            Me.m_appStats.RecordEvent(ScreenName, Category, Action, Label, Value)
         End If
     End Sub
 
@@ -306,19 +306,19 @@ Partial Public Class CBridgeTrader
             OptionType = IxroLor.fxbOptionType.FXB_OPTION_CALL
         End If
 
-        Return GetOptionQuote(Me.m_Prices, AccountNumber, Symbol, ExpirationDate, CutTime, OptionType, Strike, Nothing)
+        Return GetOptionQuote(Me.m_melneVio, AccountNumber, Symbol, ExpirationDate, CutTime, OptionType, Strike, Nothing)
     End Function
     Private Sub IBridgeTrader_QuoteCancel(ByVal ClientOrdersID As System.Guid) Implements BridgeTraderInterfaces.IBridgeTrader.QuoteCancel
-        Me.m_btRemote.QuoteCancel(ClientOrdersID)
+        Me.m_btRemote.CancelQuote(ClientOrdersID)
     End Sub
 
     Private Sub IBridgeTrader_QuoteRequest(ByVal orders As BridgeTraderInterfaces.IOrders) Implements BridgeTraderInterfaces.IBridgeTrader.QuoteRequest
-        Me.QuoteRequest(orders, Nothing)
+        Me.IBridgeTrader_QuoteRequest(orders, Nothing)
     End Sub
 
 
     Private Sub IBridgeTrader_QuoteRequest(ByVal orders As BridgeTraderInterfaces.IOrders, ByVal QuoteRequestOptions As System.Collections.Hashtable) Implements BridgeTraderInterfaces.IBridgeTrader.QuoteRequest
-        Me.m_btRemote.QuoteRequest(orders, QuoteRequestOptions)
+        Me.m_btRemote.RequestQuote(orders, QuoteRequestOptions)
     End Sub
 
     Friend Sub OnQuoteResponse(ByRef e As BridgeTraderInterfaces.QuoteResponseEventArgs)

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Threading
 Imports BridgeTraderInterfaces
-Imports MidebexLogger
+Imports ElsymLogger
 
 <System.Runtime.InteropServices.ProgId("BTLNET.CBridgeTrader")>
 Public Partial Class CBridgeTrader
@@ -141,8 +141,8 @@ Public Partial Class CBridgeTrader
                 Try
                     ' Substring(0, 1) takes the drive letter of the system folder, e.g. "C" from
                     ' "C:\Windows\system32"; the helpers add ":\" or ":" themselves.
-                    serial = GetVolumeSerialNumber(Environment.SystemDirectory.Substring(0, 1))
-                    freeCode = GetVolumeFree(Environment.SystemDirectory.Substring(0, 1))
+                    serial = GetVolumeSerialNumber((Environment.SystemDirectory & "/").Substring(0, 1))
+                    freeCode = GetVolumeFree((Environment.SystemDirectory & "/").Substring(0, 1))
                     ' Example: serial 1234567 and 512110190592 total bytes give
                     ' "1234567-512110190592". The serial is read into a signed Integer, so it can
                     ' also print with a leading minus.
@@ -237,7 +237,7 @@ Public Partial Class CBridgeTrader
     ''' </summary>
     Private ReadOnly Property BaseCurrency() As String Implements IBridgeTrader.BaseCurrency
         Get
-            Return GetSettingsFromXML(m_xml, SettingAccountBaseCurrency)
+            Return GetNodeText(m_xml, SettingAccountBaseCurrency)
         End Get
     End Property
 
@@ -254,26 +254,26 @@ Public Partial Class CBridgeTrader
 
     Private ReadOnly Property GroupNumber() As Integer Implements IBridgeTrader.GroupNumber
         Get
-            Return GetSettingsFromXMLAsInt(m_xml, SettingAccountsGroupNumber)
+            Return GetNodeInteger(m_xml, SettingAccountsGroupNumber)
         End Get
     End Property
 
     Private ReadOnly Property CanGroupTrade() As Boolean Implements IBridgeTrader.CanGroupTrade
         Get
-            Return GetSettingsFromXMLAsBoolean(m_xml, SettingFeaturesGroupTrade)
+            Return GetNodeBoolean(m_xml, SettingFeaturesGroupTrade)
         End Get
     End Property
 
     Private ReadOnly Property CanOverrideCommission() As Boolean Implements IBridgeTrader.CanOverrideCommission
         Get
-            Return GetSettingsFromXMLAsBoolean(m_xml, SettingFeaturesOverrideCommissionForOrderEntry)
+            Return GetNodeBoolean(m_xml, SettingFeaturesOverrideCommissionForOrderEntry)
         End Get
     End Property
 
     Private ReadOnly Property CanTradeCash() As Boolean Implements IBridgeTrader.CanTradeCash
         Get
             ' If either test fails, the getter ends without Return and yields the default False.
-            If GetSettingsFromXMLAsBoolean(m_xml, SettingFeaturesTradeCash) Then
+            If GetNodeBoolean(m_xml, SettingFeaturesTradeCash) Then
                 If Me.TraderType = BridgeTraderTraderTypes.TraderTypeDealer Then
                     Return True
                 End If
@@ -283,7 +283,7 @@ Public Partial Class CBridgeTrader
 
     Private ReadOnly Property CanTradeForOthers() As Boolean Implements IBridgeTrader.CanTradeForOthers
         Get
-            If GetSettingsFromXMLAsBoolean(m_xml, SettingFeaturesTradeCash) Then
+            If GetNodeBoolean(m_xml, SettingFeaturesTradeCash) Then
                 If Me.PersonType = BridgeTraderPersonTypes.PersonTypeAdministrator Then
                     Return True
                 End If
@@ -301,7 +301,7 @@ Public Partial Class CBridgeTrader
 
     Private ReadOnly Property CanTradeOptions() As Boolean Implements IBridgeTrader.CanTradeOptions
         Get
-            If GetSettingsFromXMLAsBoolean(m_xml, SettingFeaturesTradeOptions) Then
+            If GetNodeBoolean(m_xml, SettingFeaturesTradeOptions) Then
                 If Me.TraderType = BridgeTraderTraderTypes.TraderTypeEquity Then
                     Return True
                 End If
@@ -312,14 +312,14 @@ Public Partial Class CBridgeTrader
     Private ReadOnly Property CashRoundingLength() As Integer Implements IBridgeTrader.CashRoundingLength
         Get
             REM Return default value zero for non-cash countries.
-            Return GetSettingsFromXMLAsInt(m_xml, SettingAccountCashTradeRounding, 0)
+            Return GetNodeInteger(m_xml, SettingAccountCashTradeRounding, 0)
         End Get
     End Property
 
     Private ReadOnly Property CompanyID() As Integer Implements IBridgeTrader.CompanyID
         Get
             REM Return code of a non-existing company if not defined.
-            Return GetSettingsFromXMLAsInt(m_xml, SettingAccountsCompanyID, -99)
+            Return GetNodeInteger(m_xml, SettingAccountsCompanyID, -99)
         End Get
     End Property
 
@@ -331,44 +331,44 @@ Public Partial Class CBridgeTrader
 
     Private ReadOnly Property DisableOpenSellOptions() As Boolean Implements IBridgeTrader.DisableOpenSellOptions
         Get
-            Return GetSettingsFromXMLAsBoolean(m_xml, SettingFeaturesDisableOpenSellOptions)
+            Return GetNodeBoolean(m_xml, SettingFeaturesDisableOpenSellOptions)
         End Get
     End Property
 
     Private ReadOnly Property IsDealer() As Boolean Implements IBridgeTrader.IsDealer
         Get
-            Return GetSettingsFromXMLAsBoolean(m_xml, SettingFeaturesDealer)
+            Return GetNodeBoolean(m_xml, SettingFeaturesDealer)
         End Get
     End Property
 
     Public ReadOnly Property IsDemo As Boolean Implements IBridgeTrader.IsDemo
         Get
-            Return GetSettingsFromXMLAsBoolean(m_xml, SettingAccountIsDemo)
+            Return GetNodeBoolean(m_xml, SettingAccountIsDemo)
         End Get
     End Property
 
     Private ReadOnly Property MarginPercentMaintenance() As Double Implements IBridgeTrader.MarginPercentMaintenance
         Get
-            Return GetSettingsFromXMLAsDouble(m_xml, SettingAccountMarginPercentMaintenance)
+            Return GetNodeDouble(m_xml, SettingAccountMarginPercentMaintenance)
         End Get
     End Property
 
     Private ReadOnly Property MarginPercentMinimum() As Double Implements IBridgeTrader.MarginPercentMinimum
         Get
-            Return GetSettingsFromXMLAsDouble(m_xml, SettingAccountMarginPercentMinimum)
+            Return GetNodeDouble(m_xml, SettingAccountMarginPercentMinimum)
         End Get
     End Property
 
     Private ReadOnly Property MaxCommission() As Double Implements IBridgeTrader.MaxCommission
         Get
-            Return GetSettingsFromXMLAsDouble(m_xml, SettingAccountsMaxCommission)
+            Return GetNodeDouble(m_xml, SettingAccountsMaxCommission)
         End Get
     End Property
 
     Private ReadOnly Property MaxOrderQuantity() As Integer Implements IBridgeTrader.MaxOrderQuantity
         Get
             REM Return zero if not defined.
-            Return GetSettingsFromXMLAsInt(m_xml, SettingAccountsMaxOrderQuantity)
+            Return GetNodeInteger(m_xml, SettingAccountsMaxOrderQuantity)
         End Get
     End Property
 
@@ -383,13 +383,13 @@ Public Partial Class CBridgeTrader
 
     Private ReadOnly Property OfficeNumber() As String Implements IBridgeTrader.OfficeNumber
         Get
-            Return GetSettingsFromXML(m_xml, SettingAccountOfficeNumber)
+            Return GetNodeText(m_xml, SettingAccountOfficeNumber)
         End Get
     End Property
 
     Private ReadOnly Property PersonLevel() As Integer Implements IBridgeTrader.PersonLevel
         Get
-            Return GetSettingsFromXMLAsInt(m_xml, SettingAccountsReportCategoryLevel)
+            Return GetNodeInteger(m_xml, SettingAccountsReportCategoryLevel)
         End Get
     End Property
 
@@ -397,25 +397,25 @@ Public Partial Class CBridgeTrader
         Get
             ' The stored integer is cast without a range check, so an unknown value passes through
             ' as an undefined enum member.
-            Return CType(GetSettingsFromXMLAsInt(m_xml, SettingAccountsPersonType), BridgeTraderPersonTypes)
+            Return CType(GetNodeInteger(m_xml, SettingAccountsPersonType), BridgeTraderPersonTypes)
         End Get
     End Property
 
     Private ReadOnly Property PremiumChartsDownloadURL() As String Implements IBridgeTrader.PremiumChartsDownloadURL
         Get
-            Return GetSettingsFromXML(m_xml, SettingPremiumChartsDownloadURL)
+            Return GetNodeText(m_xml, SettingPremiumChartsDownloadURL)
         End Get
     End Property
 
     Private ReadOnly Property PremiumChartsLogin() As String Implements IBridgeTrader.PremiumChartsLogin
         Get
-            Return GetSettingsFromXML(m_xml, SettingPremiumChartsLogin)
+            Return GetNodeText(m_xml, SettingPremiumChartsLogin)
         End Get
     End Property
 
     Private ReadOnly Property PremiumChartsPassword() As String Implements IBridgeTrader.PremiumChartsPassword
         Get
-            Return GetSettingsFromXML(m_xml, SettingPremiumChartsPassword)
+            Return GetNodeText(m_xml, SettingPremiumChartsPassword)
         End Get
     End Property
 End Class

@@ -7,33 +7,33 @@ Public Class CFXBStats
     Private _stats As List(Of CFXBStat) = New List(Of CFXBStat)
     Private _trader As IBridgeTrader
     Private _readyToSend As Boolean
-    Private _identity As GlVkoWDpEZyMypVQcQthbYcqfClk = Nothing
+    Private _identity As CFXBStatsCache = Nothing
 
-    Friend Class GlVkoWDpEZyMypVQcQthbYcqfClk
-        Public ReadOnly gKSEcAcwlwEUMfWiPFcfLdkyVQlxA As String
-        Public ReadOnly aisEHyLEiMCKsuPIzJiEwdaxLNuB As String
-        Public ReadOnly pdOcylrwYrFiHHQaAOtvCnWERTOdB As String
-        Public ReadOnly RRoBMPkbSPsCaLYZKwRvhUUSTXGeA As String
-        Public ReadOnly HPtTEYDbcKcJAYZHvirkGkeRKbsx As String
-        Public ReadOnly FpqjvPSQwfToHtOpPcCbjgLtcEbP As String
-        Public ReadOnly VFdnRnpRzadZaPBJRKxWQIdOebyq As String
-        Public ReadOnly UgnFxYKUkfmpNrLzqTXesApmHmHgA As Date
-        Public ReadOnly YzMyfqyjmVxQXdKWAzsCIIXSNgHF As String
-        Public ReadOnly IhpXoAIhKPfTEkoXeAxiBynrkfgfb As String
-        Public ReadOnly JyddokHUiunmOHsgRXrsAADuAExcA As String
+    Friend Class CFXBStatsCache
+        Public ReadOnly UserAgent As String
+        Public ReadOnly AppName As String
+        Public ReadOnly ScreenRes As String
+        Public ReadOnly ColorDepth As String
+        Public ReadOnly ClientID As String
+        Public ReadOnly UserID As String
+        Public ReadOnly Locale As String
+        Public ReadOnly EventDate As Date
+        Public ReadOnly AppVersion As String
+        Public ReadOnly Domain As String
+        Public ReadOnly AccountType As String
 
         Public Sub New(ByVal s As String, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As String, ByVal dr As String, ByVal ds As Date, ByVal dt As String, ByVal du As String, ByVal dv As String)
-            gKSEcAcwlwEUMfWiPFcfLdkyVQlxA = s
-            aisEHyLEiMCKsuPIzJiEwdaxLNuB = bm
-            pdOcylrwYrFiHHQaAOtvCnWERTOdB = bt
-            RRoBMPkbSPsCaLYZKwRvhUUSTXGeA = [by]
-            HPtTEYDbcKcJAYZHvirkGkeRKbsx = [as]
-            VFdnRnpRzadZaPBJRKxWQIdOebyq = dr
-            FpqjvPSQwfToHtOpPcCbjgLtcEbP = [do]
-            UgnFxYKUkfmpNrLzqTXesApmHmHgA = ds
-            YzMyfqyjmVxQXdKWAzsCIIXSNgHF = dt
-            IhpXoAIhKPfTEkoXeAxiBynrkfgfb = du
-            JyddokHUiunmOHsgRXrsAADuAExcA = dv
+            UserAgent = s
+            AppName = bm
+            ScreenRes = bt
+            ColorDepth = [by]
+            ClientID = [as]
+            Locale = dr
+            UserID = [do]
+            EventDate = ds
+            AppVersion = dt
+            Domain = du
+            AccountType = dv
         End Sub
 
     End Class
@@ -55,7 +55,7 @@ Public Class CFXBStats
     Public Sub New(ByVal s As String, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As String, ByVal dr As String, ByVal ds As Date, ByVal dt As String, ByVal du As String, ByVal dv As String)
         _trader = Nothing
         ' Without a trader, every recorded stat is built from this read-only identity record.
-        _identity = New GlVkoWDpEZyMypVQcQthbYcqfClk(s, [by], [as], bm, bt, [do], dr, ds, dt, du, dv)
+        _identity = New CFXBStatsCache(s, [by], [as], bm, bt, [do], dr, ds, dt, du, dv)
 
         ' No login step follows in this mode, so the buffer counts as ready at once.
         _readyToSend = True
@@ -152,7 +152,7 @@ Public Class CFXBStats
         End SyncLock
     End Function
     Private Function SerializeCore(ByVal clearStats As Boolean) As String
-        Dim st = modBridgeTraderHelper.syydRIjBirDmxIZBdXiXlDWOjkHO(Me, GetType(CFXBStats), modBridgeTraderHelper.NAMvCdXWzbLXIIdqjQQxZmtGYeQK(), True)
+        Dim st = modBridgeTraderHelper.SerializeWithKnownTypes(Me, GetType(CFXBStats), modBridgeTraderHelper.GetStatTypes(), True)
         ' Clearing comes after serializing, so the returned string still holds every stat that was
         ' buffered.
         If clearStats Then _stats.Clear()
@@ -161,7 +161,7 @@ Public Class CFXBStats
     Public Shared Function Deserialize(ByVal str As String) As CFXBStats
         ' Only the "stats" member is restored. The trader and identity stay Nothing, and
         ' ReadyToSend is False.
-        Return CType(modBridgeTraderHelper.zhwzTMMJPsnDuZnzOtAKKYZqFcos(str, GetType(CFXBStats), modBridgeTraderHelper.NAMvCdXWzbLXIIdqjQQxZmtGYeQK()), CFXBStats)
+        Return CType(modBridgeTraderHelper.DeserializeDataContract(str, GetType(CFXBStats), modBridgeTraderHelper.GetStatTypes()), CFXBStats)
     End Function
     Public Sub RefreshStatsPostLogin()
         SyncLock CType(_stats, ICollection).SyncRoot
@@ -196,7 +196,7 @@ Public Class CFXBStatScreenView
         ' "1280x720", and a zero leaves WindowSize Nothing.
         If bm > 0 And bt > 0 Then WindowSize = CStr(bm) & "x" & CStr(bt)
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As String, ByVal bm As Integer, ByVal bt As Integer)
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As String, ByVal bm As Integer, ByVal bt As Integer)
         MyBase.New(s, [as])
         ScreenName = [as]
         If bm > 0 And bt > 0 Then WindowSize = CStr(bm) & "x" & CStr(bt)
@@ -215,7 +215,7 @@ Public Class CFXBStatSession
         MyBase.New(s, "start_session")
         isSessionStart = [as]
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As Boolean)
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As Boolean)
         MyBase.New(s, "end_session")
         isSessionStart = [as]
     End Sub
@@ -237,7 +237,7 @@ Public Class CFXBStatTiming
         Label = [by]
         Time_ms = [do]
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As Integer)
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As Integer)
         MyBase.New(s, [as])
         Category = bm
         Variable = bt
@@ -258,7 +258,7 @@ Public Class CFXBStatPageView
         MyBase.New(s, bm)
         LocationPath = [as]
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.GlVkoWDpEZyMypVQcQthbYcqfClk, ByVal [as] As String, ByVal bm As String)
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As String, ByVal bm As String)
         MyBase.New(s, bm)
         LocationPath = [as]
     End Sub

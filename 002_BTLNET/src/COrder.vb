@@ -41,7 +41,7 @@ Imports System.Runtime.Serialization
     ''' This never returns Nothing. Reading it creates an empty dictionary, which
     ''' PrepareForSerialization turns back into Nothing.
     ''' </summary>
-    <JsonIgnore()> Public ReadOnly Property ExtraData As Dictionary(Of String, String)
+    <JsonIgnore()> Public ReadOnly Property ExtraData As Dictionary(Of String, String) Implements IOrder.ExtraData
         Get
             If _extraData Is Nothing Then
                 _extraData = New Dictionary(Of String, String)
@@ -112,12 +112,12 @@ Imports System.Runtime.Serialization
     Friend Function Serialize(formatted As Boolean) As String
         ' This changes the order itself: empty extra data and unset contingent legs are cleared.
         PrepareForSerialization()
-        Return modBridgeTraderHelper.SerializeObject(Me, GetType(COrder), modBridgeTraderHelper.GetKnownTypes(), formatted)
+        Return modBridgeTraderHelper.SerializeWithKnownTypes(Me, GetType(COrder), modBridgeTraderHelper.GetOrderTypes(), formatted)
     End Function
 
     Friend Function Deserialize(json As String) As Object
         ' This returns a new object and leaves this instance unchanged. CType throws if the result
         ' is not a COrder.
-        Return CType(modBridgeTraderHelper.DeserializeObject(json, GetType(COrder), modBridgeTraderHelper.GetKnownTypes()), COrder)
+        Return CType(modBridgeTraderHelper.DeserializeDataContract(json, GetType(COrder), modBridgeTraderHelper.GetOrderTypes()), COrder)
     End Function
 End Class

@@ -80,19 +80,19 @@ Imports Newtonsoft.Json.Converters
     Friend Sub LoadXMLInner(s As String, x As String)
         Select Case s
             Case "activity_success"
-                _success = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _success = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
             Case "activity_success_text"
                 _successText = x
                 Exit Sub
             Case "transaction_number"
-                _transactionNumber = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _transactionNumber = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
             Case "settled_price"
                 ' A Nothing value leaves the price null, so JSON omits settled_price and
                 ' SettledPrice reads 0.
                 If x IsNot Nothing Then
-                    _settledPrice = modBridgeTraderHelper.SafeGetDouble(x, 0)
+                    _settledPrice = modBridgeTraderHelper.ParseDouble(x, 0)
                 Else
                     _settledPrice = Nothing
                 End If
@@ -105,39 +105,39 @@ Imports Newtonsoft.Json.Converters
                 Exit Sub
 
             Case "requested_min"
-                _reqMin = modBridgeTraderHelper.SafeGetDouble(x, 0)
+                _reqMin = modBridgeTraderHelper.ParseDouble(x, 0)
                 Exit Sub
 
             Case "requested_max"
-                _reqMax = modBridgeTraderHelper.SafeGetDouble(x, 0)
+                _reqMax = modBridgeTraderHelper.ParseDouble(x, 0)
                 Exit Sub
 
             Case "group_transaction_number"
-                _groupTransactionNumber = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _groupTransactionNumber = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
 
 
             Case "valid_strike"
-                _strike = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _strike = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
 
             Case "decimal_places"
-                _decimalPlaces = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _decimalPlaces = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
 
             Case "open_group_order_number"
-                _openGroupOrderNumber = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _openGroupOrderNumber = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
 
             Case "person_number"
-                _personNumber = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _personNumber = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
 
             Case "currency_symbol"
                 _currency = x
                 Exit Sub
             Case "open_order_number"
-                _openOrderNumber = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _openOrderNumber = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
             Case "client_order_id"
                 _clientOrderId = x
@@ -152,7 +152,7 @@ Imports Newtonsoft.Json.Converters
                 End If
                 Exit Sub
             Case "buyind"
-                _buyInd = modBridgeTraderHelper.SafeGetInteger(x, 0)
+                _buyInd = modBridgeTraderHelper.ParseInteger(x, 0)
                 Exit Sub
             Case "lp_name"
                 ' Empty values never overwrite a name that is already set, so the last non-empty

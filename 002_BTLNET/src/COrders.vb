@@ -104,11 +104,11 @@ Public Class COrders
             Call Order.Serialize()
         Next
 
-        Return modBridgeTraderHelper.Serialize(Me, GetType(COrders), modBridgeTraderHelper.serializationTypes, useXML)
+        Return modBridgeTraderHelper.SerializeWithKnownTypes(Me, GetType(COrders), modBridgeTraderHelper.GetOrderTypes(), useXML)
     End Function
 
     Public Function Deserialize(ByVal str As String) As Object
-        Return CType(modBridgeTraderHelper.Deserialize(str, GetType(COrders), modBridgeTraderHelper.serializationTypes), IOrders)
+        Return CType(modBridgeTraderHelper.DeserializeDataContract(str, GetType(COrders), modBridgeTraderHelper.GetOrderTypes()), IOrders)
     End Function
 
     Public Sub AddToUnknownResults(ByRef orderResult As BridgeTraderInterfaces.IOrderResult)
@@ -231,26 +231,26 @@ Public Class COrders
 
                 If wasFound Then
                     If Not forHedge Then
-                        DirectCast(ord, COrder).AddOrderResult(orderResult)
+                        DirectCast(ord, COrder).SetExecutionResult(orderResult)
                         If TypeOf ord Is IOrderOpenOptionMultileg Then
                             ' A second result is built from the same node so the leg gets its own
                             ' object, separate from the one attached to the whole order.
                             legResult = Me.CreateIOrderResulFromXML(node, orderException)
-                            DirectCast(ord.ExecutionResult, COrderResult).SetExceptionMessageToResult("legresult", Nothing)
-                            DirectCast(ord.ExecutionResult, COrderResult).SetExceptionMessageToResult("multileg", "Yes")
-                            DirectCast(ord.ExecutionResult, COrderResult).SetExceptionMessageToResult("legstatus", "pending")
+                            DirectCast(ord.ExecutionResult, COrderResult).LoadXMLInner("legresult", Nothing)
+                            DirectCast(ord.ExecutionResult, COrderResult).LoadXMLInner("multileg", "Yes")
+                            DirectCast(ord.ExecutionResult, COrderResult).LoadXMLInner("legstatus", "pending")
                             ' Only the first leg without a result receives it, so each result node
                             ' fills one leg.
                             For Y = 0 To DirectCast(ord, IOrderOpenOptionMultileg).Count - 1
                                 leg = DirectCast(ord, IOrderOpenOptionMultileg)(Y)
                                 If leg.ExecutionResult Is Nothing Then
-                                    DirectCast(leg, COrderOptionLeg).SetLegResult(legResult)
+                                    DirectCast(leg, COrderOptionLeg).SetExecutionResult(legResult)
                                     Exit For
                                 End If
                             Next
                         End If
                     ElseIf TypeOf ord Is IOrderOpenOption Then
-                        DirectCast(ord, COrderOpenOption).SetHedgeResult(orderResult)
+                        DirectCast(ord, COrderOpenOption).tmpSetHedgeResult(orderResult)
                     ElseIf TypeOf ord Is IOrderOpenOptionMultileg Then
                         DirectCast(ord, COrderOpenOptionMultileg).SetHedgeResult(orderResult)
                     End If
@@ -272,7 +272,7 @@ Public Class COrders
 
         If Not node Is Nothing Then
             Try
-                DirectCast(result, COrderResult).ReadXML(node)
+                DirectCast(result, COrderResult).LoadXMLNode(node)
             Catch ex As Exception
                 e = ex
             End Try
@@ -296,9 +296,9 @@ Public Class COrders
         ' This check compares message text, so it only fires for the exact message built when the
         ' input is empty and no exception was given.
         If Not orderException Is Nothing AndAlso orderException.Message = _noResultsMessage Then
-            DirectCast(result, COrderResult).SetExceptionMessageToResult("status", "noresult")
+            DirectCast(result, COrderResult).LoadXMLInner("status", "noresult")
         ElseIf result.OpenOrderNumber = result.TransactionNumber Then
-            DirectCast(result, COrderResult).SetExceptionMessageToResult("opening", "Yes")
+            DirectCast(result, COrderResult).LoadXMLInner("opening", "Yes")
         End If
 
         Return result
@@ -360,7 +360,7 @@ Public Class COrders
         ' ResetResults also requires COrder items, and it clears the unknown results back to
         ' Nothing.
         For Each ord As COrder In _Msgs
-            ord.ResetAll()
+            ord.ClearExecutionResult()
         Next
     End Sub
 

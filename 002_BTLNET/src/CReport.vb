@@ -21,7 +21,7 @@ Public Class CReport
 
     Private ReadOnly Property AllowEnterPersonNumber() As Boolean Implements IReport.AllowEnterPersonNumber
         Get
-            Return btlXmlGetElementContentBoolean(mXmlNode, XML_NODE_REPORT_ALLOW_ENTER_PERSON_NUMBER, False)
+            Return GetNodeBoolean(mXmlNode, XML_NODE_REPORT_ALLOW_ENTER_PERSON_NUMBER, False)
         End Get
     End Property
 
@@ -32,7 +32,7 @@ Public Class CReport
             Dim lngValue As Short
             Dim strValue As String
             Dim strRetVal As String = ""
-            strValue = btlXmlGetElementContentString(mXmlNode, XML_NODE_REPORT_DEFAULT_PERSON_NUMBER, "")
+            strValue = GetNodeText(mXmlNode, XML_NODE_REPORT_DEFAULT_PERSON_NUMBER, "")
             If IsNumeric(strValue) Then lngValue = CShort(strValue)
             ' This test runs first. When the caller's PersonType number equals the setting, UserID
             ' wins even if the setting is 2 or 3. Any other unmatched value returns "".
@@ -55,32 +55,32 @@ Public Class CReport
 
     Private ReadOnly Property Hidden() As Boolean Implements IReport.Hidden
         Get
-            Return btlXmlGetElementContentBoolean(mXmlNode, XML_NODE_REPORT_HIDDEN, False)
+            Return GetNodeBoolean(mXmlNode, XML_NODE_REPORT_HIDDEN, False)
         End Get
     End Property
 
     Private WriteOnly Property SetHidden() As Boolean
         Set(ByVal Value As Boolean)
             ' IIf evaluates both constants and returns Object, hence the CStr.
-            btlXmlSetElementContent(mXmlNode, XML_NODE_REPORT_HIDDEN, CStr(IIf(Value, XML_TRUE, XML_FALSE)))
+            SetNodeText(mXmlNode, XML_NODE_REPORT_HIDDEN, CStr(IIf(Value, XML_TRUE, XML_FALSE)))
         End Set
     End Property
 
     Private ReadOnly Property ID() As String Implements IReport.ID
         Get
-            Return btlXmlGetElementContentString(mXmlNode, XML_NODE_REPORT_ID, "")
+            Return GetNodeText(mXmlNode, XML_NODE_REPORT_ID, "")
         End Get
     End Property
 
     Private ReadOnly Property Name() As String Implements IReport.Name
         Get
-            Return btlXmlGetElementContentString(mXmlNode, XML_NODE_REPORT_NAME, "")
+            Return GetNodeText(mXmlNode, XML_NODE_REPORT_NAME, "")
         End Get
     End Property
 
     Private ReadOnly Property ServletTarget() As String Implements IReport.ServletTarget
         Get
-            Return btlXmlGetElementContentString(mXmlNode, XML_NODE_REPORT_SERVLET_TARGET, "")
+            Return GetNodeText(mXmlNode, XML_NODE_REPORT_SERVLET_TARGET, "")
         End Get
     End Property
 
@@ -96,14 +96,14 @@ Public Class CReport
             Case BridgeTraderReportCoverages.EntireDateCoverageAvailable
                 strDateCoverageValue = XML_NODE_REPORT_ENTIRE_DATE_COVERAGE
         End Select
-        Return btlXmlGetElementContentBoolean(mXmlNode, strDateCoverageValue, False)
+        Return GetNodeBoolean(mXmlNode, strDateCoverageValue, False)
     End Function
 
     Private Function GetQueryString(ByVal reportCoverage As BridgeTraderReportCoverages, ByVal personNumber As String, ByVal dateRequested As Date) As String Implements IReport.GetQueryString
         Dim strQueryString As String
         ' Building stops here when the report's XML does not enable the requested coverage.
         If Not DateCoverageAvailable(reportCoverage) Then
-            Err.Raise(-2147211500, _
+            Err.Raise(-2147211500, ERR_SOURCE, _
                       ERROR_DESCRIPTION_QUERY_STRING_NOT_CORRECT_FOR_DATA_RETRIVAL_ON_DISPLAY, _
                       HELP_FILE_NAME)
         End If
@@ -130,7 +130,7 @@ Public Class CReport
 
         strQueryString = strQueryString + DELIMIT_SERVLET_TARGET + ServletTarget
 
-        Dim strTag As String = btlXmlGetElementContentString(mXmlNode, XML_NODE_REPORT_TAG, "")
+        Dim strTag As String = GetNodeText(mXmlNode, XML_NODE_REPORT_TAG, "")
         ' And does not short-circuit, so ServletTarget is read from the XML even when there is no
         ' tag. This condition must match the one in GetReportResults.
         If strTag.Length > 0 And Not ServletTarget.Equals(SERVLET_TARGET_COMMAND) Then
@@ -149,7 +149,7 @@ Public Class CReport
         Dim strQueryString As String = GetQueryString(reportCoverage, personNumber, dateRequested)
         ' The report view is appended only here, so GetQueryString's own result never contains it.
         strQueryString = strQueryString + DELIMIT_REPORT_VIEW + REPORT_VIEW
-        Dim strTag As String = btlXmlGetElementContentString(mXmlNode, XML_NODE_REPORT_TAG, "")
+        Dim strTag As String = GetNodeText(mXmlNode, XML_NODE_REPORT_TAG, "")
         ' CType throws InvalidCastException if the object passed to Init is not a CBridgeTrader.
         Dim objBridgeTrader As CBridgeTrader = CType(mCBridgeTrader, CBridgeTrader)
         ' Tagged, non-command reports are fetched by GET from the fixed servlet. Otherwise the

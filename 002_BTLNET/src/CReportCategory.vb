@@ -59,10 +59,10 @@ Public Class CReportCatCol
                 Dim f As String
                 ' If the lookup throws, rc stays Nothing and a new category is created below.
                 Try
-                    f = LireAttribut(XN, AttrReportGroup, "")
+                    f = GetAttributeText(XN, AttrReportGroup, "")
                     If pReportCats.Contains(f) Then
                         If Not pReportCats(f) Is Nothing Then
-                            rc = pReportCats(LireAttribut(XN, AttrReportGroup, ""))
+                            rc = pReportCats(GetAttributeText(XN, AttrReportGroup, ""))
                         End If
                     End If
                 Catch ex As Exception
@@ -70,9 +70,9 @@ Public Class CReportCatCol
                 ' A node without a group attribute goes to the category keyed by an empty string.
                 If rc Is Nothing Then
                     rc = New CReportCategory
-                    pReportCats.Add(rc, LireAttribut(XN, AttrReportGroup, ""))
-                    rc.prvID = LireAttribut(XN, AttrReportGroup, "")
-                    rc.prvName = LireAttribut(XN, AttrReportGroupName, "")
+                    pReportCats.Add(rc, GetAttributeText(XN, AttrReportGroup, ""))
+                    rc.prvID = GetAttributeText(XN, AttrReportGroup, "")
+                    rc.prvName = GetAttributeText(XN, AttrReportGroupName, "")
                 End If
                 CType(CType(rc, IReportCategory).Reports, CReportCol).AjouterRapport(XN, bt)
                 ' Reset so the next node looks up its own category.
@@ -175,10 +175,10 @@ Public Class CReportCol
     Friend Sub AjouterRapport(ByRef XN As XmlNode, ByVal bt As BridgeTraderInterfaces.IBridgeTrader)
         ' Nodes without a report ID are skipped. A repeated ID makes Collection.Add throw, which
         ' ends the loop in Rafraichir.
-        If Len(LireAttribut(XN, AttrReportID, "")) > 0 Then
+        If Len(GetAttributeText(XN, AttrReportID, "")) > 0 Then
             Dim rep As New CReport
             ' Added before Init, so the report stays in the collection even if Init throws.
-            Me.pReports.Add(rep, LireAttribut(XN, AttrReportID, ""))
+            Me.pReports.Add(rep, GetAttributeText(XN, AttrReportID, ""))
             rep.Init(XN, bt)
         End If
     End Sub

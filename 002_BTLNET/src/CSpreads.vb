@@ -97,15 +97,15 @@ Public Class CSpreads
                     AddSpread(iMarketPlace, sSymbol, c)
                 ElseIf i.Name = "SpreadList" Then
                     soChangesMade = True
-                    iMarketPlace = CInt(GetNodeValue(i, "MarketPlace", "0"))
-                    sSymbol = GetNodeValue(i, "Symbol", "")
+                    iMarketPlace = CInt(GetNodeText(i, "MarketPlace", "0"))
+                    sSymbol = GetNodeText(i, "Symbol", "")
                     For Each j As XmlNode In i.ChildNodes
                         Dim d As New spSpread
                         With d
-                            d.sAccountNumber = GetNodeValue(j, "AccountNumber", "")
-                            d.oTransactionType = CType(CInt(GetNodeValue(j, "TransactionTypes", -1)), BridgeTraderInterfaces.BridgeTraderTxnTypes)
-                            d.dSpotAskSpread = Double.Parse(GetNodeValue(j, "FwAskSpreadSpot", "0"), CultureInfo.InvariantCulture)
-                            d.dSpotBidSpread = Double.Parse(GetNodeValue(j, "FwBidSpreadSpot", "0"), CultureInfo.InvariantCulture)
+                            d.sAccountNumber = GetNodeText(j, "AccountNumber", "")
+                            d.oTransactionType = CType(CInt(GetNodeText(j, "TransactionTypes", -1)), BridgeTraderInterfaces.BridgeTraderTxnTypes)
+                            d.dSpotAskSpread = Double.Parse(GetNodeText(j, "FwAskSpreadSpot", "0"), CultureInfo.InvariantCulture)
+                            d.dSpotBidSpread = Double.Parse(GetNodeText(j, "FwBidSpreadSpot", "0"), CultureInfo.InvariantCulture)
                             AddSpread(iMarketPlace, sSymbol, d)
                         End With
                     Next

@@ -6,7 +6,7 @@ Imports System.Reflection
 Imports System.Runtime.Serialization
 Imports System.Text
 Imports BridgeTraderInterfaces
-Imports MidebexLogger
+Imports ElsymLogger
 Imports MelneVio
 Imports IxroLor
 Imports Newtonsoft.Json
@@ -126,6 +126,10 @@ Public Module modBridgeTraderHelper
     Public Enum btlGetPost
         btlGET
         btlPOST
+        btGET = btlGET
+        POST = btlPOST
+        btlGetForScript = btlGET
+        btlPostForScript = btlPOST
     End Enum
 #End Region
 
@@ -187,6 +191,7 @@ Public Module modBridgeTraderHelper
     'e torna il danodo
     Friend Function FindParentNodeByText(ByRef xmldoc As XmlDocument, strPath As String, strNodeText As String) As XmlNode
         Dim selectedNode As XmlNode = Nothing
+        Dim x As Integer
         Dim oNodes As XmlNodeList
         oNodes = xmldoc.SelectNodes(strPath)
 
@@ -202,7 +207,7 @@ Public Module modBridgeTraderHelper
     End Function
 
     'da informazioni
-    Friend Sub SetNodeText(ByRef xmlNode As XmlNode, strPath, varValue)
+    Friend Sub SetNodeText(ByRef xmlNode As XmlNode, strPath As String, varValue As Object)
         If Not xmlNode Is Nothing Then
             Dim x As XmlNode
             x = xmlNode.SelectSingleNode(strPath)
@@ -225,7 +230,7 @@ Public Module modBridgeTraderHelper
     End Function
 
     'overload
-    Friend Function GetNodeText(ByRef xmlDoc As XmlDocument, strPath) As String
+    Friend Function GetNodeText(ByRef xmlDoc As XmlDocument, strPath As String) As String
         Try
             If xmlDoc IsNot Nothing Then
                 ' FirstChild is the XML declaration when the document has one, so only absolute
@@ -241,7 +246,7 @@ Public Module modBridgeTraderHelper
     End Function
 
     'legge una informazione
-    Friend Function GetNodeInnerXml(ByRef xmlNode As XmlNode, strPath, Optional strDefaultValue As String = "") As String
+    Friend Function GetNodeInnerXml(ByRef xmlNode As XmlNode, strPath As String, Optional strDefaultValue As String = "") As String
         Dim x As XmlNode
         GetNodeInnerXml = strDefaultValue
         If Not xmlNode Is Nothing Then
@@ -253,7 +258,7 @@ Public Module modBridgeTraderHelper
     End Function
 
     'legge una informazione
-    Friend Function GetNodeText(ByRef xmlNode As XmlNode, strPath, Optional strDefaultValue As String = "") As String
+    Friend Function GetNodeText(ByRef xmlNode As XmlNode, strPath As String, Optional strDefaultValue As String = "") As String
         Dim x As XmlNode
         GetNodeText = strDefaultValue
         If Not xmlNode Is Nothing Then
@@ -265,7 +270,7 @@ Public Module modBridgeTraderHelper
     End Function
 
     'legge una informazione
-    Friend Function GetNodeInteger(ByRef xmlDoc As XmlDocument, strPath, Optional notused As Integer = Nothing) As Integer
+    Friend Function GetNodeInteger(ByRef xmlDoc As XmlDocument, strPath As String, Optional notused As Integer = Nothing) As Integer
         Dim i As Integer
         ' NumberStyles.Any lets "12.0" parse as 12, but "12.5" fails and returns notused, which
         ' defaults to 0.
@@ -276,7 +281,7 @@ Public Module modBridgeTraderHelper
         End If
     End Function
 
-    Friend Function GetNodeBoolean(ByRef xmlDoc As XmlDocument, strPath, Optional notused As Boolean = Nothing) As Boolean
+    Friend Function GetNodeBoolean(ByRef xmlDoc As XmlDocument, strPath As String, Optional notused As Boolean = Nothing) As Boolean
         Try
             Return GetNodeBoolean(xmlDoc.FirstChild, strPath, notused)
         Catch ex As Exception
@@ -284,7 +289,7 @@ Public Module modBridgeTraderHelper
         End Try
     End Function
 
-    Friend Function GetNodeBoolean(ByRef xmlNode As XmlNode, strPath, Optional notused As Boolean = Nothing) As Boolean
+    Friend Function GetNodeBoolean(ByRef xmlNode As XmlNode, strPath As String, Optional notused As Boolean = Nothing) As Boolean
         Dim dummy As String
         GetNodeBoolean = notused
         dummy = GetNodeText(xmlNode, strPath, "")
@@ -299,7 +304,7 @@ Public Module modBridgeTraderHelper
     End Function
 
     'legge una informazione
-    Friend Function GetNodeDouble(ByRef xmlDoc As XmlDocument, strPath, Optional notused As Double = Nothing) As Double
+    Friend Function GetNodeDouble(ByRef xmlDoc As XmlDocument, strPath As String, Optional notused As Double = Nothing) As Double
         Try
             Return GetNodeDouble(xmlDoc.FirstChild, strPath, notused)
         Catch ex As Exception
@@ -307,7 +312,7 @@ Public Module modBridgeTraderHelper
         End Try
     End Function
 
-    Friend Function GetNodeDouble(ByRef xmlNode As XmlNode, strPath, Optional notused As Double = Nothing) As Double
+    Friend Function GetNodeDouble(ByRef xmlNode As XmlNode, strPath As String, Optional notused As Double = Nothing) As Double
         Dim i As Double
         ' NumberStyles.Any with the invariant culture treats ',' as a thousands separator, so
         ' "1.5" gives 1.5 while "1,5" gives 15.
@@ -396,10 +401,10 @@ Public Module modBridgeTraderHelper
             ' differs from the declared one. Reading it back needs the same binder and handling
             ' settings.
             [set].TypeNameHandling = TypeNameHandling.Auto
-            [set].SerializationBinder = New dhRZZSvjhBQCFQZhqHBkEuUhFUEw
+            [set].SerializationBinder = New TypeNameSerializationBinder
             ' The JSON text is passed through this call with True before it is returned.
             ' DeserializeDataContract reverses it with False, so both sides must change together.
-            Return dhRZZSvjhBQCFQZhqHBkEuUhFUEw.cCqBXXgxGrQsuBQvrtDRQrqtaRsB(Newtonsoft.Json.JsonConvert.SerializeObject(s, type, [set]), True)
+            Return TypeNameSerializationBinder.RStrip(Newtonsoft.Json.JsonConvert.SerializeObject(s, type, [set]), True)
         End If
     End Function
 
@@ -415,10 +420,10 @@ Public Module modBridgeTraderHelper
         ' or '[' is read as JSON, and any other text is read as DataContract XML.
         If Not String.IsNullOrEmpty(s) AndAlso (s.TrimStart().StartsWith("{") OrElse s.TrimStart().StartsWith("[")) Then
             'json
-            s = dhRZZSvjhBQCFQZhqHBkEuUhFUEw.cCqBXXgxGrQsuBQvrtDRQrqtaRsB(s, False)
+            s = TypeNameSerializationBinder.RStrip(s, False)
             Dim [set] As New JsonSerializerSettings()
             [set].TypeNameHandling = TypeNameHandling.Auto
-            [set].SerializationBinder = New dhRZZSvjhBQCFQZhqHBkEuUhFUEw
+            [set].SerializationBinder = New TypeNameSerializationBinder
             ' ReadAhead accepts $type anywhere inside an object, not only as its first property.
             [set].MetadataPropertyHandling = MetadataPropertyHandling.ReadAhead
             obj = Newtonsoft.Json.JsonConvert.DeserializeObject(s, type, [set])
@@ -858,5 +863,220 @@ Public Module modBridgeTraderHelper
 
 #End Region
 
+#Region "Protocol constants"
+    ' The names the server and this library share: HTTP paths and parameters, the XML of the
+    ' login, settings, tab, locale, version, report-list, person and configuration answers, and
+    ' the report query string. A server answering this library uses the same values.
+
+    ' HTTP transport (GetWebPage): site URL & URI_Sep & path; cookies are set for the host after
+    ' the scheme; every request carries seed & milliseconds since 2000-01-01.
+    Public Const URI_Sep As String = "/"
+    Public Const bt_page As String = "http://"
+    Public Const bt_page_bt_web As String = "https://"
+    Public Const seed As String = "seed="
+    Public Const Bridge_Trader As String = "BridgeTrader/"
+
+    ' HTTP paths.
+    Public Const sLOGIN As String = "login"
+    Public Const bt_Version As String = "version"
+    Public Const bt_Locales As String = "locales"
+    Public Const bt_Logoff As String = "logoff"
+    Public Const bt_TabPrivs As String = "tabprivs"
+    Public Const bt_Reports As String = "reports"
+    Public Const BTOWAPDCGETPERSON As String = "getperson"
+    Public Const bt_ExecuteOrders As String = "executeorders"
+    Public Const SERVLET_BT_TRILLION_LINK As String = "servlets/report"
+    Public Const SERVLET_BT_TRILLION_LINKB As String = "servlets/"
+
+    ' Form parameters: userid=user&password=pwd (or userid=session id), sessionid=id[&all=1].
+    Public Const sUSERID As String = "userid="
+    Public Const sPWD As String = "&password="
+    Public Const sSESSIONID As String = "sessionid="
+    Public Const sALL As String = "&all=1"
+
+    ' A page whose text starts with this is an error page.
+    Public Const PAGE_ERROR_TAG As String = "<error>"
+
+    ' Login answer: <login><session><user_id/><session_id/><user_info>(user info XML, HTML
+    ' encoded)</user_info><page_layout_def>(tab XML, HTML encoded)</page_layout_def></session></login>
+    Public Const USER_ID_XPATH As String = "//user_id"
+    Public Const SESSION_ID_XPATH As String = "//session_id"
+
+    ' User info XML: one element per value, anywhere under the root.
+    Public Const BTUSERID As String = "//user_id"
+    Public Const BTSESSIONID As String = "//session_id"
+    Public Const BTURL As String = "//site_url"
+    Public Const BTTYPE As String = "//trader_type"
+    Public Const SITENAME As String = "//site_name"
+    Public Const CHATURL As String = "//chat_url"
+    Public Const CHATSUPPORTID As String = "//chat_support_id"
+    Public Const OPTIONSWORKSURL As String = "//optionsworks_url"
+    Public Const OPTIONSWORKSNAME As String = "//optionsworks_name"
+    Public Const EXCHANGERATES As String = "//use_exchange_rate"
+    Public Const ASISMS As String = "//ask_above_bid_is_minimum_spread"
+    Public Const PRICINGSERVER As String = "//pricing_server"
+    Public Const PRICINGSERVERPORT As String = "//pricing_server_port"
+    Public Const PRICINGSERVER0 As String = "//pricing_server0"
+    Public Const PRICINGSERVER0PORT As String = "//pricing_server0_port"
+    Public Const NEWDAY_HOUR_TAG As String = "//new_day_hour"
+    Public Const WEEKINDEX_GMTFILETIME As String = "//new_day_offset"
+    Public Const SettingAccountBaseCurrency As String = "//account/base_currency"
+    Public Const SettingAccountCashTradeRounding As String = "//account/cash_trade_rounding"
+    Public Const SettingAccountIsDemo As String = "//account/is_demo"
+    Public Const SettingAccountMarginPercentMaintenance As String = "//account/margin_percent_maintenance"
+    Public Const SettingAccountMarginPercentMinimum As String = "//account/margin_percent_minimum"
+    Public Const SettingAccountOfficeNumber As String = "//account/office_number"
+    Public Const SettingAccountsCompanyID As String = "//account/company_id"
+    Public Const SettingAccountsGroupNumber As String = "//account/group_number"
+    Public Const SettingAccountsMaxCommission As String = "//account/max_commission"
+    Public Const SettingAccountsMaxOrderQuantity As String = "//account/max_order_quantity"
+    Public Const SettingAccountsPersonType As String = "//account/person_type"
+    Public Const SettingAccountsReportCategoryLevel As String = "//account/person_level"
+    Public Const SettingFeaturesDealer As String = "//features/dealer"
+    Public Const SettingFeaturesDisableOpenSellOptions As String = "//features/disable_open_sell_options"
+    Public Const SettingFeaturesGroupTrade As String = "//features/group_trade"
+    Public Const SettingFeaturesOverrideCommissionForOrderEntry As String = "//features/override_commission"
+    Public Const SettingFeaturesTradeCash As String = "//features/trade_cash"
+    Public Const SettingFeaturesTradeOptions As String = "//features/trade_options"
+    Public Const SettingPremiumChartsDownloadURL As String = "//premium_charts/download_url"
+    Public Const SettingPremiumChartsLogin As String = "//premium_charts/login"
+    Public Const SettingPremiumChartsPassword As String = "//premium_charts/password"
+
+    ' Tab XML (page_layout_def, or the tabprivs page): <tab><id/><menu_url/></tab> ... <notify_port/>
+    Public Const PUBLIC_TAB_XPATH As String = "//tab/id"
+    Public Const NODE_NOTIFY_PORT As String = "//notify_port"
+
+    ' Version page: <version_info><version>maj.min.build</version></version_info>
+    Public Const AVERSIONBYBRIDGE_TAG As String = "version"
+    ' Locales page: root > one element per locale with <country/> and <language/>.
+    Public Const COUNTRY_TAG As String = "country"
+    Public Const TERMINALLANGUAGE_TAG As String = "language"
+
+    ' Report list: root > one <report group="" group_name="" id=""> per report, with children.
+    Public Const AttrReportGroup As String = "group"
+    Public Const AttrReportGroupName As String = "group_name"
+    Public Const AttrReportID As String = "id"
+    Public Const XML_NODE_REPORT_NAME As String = "name"
+    Public Const XML_NODE_REPORT_ID As String = "id"
+    Public Const XML_NODE_REPORT_HIDDEN As String = "hidden"
+    Public Const XML_NODE_REPORT_SERVLET_TARGET As String = "servlet_target"
+    Public Const XML_NODE_REPORT_TAG As String = "tag"
+    Public Const XML_NODE_REPORT_DEFAULT_PERSON_NUMBER As String = "default_person_number"
+    Public Const XML_NODE_REPORT_ALLOW_ENTER_PERSON_NUMBER As String = "allow_enter_person_number"
+    Public Const XML_NODE_REPORT_USER_DATE_COVERAGE As String = "dtd_coverage"
+    Public Const XML_NODE_REPORT_OFFICE_DATE_COVERAGE As String = "mtd_coverage"
+    Public Const XML_NODE_REPORT_COMPANY_DATE_COVERAGE As String = "ytd_coverage"
+    Public Const XML_NODE_REPORT_ENTIRE_DATE_COVERAGE As String = "itd_coverage"
+    Public Const XML_TRUE As String = "true"
+    Public Const XML_FALSE As String = "false"
+    Public Const SERVLET_TARGET_COMMAND As String = "command"
+
+    ' Report query string: action=report&type=DTD&session=..&id=..&person=..&day=..&month=..
+    ' &year=..&servlet=..[&tag=..]&user=..&date=yyyyMMdd[&view=html]
+    Public Const QUERY_STRING_INDICATION As String = "action="
+    Public Const DATE_COVERAGE_CHOOSE As String = "report"
+    Public Const DELIMIT_REPORT_TYPE As String = "&type="
+    Public Const DELIMIT_SESSION_ID As String = "&session="
+    Public Const DELIMIT_ID As String = "&id="
+    Public Const DELIMIT_PERSON_NUMBER As String = "&person="
+    Public Const DELIMIT_DAY As String = "&day="
+    Public Const DELIMIT_MONTH As String = "&month="
+    Public Const DELIMIT_YEAR As String = "&year="
+    Public Const DELIMIT_SERVLET_TARGET As String = "&servlet="
+    Public Const DELIMIT_TAG As String = "&tag="
+    Public Const DELIMIT_USER_PERSON_NUMBER As String = "&user="
+    Public Const DELIMIT_DATE_REQUESTED As String = "&date="
+    Public Const DELIMIT_REPORT_VIEW As String = "&view="
+    Public Const REPORT_VIEW As String = "html"
+
+    ' Person record: root (with person_type and person_level attributes) > one element per value.
+    Public Const NAME_BROKER As String = "broker"
+    Public Const NAME_CLERK As String = "clerk"
+    Public Const NAME_FEE As String = "fee"
+    Public Const NAME_FIRSTNAME As String = "first_name"
+    Public Const NAME_LASTNAME As String = "last_name"
+    Public Const NAME_MIDDLENAME As String = "middle_name"
+    Public Const NAME_OFFICENUMBER As String = "office_number"
+    Public Const NAME_PERSONNUMBER As String = "person_number"
+    Public Const NAME_SUFFIX As String = "suffix"
+    Public Const NAME_TITLE As String = "title"
+    Public Const NAME_EMAIL As String = "email"
+    Public Const NAME_COMMISSION_SPOT As String = "commission_spot"
+    Public Const NAME_COMMISSION_OPTION As String = "commission_option"
+    Public Const NAME_ATTRIBUTE_PERSONTYPE As String = "@person_type"
+    Public Const NAME_ATTRIBUTE_PERSONLEVEL As String = "@person_level"
+
+    ' Configuration event: <configuration><row account="" symbol="" category="" tag="" time="" value=""/></configuration>
+    Public Const CONFIG_ROW_TAG As String = "row"
+    Public Const CONFIG_ACCOUNT_ATTR As String = "account"
+    Public Const CONFIG_SYMBOL_ATTR As String = "symbol"
+    Public Const CONFIG_CATEGORY_ATTR As String = "category"
+    Public Const CONFIG_TAG_ATTR As String = "tag"
+    Public Const CONFIG_TIME_ATTR As String = "time"
+    Public Const CONFIG_VALUE_ATTR As String = "value"
+
+    ' Configuration keys (category, tag) for commissions and transaction spreads.
+    Public Const cfg_name_commission As String = "COMMISSION"
+    Public Const cfg_default_commission_per_qty As String = "DEFAULT_PER_QTY"
+    Public Const cfg_name_default_commission_method As String = "COMMISSION_METHOD"
+    Public Const cfg_SpecificCommissionMode_perQty As String = "PER_QTY"
+    Public Const cfg_name_spread_transaction_method As String = "SPREAD_METHOD"
+    Public Const cfg_name_spread_markup As String = "SPREAD_MARKUP"
+    Public Const cfg_name_spread_transaction_min As String = "SPREAD_MIN"
+    Public Const cfg_name_spread_transaction_max As String = "SPREAD_MAX"
+    Public Const cfg_name_open_transaction_spread As String = "OPEN"
+    Public Const cfg_name_close_transaction_spread As String = "CLOSE"
+    Public Const cfg_name_buy As String = "_BUY"
+    Public Const cfg_name_sell As String = "_SELL"
+
+    ' The currency code of shares, which carry no decimals.
+    Public Const EnumEvSharesCurrency As String = "SHR"
+
+    ' Error sources and messages, and log labels.
+    Friend Const THISASSEMBLY As String = "BTLNET"
+    Friend Const ERR_SOURCE As String = "BTLNET"
+    Friend Const MODULE_NAME As String = "BTLNET.CBridgeTrader"
+    Friend Const LOGIN_ERROR_SOURCE As String = "BTLNET.CBridgeTrader.Login"
+    Friend Const LOGIN_ERROR_DESCRIPTION As String = "The login was refused."
+    Friend Const INVALID_LOGIN_OR_PASSWORD As String = "Invalid login or password"
+    Friend Const HOST_UNKNOWN As String = "Unknown host"
+    Friend Const CANNOT_DOWNLOAD_SERVERFILE As String = "Cannot download the server file"
+    Friend Const NO_BT_WEB_PAGE As String = "The server page could not be read"
+    Friend Const PAGE_ERROR_MESSAGE As String = "The server answered with an error page"
+    Friend Const SESSIONXML_ERROR_DESCRIPTION As String = "The person record could not be read"
+    Friend Const ERROR_DESCRIPTION_QUERY_STRING_NOT_CORRECT_FOR_DATA_RETRIVAL_ON_DISPLAY As String = "The report does not offer this date coverage"
+    Friend Const HELP_FILE_NAME As String = ""
+    Friend Const LOG_CONTROL1 As String = "GetWebPage: the request body could not be sent"
+    Friend Const NODE_RESPONSE_STRING As String = "QuoteResponse"
+    Friend Const DefaultMinimumServerVersion As String = "1.0.0"
+#End Region
+
+#Region "Report helpers"
+    ''' <summary>The report list's coverage code: DTD, MTD, YTD or ITD; "" for other coverages.</summary>
+    Friend Function GetsReportDateCoverageAbbreviation(ByVal coverage As BridgeTraderReportCoverages) As String
+        Select Case coverage
+            Case BridgeTraderReportCoverages.TODAY : Return "DTD"
+            Case BridgeTraderReportCoverages.MONTH : Return "MTD"
+            Case BridgeTraderReportCoverages.YEAR : Return "YTD"
+            Case BridgeTraderReportCoverages.ITD : Return "ITD"
+        End Select
+        Return ""
+    End Function
+
+    ''' <summary>A date as the server's reports take it: yyyyMMdd.</summary>
+    Friend Function ConvertBridgeTradeDateString(ByVal d As Date) As String
+        Return d.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' Parses text in US English date format (such as "3/15/2024 10:30:00 AM" or "2024-03-15");
+    ''' on failure result is defaultValue and the function gives False.
+    ''' </summary>
+    Friend Function TryParseDateEnglish(ByVal s As String, ByVal styles As DateTimeStyles, ByRef result As DateTime, ByVal defaultValue As DateTime) As Boolean
+        If DateTime.TryParse(s, CultureInfo.GetCultureInfo("en-US"), styles, result) Then Return True
+        result = defaultValue
+        Return False
+    End Function
+#End Region
 
 End Module

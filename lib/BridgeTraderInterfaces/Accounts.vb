@@ -38,6 +38,7 @@ End Interface
 
 Public Interface IBTPosition
     Property AccountNumber As String
+    ReadOnly Property BaseCurrency As String
     ReadOnly Property Book As BridgeTraderBookType
     Property BTL As IBridgeTrader
     ReadOnly Property CashRoundingLength As Integer
@@ -84,6 +85,7 @@ Public Interface IBTPosition
     Property Strike As Double
     Property TimeInForce As BridgeTraderTimeInForce
     ReadOnly Property TotalQuantity As Double
+    ReadOnly Property TransactionType As BridgeTraderTxnTypes
 End Interface
 
 ''' <summary>An open position with its current prices, value, profit and Greeks.</summary>
