@@ -14,7 +14,7 @@ Public Class CPrices
 
     ''' <summary>
     ''' The three levels of one spot price: SiteRaw is the trader price, Raw the stored price and
-    ''' Core the price after the snapshot's modifiers.
+    ''' Core the site's core price.
     ''' </summary>
     Public Class spotPriceCacheBase
         Public ReadOnly SiteRaw As Double
@@ -84,11 +84,11 @@ Public Class CPrices
     End Function
 
     ''' <summary>
-    ''' The stored price moved by the snapshot's deviation in percent: 1.1000 with DeviationPerc
-    ''' 0.1 gives 1.1011.
+    ''' The site's core price. The snapshot holds one price per side, so it is the stored price;
+    ''' the modifiers (RefBid, DeviationPerc) travel with the snapshot but change no price.
     ''' </summary>
     Friend Function GetCorePriceValue(ByVal priceType As PriceValueTypes) As Double
-        Return GetRawPriceValue(priceType) * (1 + _data.GetModifier(PriceModifierTypes.DeviationPerc) / 100)
+        Return GetRawPriceValue(priceType)
     End Function
 
     ''' <summary>The core price before the company's spot increments.</summary>
