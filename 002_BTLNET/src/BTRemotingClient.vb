@@ -379,7 +379,7 @@ Public Class BTRemotingClient
             _schedulers.QueueUserWorkItem("", batchItem.eventType.ToString(), AddressOf ProcessEventQueue, New EventQueueKey(batchItem.eventType), True)
         End SyncLock
 
-        WriteSessionLog("" & batchItem.eventType.ToString().Substring(0, 3) & "" & queueCount & "", LogLevel.Debug)
+        WriteSessionLog("" & Left(batchItem.eventType.ToString(), 3) & "" & queueCount & "", LogLevel.Debug)
     End Sub
 
     ''' <summary>
@@ -593,7 +593,7 @@ Public Class BTRemotingClient
                 dataLength = eventItem.strData.Length
             End If
 
-            WriteSessionLog("" & eventItem.eventType.ToString().Substring(0, 3) & "" & dataLength.ToString() & "" & benchmark.AllTagStats(), LogLevel.Debug)
+            WriteSessionLog("" & Left(eventItem.eventType.ToString(), 3) & "" & dataLength.ToString() & "" & benchmark.AllTagStats(), LogLevel.Debug)
         End While
     End Sub
 
@@ -752,7 +752,7 @@ Public Class BTRemotingClient
                             ' parse throws, is logged here, and does not stop ConfigurationEvent.
                             If _bridgeTrader.LoadedCalendarVersion Is Nothing OrElse newVersion <> _bridgeTrader.LoadedCalendarVersion Then
                                 _bridgeTrader.LoadedCalendarVersion = newVersion
-                                CheckCalendarVersion()
+                                Me.CheckCalendarVersion()
                             End If
 
                         End If

@@ -18,6 +18,11 @@ Partial Public Class CBTAccount
         Dim ClosedValue As Double
         Dim BuyCount As Long
         Dim SellCount As Long
+        Dim LongQuantity As Long
+        Dim ShortQuantity As Long
+        Dim ExcludedQuantity As Long
+        Dim ContractSize As Double
+        Dim FixedMargin As Double
     End Structure
     Private Structure OptionQuoteEntry
         Dim Quote As IxroLor.IOptionQuote

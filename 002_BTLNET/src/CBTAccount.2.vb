@@ -90,8 +90,8 @@ Partial Public Class CBTAccount
 
             RemoveHandler m_btl.RemotingClient.PersonMarginUpdate, AddressOf Me.OnMarginUpdate
 
-            If m_thpThreadPool IsNot Nothing Then
-                m_thpThreadPool.Dispose()
+            If m_scheduler IsNot Nothing Then
+                m_scheduler.Dispose()
             End If
         End If
         m_disposed = True
@@ -125,7 +125,7 @@ Partial Public Class CBTAccount
     ''' Неблокирует выполнение, поскольку добавляет в очередь потоков. По окончанию перезагрузки аккаунты обновятся и сгенерится событие изменения аккаунтов.
     ''' </summary>
     Private Sub QueueReload(reloadAllAccounts As Boolean, reloadReason As String)
-        m_thpThreadPool.QueueUserWorkItem(AddressOf m_QueueReload, _
+        m_scheduler.QueueUserWorkItem(AddressOf m_QueueReload, _
                         New ReloadArguments(reloadAllAccounts, reloadReason), _
                         True)
     End Sub

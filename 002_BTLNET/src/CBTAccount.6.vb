@@ -317,7 +317,7 @@ Partial Public Class CBTAccount
 
                 ' The lowest total, which is the largest loss, is kept with its scenario. An index
                 ' of 0 means nothing has been recorded yet.
-                scenarioTotal = scenarios.GetScenarioTotal(scenario)
+                scenarioTotal = scenarios.GetScenarioProfitLoss(scenario)
                 If scenarios.LowestScenarioIndex = 0 Or scenarios.MarginValue > scenarioTotal Then
                     scenarios.MarginValue = scenarioTotal
                     scenarios.LowestScenarioIndex = scenario

@@ -62,7 +62,7 @@ Partial Public Class CBTAccount
 
             ' Removing a missing key is a no-op, so unknown or repeated account numbers do no
             ' harm.
-            For Each accountNumber In accountNumbers
+            For Each accountNumber As String In accountNumbers
                 PendingAccounts.Remove(accountNumber)
                 LoadedAccounts.Remove(accountNumber)
                 BalanceInfoByAccount.Remove(accountNumber)

@@ -48,7 +48,7 @@ Public Class CBTAccountProductSummary
             ' passes; otherwise the position's book must equal BookType. Positions with
             ' OrderNumber 0 or that are not filled are never summarised.
             If p.OrderNumber <> 0 AndAlso p.TransactionType = TransactionType AndAlso p.Product = Product AndAlso p.isFilled AndAlso If(BookType, p.Book) = p.Book Then
-                If Not OptionType.HasValue OrElse (OptionType.HasValue AndAlso ((p.isPut AndAlso OptionType = BridgeTraderOptionType.Call) OrElse (p.isCall AndAlso OptionType = BridgeTraderOptionType.Put))) Then
+                If Not OptionType.HasValue OrElse (OptionType.HasValue AndAlso ((p.isPut AndAlso OptionType = BridgeTraderOptionType.Put) OrElse (p.isCall AndAlso OptionType = BridgeTraderOptionType.Call))) Then
                     If p.BaseCurrency = QuoteCurrency Then
                         Postions.Add(p)
                         ' A position that is neither buy nor sell stays in Postions only. It still

@@ -97,8 +97,6 @@ Partial Public Class CBridgeTrader
     ''' <summary>The login answer's tab layout and notify port; when it is empty the tabprivs page is read.</summary>
     Private Sub SetPageLayout(ByVal pageLayout As String)
         LoadConfiguration(pageLayout)
-        m_xPrivs = m_xdConf
-        m_xBTCfgDom = m_xdConf
     End Sub
 
     ''' <summary>Called again whenever the calendar's days are reloaded: tells the server of a newer calendar.</summary>

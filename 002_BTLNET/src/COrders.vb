@@ -101,7 +101,7 @@ Public Class COrders
         ' Every item must be a COrder, or this loop throws. Each order serializes its own state
         ' before the collection is written.
         For Each Order As COrder In _Msgs
-            Call Order.Serialize()
+            Call Order.Serialize(useXML)
         Next
 
         Return modBridgeTraderHelper.SerializeWithKnownTypes(Me, GetType(COrders), modBridgeTraderHelper.GetOrderTypes(), useXML)

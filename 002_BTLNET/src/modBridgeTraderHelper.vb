@@ -1052,6 +1052,19 @@ Public Module modBridgeTraderHelper
 #End Region
 
 #Region "Report helpers"
+    ''' <summary>The library's own messages.</summary>
+    Friend Enum Cst_Messages
+        RafraichissementRapports
+    End Enum
+
+    ''' <summary>The text of one of the library's messages.</summary>
+    Friend Function TraduireMessage(ByVal message As Cst_Messages) As String
+        Select Case message
+            Case Cst_Messages.RafraichissementRapports : Return "Report categories refreshed"
+        End Select
+        Return message.ToString()
+    End Function
+
     ''' <summary>The report list's coverage code: DTD, MTD, YTD or ITD; "" for other coverages.</summary>
     Friend Function GetsReportDateCoverageAbbreviation(ByVal coverage As BridgeTraderReportCoverages) As String
         Select Case coverage

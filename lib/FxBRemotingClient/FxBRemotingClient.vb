@@ -14,8 +14,9 @@ End Interface
 ''' Base of a .NET Remoting client. Connect publishes a callback object on this process's channel
 ''' (ClientCallbackName is its address), takes the first server in the list whose attach succeeds,
 ''' and calls ConnectedToServer. The server then pushes batch events and commands to the
-''' callback. When nothing has come from the server for the timeout, or the attach failed, the
-''' client connects again. Disconnect stops this.
+''' callback. When no attach succeeds, calls still go to the first server, unsubscribed. When
+''' nothing has come from the server for the timeout, or the attach failed, the client connects
+''' again. Disconnect stops this.
 ''' </summary>
 Public MustInherit Class FxBRemotingClient
     Implements IxroLor.IRemotingClient
@@ -58,7 +59,6 @@ Public MustInherit Class FxBRemotingClient
             Dim period As Integer = Math.Max(1000, _timeout \ 10)
             _monitor = New Timer(AddressOf Watch, Nothing, period, period)
         End If
-        If Not Subscribed Then Throw New RemotingException("No server could be reached.")
     End Sub
 
     Private Sub Publish()
@@ -81,8 +81,7 @@ Public MustInherit Class FxBRemotingClient
     Private Function ConnectToServer() As Boolean
         For Each server As Uri In _servers
             Try
-                Dim url As String = server.ToString()
-                If server.AbsolutePath = "/" Then url = url & DefaultServerObjectUri
+                Dim url As String = ServerUrl(server)
                 SyncLock _lock
                     _server = Activator.GetObject(ServerInterfaceType(), url)
                 End SyncLock
@@ -97,7 +96,17 @@ Public MustInherit Class FxBRemotingClient
             End Try
         Next
         _Subscribed = False
+        If _servers.Count > 0 Then
+            SyncLock _lock
+                _server = Activator.GetObject(ServerInterfaceType(), ServerUrl(_servers(0)))
+            End SyncLock
+        End If
         Return False
+    End Function
+
+    Private Shared Function ServerUrl(ByVal server As Uri) As String
+        If server.AbsolutePath = "/" Then Return server.ToString() & DefaultServerObjectUri
+        Return server.ToString()
     End Function
 
     Private Sub Watch(ByVal state As Object)
