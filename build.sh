@@ -12,8 +12,8 @@ command -v cc >/dev/null || need+=(gcc)
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi
-flock /tmp/protrader-build.lock cc -shared -fPIC -o stubs/native/libkernel32.so stubs/native/kernel32.c
-dotnet build ProTrader.sln -nologo -v q -clp:ErrorsOnly
+cc -shared -fPIC -o stubs/native/libkernel32.so stubs/native/kernel32.c
+flock /tmp/protrader-build.lock dotnet build ProTrader.sln -nologo -v q -clp:ErrorsOnly
 export MONO_IOMAP=all LANG=C.UTF-8
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe 2>/dev/null || true)
 passed=0; failed=0; status=0
