@@ -93,7 +93,7 @@ Imports BridgeTraderInterfaces
             Me.m_dblCloseExchRate = Value
         End Set
     End Property
-    Public Property ExpirationDate As Date Implements IBTPosition.ExpirationDate
+    <XmlIgnore()> Public Property ExpirationDate As Date Implements IBTPosition.ExpirationDate
         Get
             Try
                 ' Empty text yields 1900-01-01. A FormatException is logged when m_btl is set and
@@ -234,7 +234,7 @@ Imports BridgeTraderInterfaces
             Me.m_dblOpenFilled = Value
         End Set
     End Property
-    Public Property GroupLimitOrderNumber As Long Implements IBTPosition.GroupLimitOrderNumber
+    <XmlIgnore()> Public Property GroupLimitOrderNumber As Long Implements IBTPosition.GroupLimitOrderNumber
         Get
             Return modBridgeTraderHelper.ParseLong(Me.grpLimitOrderNumber)
         End Get
@@ -250,7 +250,7 @@ Imports BridgeTraderInterfaces
             Me.m_lngGroupOrderNumber = Value
         End Set
     End Property
-    Public Property GroupStopOrderNumber As Long Implements IBTPosition.GroupStopOrderNumber
+    <XmlIgnore()> Public Property GroupStopOrderNumber As Long Implements IBTPosition.GroupStopOrderNumber
         Get
             Return modBridgeTraderHelper.ParseLong(Me.grpStpOrderNumber)
         End Get
@@ -385,7 +385,7 @@ Imports BridgeTraderInterfaces
             Return blnResult
         End Get
     End Property
-    Public Property LimitOrderNumber As Long Implements IBTPosition.LimitOrderNumber
+    <XmlIgnore()> Public Property LimitOrderNumber As Long Implements IBTPosition.LimitOrderNumber
         Get
             Return modBridgeTraderHelper.ParseLong(Me.lmtOrderNumber)
         End Get
@@ -401,7 +401,7 @@ Imports BridgeTraderInterfaces
             Me.m_lngLimitQuantityAvailable = Value
         End Set
     End Property
-    Public Property LimitRequestedPrice As Double Implements IBTPosition.LimitRequestedPrice
+    <XmlIgnore()> Public Property LimitRequestedPrice As Double Implements IBTPosition.LimitRequestedPrice
         Get
             Return modBridgeTraderHelper.ParseDouble(Me.lmtRequestedPrice, 0)
         End Get
@@ -409,7 +409,7 @@ Imports BridgeTraderInterfaces
             Me.lmtRequestedPrice = modBridgeTraderHelper.FormatNullableDouble(value, 0)
         End Set
     End Property
-    Public Property LimitTimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce
+    <XmlIgnore()> Public Property LimitTimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce
         Get
             If (IsNumeric(Me.lmtPosType)) Then
                 Return modBridgeTraderHelper.PositionTypeToTimeInForce(CType(CInt(Me.lmtPosType), BridgeTraderPositionType))
@@ -420,7 +420,7 @@ Imports BridgeTraderInterfaces
             Me.lmtPosType = modBridgeTraderHelper.ToPositionType(BridgeTraderOrderType.Limit, value).ToString
         End Set
     End Property
-    Public Property OrderDate As Date Implements IBTPosition.OrderDate
+    <XmlIgnore()> Public Property OrderDate As Date Implements IBTPosition.OrderDate
         Get
             ' There is no empty check here, unlike ExpirationDate, so empty text goes straight to
             ' the parser.
@@ -458,7 +458,7 @@ Imports BridgeTraderInterfaces
     ''' BridgeTraderPositionType. Each setter re-packs the value using the other property's current
     ''' value, so setting one keeps the other.
     ''' </summary>
-    Public Property OrderType As BridgeTraderOrderType Implements IBTPosition.OrderType
+    <XmlIgnore()> Public Property OrderType As BridgeTraderOrderType Implements IBTPosition.OrderType
         Get
             Return modBridgeTraderHelper.PositionTypeToOrderType(CType(CInt(Me.trade_type) + 1, BridgeTraderPositionType))
         End Get
@@ -490,7 +490,7 @@ Imports BridgeTraderInterfaces
             Me.m_lngQuantity = Value
         End Set
     End Property
-    Public Property RequestedPrice As Double? Implements IBTPosition.RequestedPrice
+    <XmlIgnore()> Public Property RequestedPrice As Double? Implements IBTPosition.RequestedPrice
         Get
             ' Empty stored text reads as no price rather than 0.
             If String.IsNullOrEmpty(Me.reqPriceStr) Then
@@ -502,7 +502,7 @@ Imports BridgeTraderInterfaces
             Me.reqPriceStr = modBridgeTraderHelper.FormatNullableDouble(value, 0)
         End Set
     End Property
-    Public Property StopOrderNumber As Long Implements IBTPosition.StopOrderNumber
+    <XmlIgnore()> Public Property StopOrderNumber As Long Implements IBTPosition.StopOrderNumber
         Get
             Return modBridgeTraderHelper.ParseLong(Me.stpOrderNumber)
         End Get
@@ -518,7 +518,7 @@ Imports BridgeTraderInterfaces
             Me.m_lngStopQuantityAvailable = Value
         End Set
     End Property
-    Public Property StopRequestedPrice As Double Implements IBTPosition.StopRequestedPrice
+    <XmlIgnore()> Public Property StopRequestedPrice As Double Implements IBTPosition.StopRequestedPrice
         Get
             Return modBridgeTraderHelper.ParseDouble(Me.stpRequestedPrice, 0)
         End Get
@@ -526,7 +526,7 @@ Imports BridgeTraderInterfaces
             Me.stpRequestedPrice = modBridgeTraderHelper.FormatNullableDouble(value, 0)
         End Set
     End Property
-    Public Property StopTimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce
+    <XmlIgnore()> Public Property StopTimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce
         Get
             If (IsNumeric(Me.stopPosType)) Then
                 Return modBridgeTraderHelper.PositionTypeToTimeInForce(CType(CInt(Me.stopPosType), BridgeTraderPositionType))
@@ -545,7 +545,7 @@ Imports BridgeTraderInterfaces
             Me.m_dblStrike = Value
         End Set
     End Property
-    Public Property TimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce Implements IBTPosition.TimeInForce
+    <XmlIgnore()> Public Property TimeInForce As BridgeTraderInterfaces.BridgeTraderTimeInForce Implements IBTPosition.TimeInForce
         Get
             If (IsNumeric(Me.trade_type)) Then
                 Return modBridgeTraderHelper.PositionTypeToTimeInForce(CType(CInt(Me.trade_type) + 1, BridgeTraderPositionType))
@@ -735,7 +735,7 @@ Imports BridgeTraderInterfaces
             Me.m_strLPname = value
         End Set
     End Property
-    Public Property LPFilled As Double
+    <XmlIgnore()> Public Property LPFilled As Double
         Get
             ' NaN when lp_filled is unset or not a number; parse errors are swallowed.
             Dim dblRet As Double = Double.NaN

@@ -31,7 +31,7 @@ Public Class AccountTests
 
     Private Shared ReadOnly OpenReport As String = "<queryresults>" &
         Row(501, "B", 3, 1.1, "<EndBalance>10000</EndBalance><CreditLine>500</CreditLine><TotalInitialMargin>2000</TotalInitialMargin>") &
-        Row(502, "B", 1, 1.14) & Row(503, "S", 2, 1.12) & "</queryresults>"
+        Row(502, "B", 1, 1.14) & Row(503, "S", 2, 1.12) & Row(504, "B", 1, 1.1, "<GroupOrderNumber>900</GroupOrderNumber>") & "</queryresults>"
 
     Private Shared Function ReloadedAccount(ByVal report As String, ByRef update As accountUpdateEventArgs) As TestAccount
         Dim account As New TestAccount(NewBridgeTrader(New TestConnector())) With {.OpenPositionsReport = report}
@@ -50,16 +50,17 @@ Public Class AccountTests
 
         Assert.Null(update.Exception)
         Assert.Equal({"1001"}, update.UpdatedAccounts.ToArray())
-        Assert.Equal(3, account.OpenPositions().Count)
+        Assert.Equal(4, account.OpenPositions().Count)
+        Assert.Equal(1L, account.GroupOpenPosition(900).Quantity)
         Dim sell As IBTOpenPosition = account.OpenPosition(503)
         Assert.True(sell.isSell)
         Assert.Equal(2, sell.Quantity)
 
         Dim summary As IBTAccountProductSummary = Assert.Single(account.SpotSummary("EURUSD"))
-        Assert.Equal(4, summary.QuantityBuy)
+        Assert.Equal(5, summary.QuantityBuy)
         Assert.Equal(2, summary.QuantitySell)
-        Assert.Equal(1.11, summary.AverageBuy, 10)
-        Assert.Equal(-40, summary.TotalOpenCostBuy)
+        Assert.Equal(1.108, summary.AverageBuy, 10)
+        Assert.Equal(-50, summary.TotalOpenCostBuy)
 
         Dim balance As IBTAccountBalanceInfo = account.BalanceInfo("1001")
         Assert.Equal(10000, balance.EndBalance)
@@ -93,6 +94,6 @@ Public Class AccountTests
         WaitFor(Function() received IsNot Nothing)
 
         Assert.IsType(Of ArgumentException)(received.Exception)
-        Assert.Equal(3, DirectCast(account, IBTAccount).OpenPositions().Count)
+        Assert.Equal(4, DirectCast(account, IBTAccount).OpenPositions().Count)
     End Sub
 End Class
