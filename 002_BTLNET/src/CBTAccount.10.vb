@@ -84,6 +84,7 @@ Partial Public Class CBTAccount
                             ' Each set restarts the window, so a value written at time t is
                             ' returned up to and including t + 30 seconds.
                             MarginReportedDetails.EntryDate = Date.UtcNow.AddSeconds(30)
+                            symbolScenarioDictionary(scenarioIndex) = MarginReportedDetails
                         Else
                             ' Setting Nothing drops the scenario entry, so the next get returns
                             ' Nothing without waiting for expiry.
