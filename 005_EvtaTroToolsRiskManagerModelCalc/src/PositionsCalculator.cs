@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using BridgeTraderInterfaces;
+using BTLNET;
 using MelneVio;
 using IxroLor;
 using EvtaTro.ProTrader.Model.Interfaces;
