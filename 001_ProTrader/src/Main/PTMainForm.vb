@@ -1,0 +1,78 @@
+Namespace Main
+''' <summary>
+''' The main window, titled with the site's name. Its Screens menu opens the program's screens,
+''' one item each (see AddScreen); the windows open inside it (DisplayForm). Closing it logs off.
+''' </summary>
+Public Class PTMainForm
+    Inherits Form
+
+    Private ReadOnly mMenu As New MenuStrip()
+    Private ReadOnly mScreensMenu As ToolStripMenuItem
+
+    Public Sub New()
+        Dim strings As Global.ProTrader.Strings.PTStrings = Main.Strings
+        Text = Main.ptApplication.siteName
+        IsMdiContainer = True
+        Size = New Size(1024, 720)
+        StartPosition = FormStartPosition.CenterScreen
+
+        Dim fileMenu As New ToolStripMenuItem(strings.GetValue("menu.file"))
+        fileMenu.DropDownItems.Add(strings.GetValue("menu.file.exit"), Nothing, Sub() Close())
+        mScreensMenu = New ToolStripMenuItem(strings.GetValue("menu.screens")) With {.Visible = False}
+        mMenu.Items.AddRange(New ToolStripItem() {fileMenu, mScreensMenu})
+        MainMenuStrip = mMenu
+        Controls.Add(mMenu)
+
+        ' The screens, one line each: the title key, how the screen is made, its workspace window type.
+    End Sub
+
+    ''' <summary>
+    ''' Adds an item, titled with the text of titleKey, that opens a screen: create makes the window
+    ''' (Nothing opens none), which joins the workspace's main group as a windowType and is shown.
+    ''' </summary>
+    Public Sub AddScreen(ByVal titleKey As String, ByVal create As Func(Of Form), ByVal windowType As Type)
+        mScreensMenu.DropDownItems.Add(Main.Strings.GetValue(titleKey), Nothing,
+                                       Sub()
+                                           Dim form As Form = create()
+                                           If form Is Nothing Then Exit Sub
+                                           Dim id As Guid = Main.workspace.mainGroup.GetNewFormId()
+                                           Main.workspace.mainGroup.AddForm(form, windowType, id)
+                                           DisplayForm(form, id)
+                                       End Sub)
+        mScreensMenu.Visible = True
+    End Sub
+
+    ''' <summary>Shows a workspace window: a dockable one inside the main window, any other above it.</summary>
+    Public Sub DisplayForm(ByVal form As Form, ByVal formId As Guid)
+        If TypeOf form Is Forms.PTForm AndAlso DirectCast(form, Forms.PTForm).dockableWindow Then
+            form.MdiParent = Me
+            form.Show()
+        Else
+            form.Show(Me)
+        End If
+        form.Activate()
+    End Sub
+
+    Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
+        AddHandler Main.ptApplication.OnInvalidSession, AddressOf InvalidSession
+    End Sub
+
+    ''' <summary>A server page said the session ended: the user is told and the window closes.</summary>
+    Private Sub InvalidSession()
+        If InvokeRequired Then
+            BeginInvoke(New Action(AddressOf InvalidSession))
+            Exit Sub
+        End If
+        Models.Application.ApplicationModel.AppMsgBox.ErrorMsg("error.invalid.session")
+        Close()
+    End Sub
+
+    Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
+        RemoveHandler Main.ptApplication.OnInvalidSession, AddressOf InvalidSession
+        MyBase.OnFormClosed(e)
+        Main.LogOff()
+    End Sub
+
+End Class
+End Namespace
