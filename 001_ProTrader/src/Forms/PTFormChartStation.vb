@@ -66,7 +66,7 @@ Public Class PTFormChartStation
         mOpenURL = True
     End Sub
 
-    Private Sub AxWebBrowser_NavigateError(ByVal sender As Object, ByVal e As AxSHDocVw.DWebBrowserEvents2_NavigateErrorEvent)
+    Private Sub AxWebBrowser_NavigateError(ByVal sender As Object, ByVal e As AxSHDocVw.DWebBrowserEvents2_NavigateErrorEvent) Handles AxWebBrowser.NavigateError
         Try
             ' Attempt 1 used URL1 and attempt 2 used URL2, so a second failure ends with an error
             ' and closes the form.

@@ -109,7 +109,7 @@ Public Class PTFormReports
 
 #Region "current date"
         ' Dates are limited by server time, not the local clock.
-        DateTimePicker.MaxDate = ptApplication.GetServerTime
+        DateTimePicker.MaxDate = Main.ptApplication.GetServerTime
 #End Region
 
         ' The handler ignores its arguments. Calling it makes "current" the default and disables
@@ -127,7 +127,7 @@ Public Class PTFormReports
 
                 ' In contract-spec mode, category "1" is matched by display name against the list.
                 ' If it is missing, the first listed category is used.
-                Dim ct8ReportForMe As Base.PTReports.PTReportCategory = ptApplication.reportsInfo.GetCategory("1")
+                Dim ct8ReportForMe As Base.PTReports.PTReportCategory = Main.ptApplication.reportsInfo.GetCategory("1")
                 Dim selectedItem As Models.PTListItem(Of Base.PTReports.PTReportCategory) = Nothing
 
                 For Each item As Models.PTListItem(Of Base.PTReports.PTReportCategory) In cboCategory.Items
@@ -337,7 +337,7 @@ Public Class PTFormReports
         Dim coverage As BridgeTraderInterfaces.BridgeTraderReportCoverages = CType(cboDateCoverage.SelectedItem, Models.PTListItem(Of BridgeTraderInterfaces.BridgeTraderReportCoverages)).valueObject
 
         ' The date is passed even when "current" is checked and the picker is disabled.
-        Return ptApplication.reportsInfo.GetQueryString(mSelectedCategory.id.ToString(), mSelectedReport.id.ToString(), Person, coverage, RadioButtonClose.Checked, DateTimePicker.Value)
+        Return Main.ptApplication.reportsInfo.GetQueryString(mSelectedCategory.id.ToString(), mSelectedReport.id.ToString(), Person, coverage, RadioButtonClose.Checked, DateTimePicker.Value)
 
     End Function
     Private mPreviousLocationName As String 'to keep track of change state in the browser
@@ -356,7 +356,7 @@ Public Class PTFormReports
             EnableButtons(False)
             ' Interval is in milliseconds. The timer keeps running until EnableButtons(True) or
             ' form closing turns it off. If neither happens first, Tick reports a timeout.
-            RequestTimer.Interval = ptApplication.bridgeTrader.TimeoutReports
+            RequestTimer.Interval = Main.ptApplication.bridgeTrader.TimeoutReports
             RequestTimer.Enabled = True
             ' The browser gets the URL from GetUniqueURL, while mReportURL keeps the plain URL for
             ' error messages.
@@ -783,7 +783,7 @@ Public Class PTFormReports
 
         Dim cats As New List(Of Models.PTListItem(Of PTReportCategory))
 
-        For Each category As PTReportCategory In ptApplication.reportsInfo.categories
+        For Each category As PTReportCategory In Main.ptApplication.reportsInfo.categories
             'determine if category is hidden
             If Not category.hidden Then
                 cats.Add(New Models.PTListItem(Of PTReportCategory)(category, category.name))
@@ -935,7 +935,7 @@ Public Class PTFormReports
 
             ' Contract spec always uses category "1", report "8". It stops silently if either is
             ' missing.
-            Dim ct8ReportForMe As Base.PTReports.PTReportCategory = ptApplication.reportsInfo.GetCategory("1")
+            Dim ct8ReportForMe As Base.PTReports.PTReportCategory = Main.ptApplication.reportsInfo.GetCategory("1")
             If ct8ReportForMe Is Nothing Then Exit Sub
 
             Dim ct8ReportType As Base.PTReports.PTReport = ct8ReportForMe.GetReport("8")
