@@ -31,9 +31,9 @@ namespace EvtaTro.Tools.RiskManager.Example
             DateTime eur1M = prices.ExpiryDate("EURUSD", "1M"), eur3M = prices.ExpiryDate("EURUSD", "3M"), gbp1M = prices.ExpiryDate("GBPUSD", "1M");
             // The actual rows get their open positions from orders, as filled positions would have them.
             screen.ActualRows.Add(calculator.CopyPosition(Row(1, "EURUSD", PosTypes.Cash, BuySell.Bid, 2, 0, DateTime.MinValue, 1.0950)));
-            screen.ActualRows.Add(calculator.CopyPosition(Row(2, "EURUSD", PosTypes.Call, BuySell.Bid, 1, 1.10, eur1M, 0.0100)));
+            screen.ActualRows.Add(calculator.CopyPosition(Row(2, "EURUSD", PosTypes.Call, BuySell.Bid, 1, 1.08, eur1M, 0.0250)));
             screen.ActualRows.Add(calculator.CopyPosition(Row(3, "EURUSD", PosTypes.Put, BuySell.Ask, 3, 1.08, eur3M, 0.0080)));
-            screen.ActualRows.Add(calculator.CopyPosition(Row(4, "GBPUSD", PosTypes.Put, BuySell.Bid, 2, 1.27, gbp1M, 0.0120)));
+            screen.ActualRows.Add(calculator.CopyPosition(Row(4, "GBPUSD", PosTypes.Put, BuySell.Bid, 2, 1.29, gbp1M, 0.0230)));
             // Simulated rows are priced at the market when first calculated.
             screen.SimulatedRows.Add(Row(5, "EURUSD", PosTypes.Call, BuySell.Ask, 2, 1.12, eur3M, 0));
             screen.SimulatedRows.Add(Row(6, "GBPUSD", PosTypes.Cash, BuySell.Ask, 1, 0, DateTime.MinValue, 0));

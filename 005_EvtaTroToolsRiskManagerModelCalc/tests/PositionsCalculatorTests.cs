@@ -154,9 +154,12 @@ namespace EvtaTro.Tools.RiskManager.Tests
             m_Screen.PersonType = personType;
             Position cash = Actual(1, "EURUSD", PosTypes.Cash, BuySell.Bid, 2, 0, 1.0950);
             Position put = Actual(2, "EURUSD", PosTypes.Put, BuySell.Ask, 3, 1.08, 0.0080);
+            Position inTheMoney = Actual(3, "EURUSD", PosTypes.Call, BuySell.Bid, 1, 1.08, 0.0250);
 
-            m_Calculator.CalculatePosition(cash);
-            m_Calculator.CalculatePosition(put);
+            foreach (Position p in new[] { cash, put, inTheMoney })
+            {
+                m_Calculator.CalculatePosition(p);
+            }
 
             Assert.Equal(sign * 200000, cash.Delta);
             Assert.Equal(sign * 960, cash.ProfitLoss, 6);
@@ -164,6 +167,9 @@ namespace EvtaTro.Tools.RiskManager.Tests
             Assert.True(sign * put.Delta > 0 && sign * put.Gamma < 0 && sign * put.Vega < 0 && sign * put.Premium < 0);
             Assert.InRange(put.Premium - sign * -put.Offset * 300000, -0.02, 0.02);
             Assert.InRange(put.ProfitLoss - (put.Premium + sign * 2400), -0.02, 0.02);
+            // The intrinsic value (mid 1.1000 over the 1.08 strike) takes the opposite sign.
+            Assert.InRange(inTheMoney.Intrinsic + sign * 2000, -1e-6, 1e-6);
+            Assert.Equal(0, put.Intrinsic);
         }
 
         [Fact]
