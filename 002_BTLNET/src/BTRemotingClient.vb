@@ -141,7 +141,7 @@ Public Class BTRemotingClient
         SyncLock _reportLock
 
             Try
-                sessionId = BTServer().RunReportAsync(SessionID, reportName, personNumber, referenceDate, dateCoverage, reportFormat)
+                sessionId = BTServer().RunReportAsync(Me.SessionID, reportName, personNumber, referenceDate, dateCoverage, reportFormat)
             Catch eException As Exception
                 WriteExceptionEntry("", eException, LogLevel.Debug)
                 flagAttempted = False
@@ -196,10 +196,10 @@ Public Class BTRemotingClient
             Try
                 WriteSessionLog("" & flagAttempted & "" & sessionId & "")
 
-                strResult = BTServer().RunReport(SessionID, reportName, personNumber, referenceDate, dateCoverage, reportFormat)
+                strResult = BTServer().RunReport(Me.SessionID, reportName, personNumber, referenceDate, dateCoverage, reportFormat)
             Catch ex As RemotingException
                 WriteSessionLog("")
-                strResult = BTServer().RunReport(SessionID, reportName, personNumber, referenceDate, dateCoverage, reportFormat)
+                strResult = BTServer().RunReport(Me.SessionID, reportName, personNumber, referenceDate, dateCoverage, reportFormat)
             Catch eException As Exception
                 WriteExceptionEntry("", eException, LogLevel.Debug)
                 strResult = ""

@@ -80,9 +80,14 @@ Partial Public Class CBridgeTrader
         m_initialized = value
     End Sub
 
-    ''' <summary>Without a URL from the caller, the login goes to the site of the previous login.</summary>
+    ''' <summary>
+    ''' Without a URL from the caller, the login goes to the server the app prefix names, found by
+    ''' GetHostName (https, then http) with its version checked; without a prefix, to the site of
+    ''' the previous login.
+    ''' </summary>
     Private Function LoginServerAddress(ByVal appPrefix As String) As String
-        Return SiteURL
+        If Len(appPrefix) = 0 Then Return SiteURL
+        Return GetHostName(appPrefix)
     End Function
 
     ''' <summary>The login answer's user info: session, user, site, pricing servers and account settings.</summary>

@@ -67,6 +67,7 @@ Partial Public Class CBridgeTrader
                 Catch ex As Exception
                     WriteLogError("LoadReportCats", ex, ElsymLogger.LogLevel.Info)
                 End Try
+                LoadLocales("")
 
                 start_time_loadcat = Date.UtcNow
                 ConnectData(ConnectToBTRemoting)

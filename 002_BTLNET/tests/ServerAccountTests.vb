@@ -1,0 +1,106 @@
+''' <summary>The bridge trader's account, position, order and quote jobs against the stand-in server.</summary>
+<Collection("StandIn")>
+Public Class ServerAccountTests
+
+    Private Shared Function Spot(ByVal person As String, ByVal symbol As String, ByVal quantity As Integer, Optional ByVal side As BridgeTraderBuyIndicator = BridgeTraderBuyIndicator.Buy) As IOrderOpen
+        Dim order As IOrderOpen = New COrderOpenSpot()
+        order.PersonNumber = person : order.Symbol = symbol : order.Quantity = quantity : order.BuyIndicator = side
+        order.OrderType = BridgeTraderOrderType.Market : order.TimeInForce = BridgeTraderTimeInForce.market
+        Return order
+    End Function
+
+    Private Shared Function Batch(ByVal orders As IOrders, ByVal ParamArray items As IOrder()) As IOrders
+        For Each item As IOrder In items
+            orders.Add(item)
+        Next
+        Return orders
+    End Function
+
+    <Fact>
+    Public Sub Account_PositionsSummariesAndBalances_ComeFromTheServersReports()
+        Dim bt As IBridgeTrader = StandInServer.Login("trader", "trader1")
+
+        Dim account As IBTAccount = StandInServer.Loaded(bt, "1001")
+
+        Assert.Equal({4001L, 4002L}, account.OpenPositions().Cast(Of IBTPosition)().Select(Function(p) p.OrderNumber).OrderBy(Function(n) n))
+        Assert.Equal(3L, account.OpenPositionByPositionNumber(4001).Quantity)
+        Assert.True(bt.Accounts.GetOpenPosition("4002").isSell)
+        Assert.Equal(3, Assert.Single(account.SpotSummary("EURUSD")).QuantityBuy)
+        Dim closed As IBTPosition = DirectCast(Assert.Single(account.ClosedCancelledPositions(#7/3/2024#, BridgeTraderReportCoverages.TODAY)), IBTPosition)
+        Assert.Equal(4004L, closed.OrderNumber)
+        Assert.Equal(1.079, closed.OpenFilled)
+
+        Dim balance As IBTAccountBalanceInfo = account.BalanceInfo("1001")
+        Assert.Equal(100000, balance.EndBalance)
+        Assert.Equal(5000, balance.CreditLine)
+        Assert.InRange(balance.InitialMargin, 7000, 10000)
+        Assert.Equal(balance.EndBalance - balance.InitialMargin, balance.CashExcess, 6)
+    End Sub
+
+    Private Shared Function Close(ByVal orderNumber As Long, Optional ByVal quantity As Integer? = Nothing) As IOrderClose
+        Dim order As IOrderClose = New COrderClose()
+        order.OpenTransactionNumber = CStr(orderNumber) : order.Quantity = quantity
+        order.OrderType = BridgeTraderOrderType.Market : order.TimeInForce = BridgeTraderTimeInForce.market
+        Return order
+    End Function
+
+    Private Shared Function Position(ByVal account As IBTAccount, ByVal product As String) As IBTPosition
+        Return account.OpenPositions().Cast(Of IBTPosition)().SingleOrDefault(Function(p) p.Product = product)
+    End Function
+
+    <Fact>
+    Public Sub OrdersOverRemoting_OpenAddsAPositionAndCloseTakesItAway()
+        Dim bt As IBridgeTrader = StandInServer.Login("client", "client1")
+
+        bt.ExecuteAsync(Batch(New COrders(), Spot("1002", "USDCHF", 2, BridgeTraderBuyIndicator.Sell)))
+        Dim opened As IBTPosition = Position(StandInServer.Loaded(bt, "1002"), "USDCHF")
+        Assert.Equal(2L, opened.Quantity)
+        Assert.True(opened.isSell AndAlso opened.Filled > 0)
+
+        ' The executions event that would end the wait cannot arrive (the client never attaches).
+        bt.Timeout = 1000
+        Assert.ThrowsAny(Of Exception)(Function() bt.Execute(Batch(New COrders(), Close(opened.OrderNumber, 1))))
+        Assert.Equal(1L, Position(StandInServer.Loaded(bt, "1002"), "USDCHF").Quantity)
+        bt.ExecuteAsync(Batch(New COrders(), Close(opened.OrderNumber)))
+        Assert.Null(Position(StandInServer.Loaded(bt, "1002"), "USDCHF"))
+    End Sub
+
+    <Fact>
+    Public Sub OrdersOverHttp_EachGetsItsResult_RefusedOnesTheirFailureCode()
+        Dim dealer As IBridgeTrader = StandInServer.Login("dealer", "dealer1")
+        Dim good As IOrderOpen = Spot("1003", "GBPUSD", 1)
+        Dim unknown As IOrderOpen = Spot("1003", "XAUUSD", 1)
+        Dim tooMany As IOrderOpen = Spot("1003", "EURUSD", 11)
+        Dim notHis As IOrderOpen = Spot("100", "EURUSD", 1)
+
+        DirectCast(dealer, IBTConnector).ExecuteOrders(Batch(New COrdersIndependent(), good, unknown, tooMany, notHis))
+
+        Assert.True(good.ExecutionResult.Success)
+        Assert.Equal("Executed", good.ExecutionResult.ActivitySuccessText)
+        Assert.True(good.ExecutionResult.SettledPrice > 1)
+        Assert.Equal(good.ExecutionResult.TransactionNumber, good.ExecutionResult.OpenOrderNumber)
+        Assert.Equal({52, 53, 51}, {unknown, tooMany, notHis}.Select(Function(o) o.ExecutionResult.SuccessCode))
+        Assert.False(unknown.ExecutionResult.Success)
+        Dim account As IBTAccount = StandInServer.Loaded(dealer, "1003")
+        Assert.Equal(CLng(good.ExecutionResult.TransactionNumber), Position(account, "GBPUSD").OrderNumber)
+
+        Dim closing As IOrderClose = Close(CLng(good.ExecutionResult.TransactionNumber))
+        Dim missing As IOrderClose = Close(999999)
+        Dim batchClose As IOrdersClose = DirectCast(Batch(New COrdersClose(), closing, missing), IOrdersClose)
+        batchClose.OrderType = BridgeTraderOrderType.Market : batchClose.TimeInForce = BridgeTraderTimeInForce.market
+        DirectCast(dealer, IBTConnector).ExecuteOrders(batchClose)
+
+        Assert.True(closing.ExecutionResult.Success)
+        Assert.Equal(55, missing.ExecutionResult.SuccessCode)
+        Assert.Null(Position(StandInServer.Loaded(dealer, "1003"), "GBPUSD"))
+    End Sub
+
+    <Fact>
+    Public Sub Quotes_AreRequestedAndCancelledAtTheServer()
+        Dim bt As IBridgeTrader = StandInServer.Login("trader", "trader1")
+        Dim orders As IOrders = Batch(New COrders(), Spot("1001", "EURUSD", 1))
+
+        bt.QuoteRequest(orders)
+        bt.QuoteCancel(orders.ClientOrdersID)
+    End Sub
+End Class
