@@ -18,10 +18,8 @@ Public Module Main
 
     <STAThread>
     Public Sub Main(ByVal args As String())
+        Initialize()
         System.Windows.Forms.Application.EnableVisualStyles()
-        Dim logFile As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "ProTrader", "ProTrader.log")
-        Models.Application.ApplicationModel.Logger = New Utilities.PTLogger(logFile)
-        Strings = New Global.ProTrader.Strings.PTStrings(My.Settings.Language)
 
         Dim user As String = Argument(args, "user")
         Dim password As String = Argument(args, "password")
@@ -41,6 +39,20 @@ Public Module Main
 
         OpenMainWindow()
         System.Windows.Forms.Application.Run(mainForm)
+    End Sub
+
+    ''' <summary>
+    ''' Readies the program before its first window: the log (in the user's local application data)
+    ''' and the string table. Windows get no synchronization context of their own: under Mono the
+    ''' broker link's page requests hand their completion to the calling thread's context, so a
+    ''' request made from a window (the login dialog, closing the main window) would wait out its
+    ''' whole timeout. (BackgroundWorker events then come on a pool thread.)
+    ''' </summary>
+    Public Sub Initialize()
+        WindowsFormsSynchronizationContext.AutoInstall = False
+        Dim logFile As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "ProTrader", "ProTrader.log")
+        Models.Application.ApplicationModel.Logger = New Utilities.PTLogger(logFile)
+        Strings = New Global.ProTrader.Strings.PTStrings(My.Settings.Language)
     End Sub
 
     ''' <summary>
