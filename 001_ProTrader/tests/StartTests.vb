@@ -34,8 +34,11 @@ End Class
 Public Class StartTests
     Implements IClassFixture(Of StandInServer)
 
-    Public Sub New()
+    Shared Sub New()
         ProgramMain.Initialize()
+    End Sub
+
+    Public Sub New()
         ProgramMain.ptApplication = Nothing
     End Sub
 

@@ -105,15 +105,11 @@ Public Class PTApplication
         RaiseEvent OnInvalidSession()
     End Sub
 
-    ''' <summary>Stops the price work, logs off the server and closes the broker link.</summary>
+    ''' <summary>Stops the price work, then closes the broker link, which first logs off the server.</summary>
     Public Sub LogOff()
         running = False
         mPricesPoller.Stop()
-        Try
-            bridgeTrader.Logout()
-        Finally
-            bridgeTrader.Dispose()
-        End Try
+        bridgeTrader.Dispose()
     End Sub
 
 #End Region

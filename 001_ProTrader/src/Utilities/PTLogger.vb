@@ -2,8 +2,7 @@ Imports EvtaTro.ProTrader.Model.Interfaces
 
 Namespace Utilities
 ''' <summary>
-''' The program's log: entries go, queued, to the ElsymLogger file that BTLNET writes to as well
-''' (the same ThreadLogger is handed to CBridgeTrader.Logger). Without a file nothing is written.
+''' The program's log: entries go, queued, to an ElsymLogger file. Without a file nothing is written.
 ''' </summary>
 Public Class PTLogger
 
@@ -12,12 +11,6 @@ Public Class PTLogger
     Public Sub New(ByVal filePath As String)
         mLog = New ElsymLogger.ThreadLogger(filePath, ElsymLogger.LogLevel.Debug)
     End Sub
-
-    Public ReadOnly Property Log() As ElsymLogger.ThreadLogger
-        Get
-            Return mLog
-        End Get
-    End Property
 
     Public Sub WriteToLog(ByVal text As String, ByVal level As LoggerConstants.LogLevel)
         Dim elsymLevel As ElsymLogger.LogLevel
