@@ -13,6 +13,7 @@ if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi
 cc -shared -fPIC -o stubs/native/libkernel32.so stubs/native/kernel32.c
+cc -shared -fPIC -o stubs/native/libwininet.so stubs/native/wininet.c
 flock /tmp/protrader-build.lock dotnet build ProTrader.sln -nologo -v q -clp:ErrorsOnly
 export MONO_IOMAP=all LANG=C.UTF-8
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe 2>/dev/null || true)
