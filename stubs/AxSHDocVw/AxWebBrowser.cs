@@ -273,6 +273,8 @@ namespace AxSHDocVw
             if (!Uri.TryCreate(url, UriKind.Absolute, out uri) || (uri.Scheme != Uri.UriSchemeHttp && uri.Scheme != Uri.UriSchemeHttps) || uri.Host.Length == 0)
                 return INET_E_INVALID_URL;
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(uri);
+            // The browser keeps its own connections, apart from the program's (as wininet does).
+            request.ConnectionGroupName = "AxWebBrowser";
             string cookies = Cookies(url);
             if (cookies.Length > 0) request.Headers[HttpRequestHeader.Cookie] = cookies;
             if (generation == mGeneration) mRequest = request;

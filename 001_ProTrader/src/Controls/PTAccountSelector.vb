@@ -40,24 +40,13 @@ Public Class PTAccountSelector
     End Property
 
     ''' <summary>
-    ''' True when the person entered can be used: none is needed unless required (else the user is
-    ''' told a value is required), and one entered must be a person the broker link knows for this
-    ''' session (else the user is told why not).
+    ''' True when the person entered can be used: none is needed unless required; else the user is
+    ''' told a value is required. (Whether the session may see the person is the server's to say.)
     ''' </summary>
     Public Function Validateperson(ByVal required As Boolean) As Boolean
-        Dim person As String = mManager.SelectedPerson
-        Dim msgBox As New Utilities.PTMsgBox(FindForm())
-        If String.IsNullOrEmpty(person) Then
-            If required Then msgBox.ErrorMsg("error.value.is.required")
-            Return Not required
-        End If
-        Try
-            Main.Main.ptApplication.bridgeTrader.GetPerson(person)
-            Return True
-        Catch ex As Exception
-            msgBox.ErrorMsg(ex)
-            Return False
-        End Try
+        If Not required OrElse mManager.SelectedPerson <> "" Then Return True
+        Call New Utilities.PTMsgBox(FindForm()).ErrorMsg("error.value.is.required")
+        Return False
     End Function
 
     Protected Overrides Sub OnLayout(ByVal e As LayoutEventArgs)

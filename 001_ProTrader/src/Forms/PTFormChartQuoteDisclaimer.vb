@@ -79,7 +79,7 @@ Public Class PTFormChartQuoteDisclaimer
         ButtonStandard.Text = mStrings.GetValue("button.charts.standard")
         ButtonPremium.Text = mStrings.GetValue("button.charts.premium")
 
-        Dim lines(9) As String
+        Dim lines(8) As String
         ' siteName is filled into paragraphs 1, 2 and 4; paragraph 3 takes no parameters.
         Dim parms() As Object = {Main.ptApplication.siteName}
 
