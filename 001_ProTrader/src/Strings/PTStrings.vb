@@ -4,33 +4,21 @@ Namespace Strings
 ''' <summary>
 ''' The program's string table for one language: the file Strings\{language}.txt beside the program,
 ''' one "key=value" line per string ("#" starts a comment line). Values may hold {0}-style
-''' placeholders for GetValueWithParms and "\n" for a line break. A key the file lacks comes back as
+''' placeholders for GetValueWithParms. A key the file lacks comes back as
 ''' the key itself, so a missing string shows where it is used.
 ''' </summary>
 Public Class PTStrings
 
     Private ReadOnly mValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-    Private ReadOnly mLanguage As String
 
     Public Sub New(ByVal language As String)
-        Me.New(language, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Strings"))
-    End Sub
-
-    Public Sub New(ByVal language As String, ByVal folder As String)
-        mLanguage = language
-        Dim file As String = Path.Combine(folder, language & ".txt")
+        Dim file As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Strings", language & ".txt")
         For Each line As String In IO.File.ReadAllLines(file, Text.Encoding.UTF8)
             Dim i As Integer = line.IndexOf("="c)
             If i <= 0 OrElse line.StartsWith("#") Then Continue For
-            mValues(line.Substring(0, i).Trim()) = line.Substring(i + 1).Trim().Replace("\n", vbCrLf)
+            mValues(line.Substring(0, i).Trim()) = line.Substring(i + 1).Trim()
         Next
     End Sub
-
-    Public ReadOnly Property Language() As String
-        Get
-            Return mLanguage
-        End Get
-    End Property
 
     Public Function GetValue(ByVal key As String) As String
         Dim value As String = Nothing
