@@ -10,6 +10,7 @@ Module Program
         Dim dataFolder As String = Argument(args, "data", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"))
         Dim pricesPort As Integer = CInt(Argument(args, "prices-port", CStr(PricesService.DefaultPort)))
         PricesService.Start(pricesPort, dataFolder)
+        Broker.Start(dataFolder, pricesPort)
         Console.WriteLine("Price service: http://127.0.0.1:" & pricesPort & "/" & CPricesRemote.ServerObjectUri)
         Console.WriteLine("Ready")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
