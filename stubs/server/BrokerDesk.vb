@@ -288,7 +288,7 @@ Public Class BrokerDesk
                    <person_number><%= If(row Is Nothing, o.Person, row.<AccountNumber>.Value) %></person_number>
                    <currency_symbol><%= If(sym Is Nothing, "", sym.CCY2) %></currency_symbol>
                    <decimal_places><%= If(sym Is Nothing, 0, sym.DecimalPlaces) %></decimal_places>
-                   <buyind><%= CInt(If(o.Buy, BridgeTraderBuyIndicator.Buy, BridgeTraderBuyIndicator.Sell)) %></buyind>
+                   <buyind><%= CInt(If(If(row Is Nothing, o.Buy, row.<buyInd>.Value = "B"), BridgeTraderBuyIndicator.Buy, BridgeTraderBuyIndicator.Sell)) %></buyind>
                    <client_order_id><%= o.ClientOrderID %></client_order_id>
                    <multileg_id><%= o.LegID %></multileg_id>
                    <lp_name><%= o.LP?.<lpName>.Value %></lp_name>

@@ -90,7 +90,7 @@ Public Class BrokerPages
                     content = Table({"Number", "Type", "Name", "Office", "User"},
                                     From p In _data.Persons.<person> Select {p.@number, p.@type, FullName(p.@number), p.<office_number>.Value, p.@user})
                 Case "stats/"
-                    content = Table({"Date", "Person", "Kind", "Application", "Screen"}, From line In _data.Stats Select line.Split(" "c))
+                    content = Table({"Date", "Person", "Kind", "Application", "Screen"}, From line In _data.Stats Select line.Split(CChar(vbTab)))
                 Case Else
                     Return BrokerHttp.ErrorPage("The report cannot be rendered.")
             End Select

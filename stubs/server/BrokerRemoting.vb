@@ -190,7 +190,7 @@ Public Class BrokerRemoting
         Dim received As CFXBStats = CFXBStats.Deserialize(stats)
         SyncLock _data
             For Each stat As CFXBStat In received.Stats
-                _data.Stats.Add(String.Join(" ", BrokerData.DateText(stat.EventDate), s.Number, stat.GetType().Name.Replace("CFXBStat", ""), stat.AppName, stat.ScreenName))
+                _data.Stats.Add(String.Join(vbTab, BrokerData.DateText(stat.EventDate), s.Number, stat.GetType().Name.Replace("CFXBStat", ""), stat.AppName, stat.ScreenName))
             Next
         End SyncLock
     End Sub
