@@ -58,8 +58,8 @@ Public Class BrokerPages
             Dim needsPerson As Boolean = {"positions", "balance", "customers"}.Contains(servlet.ToLowerInvariant())
             If needsPerson AndAlso person = "" Then Return BrokerHttp.ErrorPage("A person number is required.")
             If needsPerson AndAlso Not _data.CanSee(s.Person, person) Then Return BrokerHttp.ErrorPage("Person " & person & " is not available to this session.")
-            Dim heading As XElement = <p><%= If(needsPerson, "Person " & person & " " & FullName(person) & " - ", "") %><%= type %>
-                                          <%= If(type = "DTD", "", periodStart.ToString("d MMMM yyyy", BrokerData.English) & " to ") %><%= day.ToString("d MMMM yyyy", BrokerData.English) %></p>
+            Dim period As String = If(type = "DTD", "", periodStart.ToString("d MMMM yyyy", BrokerData.English) & " to ") & day.ToString("d MMMM yyyy", BrokerData.English)
+            Dim heading As XElement = <p><%= If(needsPerson, "Person " & person & " " & FullName(person) & ", ", "") & type & " " & period %></p>
             Dim accounts As List(Of String) = _data.AccountsOf(person)
             Dim content As XElement
             Select Case servlet.ToLowerInvariant() & "/" & found.<tag>.Value
