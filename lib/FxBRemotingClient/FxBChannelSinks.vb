@@ -116,8 +116,12 @@ Public NotInheritable Class FxBChannel
     ''' <summary>Undoes what the headers name; gives the session whose key was used, or Nothing.</summary>
     Friend Shared Function Decode(ByRef data As Stream, ByVal headers As ITransportHeaders) As String
         Dim applied As String = If(headers Is Nothing, Nothing, CStr(headers(EncodingHeader)))
-        If String.IsNullOrEmpty(applied) OrElse data Is Nothing Then Return Nothing
+        If data Is Nothing Then Return Nothing
         Dim bytes As Byte() = ReadAll(data)
+        ' The stream is read to its end and closed, so the connection it came on is free again.
+        data.Close()
+        data = New MemoryStream(bytes)
+        If String.IsNullOrEmpty(applied) Then Return Nothing
         Dim sessionId As String = Nothing
         If applied.Contains("aes") Then
             SyncLock _sessions
