@@ -85,19 +85,29 @@ Public Class CPricesRemote
 
     ''' <summary>The company prices of the account and symbol as the server has them now.</summary>
     Public Function AccountCompanyPrices(ByVal AccountNumber As String, ByVal Symbol As String) As ICompanyPrices
-        Dim xml As String = PriceServer().GetCompanyPrices(AccountNumber, Symbol)
+        Return CompanyPrices(AccountNumber, Symbol, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' The company prices as the server had them at asOf, which is then their present, or as it
+    ''' has them now.
+    ''' </summary>
+    Private Function CompanyPrices(ByVal accountNumber As String, ByVal symbol As String, ByVal asOf As Date?) As CCompanyPrices
+        Dim xml As String = PriceServer().GetCompanyPrices(accountNumber, symbol, asOf)
         Dim prices As New CCompanyPrices(Me, False)
-        prices.AccountNumber = AccountNumber
+        prices.AccountNumber = accountNumber
+        prices.CachedTime = asOf
         DirectCast(prices, ICompanyPrices).ImportXml(xml)
         Return prices
     End Function
 
     ''' <summary>
-    ''' An option on the account's current company prices. A tenor, when given, sets the expiry;
-    ''' otherwise the expiration date does. The option is priced at dateRequested, or now.
+    ''' An option on the account's company prices. A tenor, when given, sets the expiry; otherwise
+    ''' the expiration date does. The option is priced at dateRequested on the prices of then, or
+    ''' now.
     ''' </summary>
     Public Function AccountOptionQuote(ByVal AccountNumber As String, ByVal Symbol As String, ByVal OptionType As mibevanOptionType, ByVal StrikePrice As Double, ByVal ExpirationDate As Date, ByVal ExpirationTenor As String, ByVal dateRequested As Date?) As IOptionQuote
-        Dim quote As IOptionQuote = New COptionQuote(AccountCompanyPrices(AccountNumber, Symbol), dateRequested)
+        Dim quote As IOptionQuote = New COptionQuote(CompanyPrices(AccountNumber, Symbol, dateRequested), dateRequested)
         quote.OptionType = CType(OptionType, fxbOptionType)
         If String.IsNullOrEmpty(ExpirationTenor) Then
             quote.ExpirationDate = ExpirationDate
@@ -106,6 +116,46 @@ Public Class CPricesRemote
         End If
         quote.StrikePrice = StrikePrice
         Return quote
+    End Function
+
+    ''' <summary>The account the program's own quotes are for: the broker link's user.</summary>
+    Private ReadOnly Property OwnAccount As String
+        Get
+            If _bridgeTrader Is Nothing Then Return Nothing
+            Return _bridgeTrader.UserID
+        End Get
+    End Property
+
+    Public Function GetOptionQuote(ByVal Symbol As String, ByVal ExpirationDate As Date, ByVal OptionType As fxbOptionType, ByVal StrikePrice As Double) As IOptionQuote
+        Return AccountOptionQuote(OwnAccount, Symbol, CType(OptionType, mibevanOptionType), StrikePrice, ExpirationDate, "", Nothing)
+    End Function
+
+    Public Function GetHistoryOptionQuote(ByVal Symbol As String, ByVal ExpirationDate As Date, ByVal OptionType As fxbOptionType, ByVal StrikePrice As Double, ByVal DateHistory As Date) As IOptionQuote
+        Return AccountOptionQuote(OwnAccount, Symbol, CType(OptionType, mibevanOptionType), StrikePrice, ExpirationDate, "", DateHistory)
+    End Function
+
+    ''' <summary>The strike ladder of the user's options expiring on the date.</summary>
+    Public Function GetOptionQuoteRange(ByVal Symbol As String, ByVal ExpirationDate As Date, ByVal OptionType As fxbOptionType) As IOptionQuoteRange
+        Dim range As IOptionQuoteRange = New COptionQuoteRange(CompanyPrices(OwnAccount, Symbol, Nothing), Nothing)
+        range.OptionType = OptionType
+        range.ExpirationDate = ExpirationDate
+        Return range
+    End Function
+
+    ''' <summary>The strike ladder of the user's options of the tenor.</summary>
+    Public Function GetOptionQuoteRange(ByVal Symbol As String, ByVal ExpirationTenor As String, ByVal OptionType As fxbOptionType) As IOptionQuoteRange
+        Dim range As IOptionQuoteRange = New COptionQuoteRange(CompanyPrices(OwnAccount, Symbol, Nothing), Nothing)
+        range.OptionType = OptionType
+        range.ExpirationTenor = ExpirationTenor
+        Return range
+    End Function
+
+    ''' <summary>The strike ladder as it was at DateHistory, on the prices of then.</summary>
+    Public Function GetHistoryOptionQuoteRange(ByVal Symbol As String, ByVal ExpirationDate As Date, ByVal OptionType As fxbOptionType, ByVal DateHistory As Date) As IOptionQuoteRange
+        Dim range As IOptionQuoteRange = New COptionQuoteRange(CompanyPrices(OwnAccount, Symbol, DateHistory), DateHistory)
+        range.OptionType = OptionType
+        range.ExpirationDate = ExpirationDate
+        Return range
     End Function
 
     ''' <summary>The rate from Symbol's currency to BaseCurrency at dateRequest; Mid is the middle rate.</summary>

@@ -9,7 +9,8 @@ Namespace MelneVioRemote
     Public Interface IPricesServer
         Function ServerTime() As Date
         Function GetAllSymbols() As String
-        Function GetCompanyPrices(ByVal accountNumber As String, ByVal symbol As String) As String
+        ''' <summary>The company prices as they were at asOf, or are now when asOf is Nothing.</summary>
+        Function GetCompanyPrices(ByVal accountNumber As String, ByVal symbol As String, ByVal asOf As Date?) As String
         ''' <summary>
         ''' How many units of baseCurrency one unit of symbol's currency is worth at dateRequest:
         ''' symbol is a currency, or a symbol whose second currency is meant.

@@ -150,6 +150,29 @@ Public Class PricesRemoteJobTests
     End Sub
 
     <Fact>
+    Public Sub TheProgramsQuotesLadderAndHistoryQuote()
+        Dim now As Date = _remote.ServerTime
+        Dim anHourAgo As Date = now.AddHours(-1)
+        Dim expiry As Date = _remote.AccountCompanyPrices("1001", "EURUSD").SettingsModels(0).PricesSettings("3M", now).ExpirationDate
+        Dim live As IOptionQuote = _remote.GetOptionQuote("EURUSD", expiry.Date, fxbOptionType.Call, 1.085)
+        Assert.Equal(PriceDataStatus.Valid, live.Status())
+        Assert.Equal(expiry, live.ExpirationDate)
+
+        ' The ladder of the 3M tenor: five strikes 0.005 apart, expiring with the tenor.
+        Dim ladder As IOptionQuoteRange = _remote.GetOptionQuoteRange("EURUSD", "3M", fxbOptionType.Put)
+        ladder.Size = 5
+        ladder.StrikeIncrement = 0.005
+        Assert.Equal(5, ladder.Count)
+        Assert.Equal(0.005, ladder.StrikePrice(2) - ladder.StrikePrice(1), 6)
+        Assert.Equal(expiry, ladder(1).ExpirationDate)
+
+        ' An hour ago: priced then, on the spot of then.
+        Dim past As IOptionQuote = _remote.GetHistoryOptionQuote("EURUSD", expiry.Date, fxbOptionType.Call, 1.085, anHourAgo)
+        Assert.Equal(_remote.GetExchangeRate("EUR", "USD", anHourAgo).PriceData(PriceValueTypes.Mid), past.UnderlyingValue(PriceValueTypes.Mid), 6)
+        Assert.Equal(live.DaysToExpire + 1 / 24, past.DaysToExpire, 3)
+    End Sub
+
+    <Fact>
     Public Sub GetExchangeRateConvertsBetweenCurrencies()
         Dim t As Date = _remote.ServerTime
         Dim eurUsd As Double = _remote.GetExchangeRate("EUR", "USD", t).PriceData(PriceValueTypes.Mid)

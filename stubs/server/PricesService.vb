@@ -44,8 +44,8 @@ Public Class PricesService
         Return _market.SymbolsXml()
     End Function
 
-    Public Function GetCompanyPrices(ByVal accountNumber As String, ByVal symbol As String) As String Implements IPricesServer.GetCompanyPrices
-        Return _market.CompanyPricesXml(accountNumber, symbol, Date.UtcNow)
+    Public Function GetCompanyPrices(ByVal accountNumber As String, ByVal symbol As String, ByVal asOf As Date?) As String Implements IPricesServer.GetCompanyPrices
+        Return _market.CompanyPricesXml(accountNumber, symbol, If(asOf, Date.UtcNow))
     End Function
 
     Public Function GetExchangeRate(ByVal symbol As String, ByVal baseCurrency As String, ByVal dateRequest As Date) As String Implements IPricesServer.GetExchangeRate
