@@ -1,7 +1,8 @@
 ' Stands in for the grid control library's grid control (DevExpress.XtraGrid.GridControl): a control
 ' that shows its DataSource (a DataTable or DataView) through its MainView. Here a DataGridView draws
-' it: one column per visible column of the view, cell texts and colours from the view's events, the
-' view's options applied when the layout is built (DataSource set, EndInit, LayoutChanged).
+' it: one column per visible column of the view (the columns fill its width), cell texts and colours
+' from the view's events, the view's options applied when the layout is built (DataSource set,
+' EndInit, LayoutChanged).
 Imports DevExpress.XtraGrid.Columns
 Imports DevExpress.XtraGrid.Views.Base
 Imports DevExpress.XtraGrid.Views.Grid
@@ -36,6 +37,7 @@ Namespace XtraGrid
             mGrid.AllowUserToResizeRows = False
             mGrid.SelectionMode = DataGridViewSelectionMode.CellSelect
             mGrid.MultiSelect = False
+            mGrid.ScrollBars = ScrollBars.Vertical
             mGrid.BackgroundColor = SystemColors.Window
             mGrid.BorderStyle = Windows.Forms.BorderStyle.None
             Controls.Add(mGrid)
@@ -44,8 +46,12 @@ Namespace XtraGrid
             AddHandler mGrid.CellEndEdit, Sub() mEditing = False
             AddHandler mGrid.CellValueChanged, AddressOf Grid_CellValueChanged
             AddHandler mGrid.CurrentCellDirtyStateChanged, AddressOf Grid_CurrentCellDirtyStateChanged
+            AddHandler mGrid.EditingControlShowing, AddressOf Grid_EditingControlShowing
             AddHandler mGrid.CurrentCellChanged, AddressOf Grid_CurrentCellChanged
             AddHandler mGrid.MouseDown, AddressOf Grid_MouseDown
+            AddHandler mGrid.Resize, Sub() FitColumns()
+            AddHandler mGrid.RowsAdded, Sub() FitColumns()
+            AddHandler mGrid.RowsRemoved, Sub() FitColumns()
             AddHandler mGrid.DataError, Sub(sender As Object, e As DataGridViewDataErrorEventArgs) e.ThrowException = False
         End Sub
 
@@ -131,6 +137,7 @@ Namespace XtraGrid
                 Case Else : BorderStyle = Windows.Forms.BorderStyle.Fixed3D
             End Select
             mGrid.DataSource = mDataSource
+            FitColumns()
         End Sub
 
         Private Sub ApplyOptions(ByVal view As GridView)
@@ -182,11 +189,32 @@ Namespace XtraGrid
             mGrid.Invalidate()
         End Sub
 
-        ''' <summary>Fits each column without a set width to its header and cells.</summary>
+        ''' <summary>
+        ''' Shares the grid's width out by what each column without a set width needs for its header
+        ''' and cells (the columns fill the width, as the view's automatic column width has them).
+        ''' </summary>
         Friend Sub BestFit()
             For Each shown As DataGridViewColumn In mGrid.Columns
                 Dim column As GridColumn = TryCast(shown.Tag, GridColumn)
-                If column IsNot Nothing AndAlso column.Width <= 0 Then mGrid.AutoResizeColumn(shown.Index, DataGridViewAutoSizeColumnMode.AllCells)
+                If column IsNot Nothing AndAlso column.Width <= 0 Then shown.FillWeight = Math.Max(1, shown.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True))
+            Next
+            FitColumns()
+        End Sub
+
+        ''' <summary>Gives the columns without a set width the room the others leave, by their weights.</summary>
+        Private Sub FitColumns()
+            Dim room As Integer = mGrid.ClientSize.Width - 2 - If(mGrid.RowHeadersVisible, mGrid.RowHeadersWidth, 0)
+            Dim rowsHeight As Integer = mGrid.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + If(mGrid.ColumnHeadersVisible, mGrid.ColumnHeadersHeight, 0)
+            If rowsHeight > mGrid.ClientSize.Height Then room -= SystemInformation.VerticalScrollBarWidth
+            Dim weights As Single = 0
+            For Each shown As DataGridViewColumn In mGrid.Columns
+                Dim column As GridColumn = TryCast(shown.Tag, GridColumn)
+                If column IsNot Nothing AndAlso column.Width > 0 Then room -= shown.Width Else weights += shown.FillWeight
+            Next
+            If weights <= 0 OrElse room <= 0 Then Exit Sub
+            For Each shown As DataGridViewColumn In mGrid.Columns
+                Dim column As GridColumn = TryCast(shown.Tag, GridColumn)
+                If column Is Nothing OrElse column.Width <= 0 Then shown.Width = Math.Max(shown.MinimumWidth, CInt(Math.Floor(room * shown.FillWeight / weights)))
             Next
         End Sub
 
@@ -225,18 +253,38 @@ Namespace XtraGrid
             If Not look.BackColor.IsEmpty Then e.CellStyle.BackColor = look.BackColor
         End Sub
 
-        ''' <summary>Only a change the user made is raised, not one of the data source.</summary>
+        ''' <summary>
+        ''' Only a change the user made is raised, not one of the data source; the new value is in the
+        ''' data source's row by then.
+        ''' </summary>
         Private Sub Grid_CellValueChanged(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs)
             Dim columnView As ColumnView = View
             If Not mEditing OrElse columnView Is Nothing OrElse e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Exit Sub
             Dim column As GridColumn = TryCast(mGrid.Columns(e.ColumnIndex).Tag, GridColumn)
             If column Is Nothing Then Exit Sub
-            columnView.RaiseCellValueChanged(e.RowIndex, column, mGrid.Rows(e.RowIndex).Cells(e.ColumnIndex).Value)
+            Dim value As Object = mGrid.Rows(e.RowIndex).Cells(e.ColumnIndex).Value
+            Dim row As DataRowView = TryCast(mGrid.Rows(e.RowIndex).DataBoundItem, DataRowView)
+            If row IsNot Nothing Then
+                If Not Equals(row(column.FieldName), value) Then row(column.FieldName) = If(value, DBNull.Value)
+                If row.IsEdit Then row.EndEdit()
+            End If
+            columnView.RaiseCellValueChanged(e.RowIndex, column, value)
         End Sub
 
         ''' <summary>A combo box's choice is posted as soon as it is made.</summary>
         Private Sub Grid_CurrentCellDirtyStateChanged(ByVal sender As Object, ByVal e As EventArgs)
             If mGrid.IsCurrentCellDirty AndAlso TypeOf mGrid.CurrentCell Is DataGridViewComboBoxCell Then mGrid.CommitEdit(DataGridViewDataErrorContexts.Commit)
+        End Sub
+
+        Private Sub Grid_EditingControlShowing(ByVal sender As Object, ByVal e As DataGridViewEditingControlShowingEventArgs)
+            Dim combo As ComboBox = TryCast(e.Control, ComboBox)
+            If combo Is Nothing Then Exit Sub
+            RemoveHandler combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
+            AddHandler combo.SelectionChangeCommitted, AddressOf Combo_SelectionChangeCommitted
+        End Sub
+
+        Private Sub Combo_SelectionChangeCommitted(ByVal sender As Object, ByVal e As EventArgs)
+            mGrid.BeginInvoke(New Action(Sub() mGrid.EndEdit()))
         End Sub
 
         Private Sub Grid_CurrentCellChanged(ByVal sender As Object, ByVal e As EventArgs)
