@@ -36,6 +36,8 @@ namespace AxSHDocVw
         private const int INET_E_DOWNLOAD_FAILURE = -2146697208;
         private const int INET_E_CONNECTION_TIMEOUT = -2146697205;
         private const int OLECMDERR_E_NOTSUPPORTED = unchecked((int)0x80040100);
+        /// <summary>What the control tells servers it is, as the Internet Explorer control does.</summary>
+        public const string UserAgent = "Mozilla/4.0 (compatible; MSIE 7.0; Windows NT 6.1)";
 
         private readonly TextBox mText;
         private readonly ListBox mLinks;
@@ -275,6 +277,7 @@ namespace AxSHDocVw
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(uri);
             // The browser keeps its own connections, apart from the program's (as wininet does).
             request.ConnectionGroupName = "AxWebBrowser";
+            request.UserAgent = UserAgent;
             string cookies = Cookies(url);
             if (cookies.Length > 0) request.Headers[HttpRequestHeader.Cookie] = cookies;
             if (generation == mGeneration) mRequest = request;
