@@ -24,6 +24,8 @@ Public Class PTMainForm
         Controls.Add(mMenu)
 
         ' The screens, one line each: the title key, how the screen is made, its workspace window type.
+        AddScreen("title.cash.quotes.spot", Function() New Forms.PTFormCashQuoteExp(False, True, PTDefaultQuotes.QuoteGridTypes.Spot), GetType(Global.ProTrader.Workspace.PTWorkspaceWinCashQuotes))
+        AddScreen("title.cash.quotes.cfd", Function() New Forms.PTFormCashQuoteExp(False, True, PTDefaultQuotes.QuoteGridTypes.CFD), GetType(Global.ProTrader.Workspace.PTWorkspaceWinCashQuotes))
     End Sub
 
     ''' <summary>
