@@ -10,6 +10,7 @@ server=stubs/server/bin/Debug/StandInServer.exe
 program=001_ProTrader/src/bin/Debug/ProTrader.exe
 if [ ! -e "$server" ] || [ ! -e "$program" ]; then
   cc -shared -fPIC -o stubs/native/libkernel32.so stubs/native/kernel32.c
+  cc -shared -fPIC -o stubs/native/libwininet.so stubs/native/wininet.c
   flock /tmp/protrader-build.lock dotnet build ProTrader.sln -nologo -v q -clp:ErrorsOnly
 fi
 log=$(mktemp)

@@ -12,6 +12,8 @@ Public Class PTApplication
     Public Const PriceIntervalMs As Integer = 1000
 
     Public bridgeTrader As IBridgeTrader
+    ''' <summary>The back office's report categories and reports.</summary>
+    Public reportsInfo As PTReports
     ''' <summary>True from the start of the main window until logoff; price work stops without it.</summary>
     Public running As Boolean
     ''' <summary>Option prices are shown as volatilities.</summary>
@@ -28,6 +30,7 @@ Public Class PTApplication
     ''' <summary>Takes over a logged-in broker link and connects its price service.</summary>
     Public Sub New(ByVal bt As IBridgeTrader)
         bridgeTrader = bt
+        reportsInfo = New PTReports(bt)
         PTUser.currentUser = New PTUser(bt.UserID, bt.PersonType)
         ApplicationModel.FxbRemoteCurrent = DirectCast(bt.ConfigureFxBRemote(), MelneVio.CPricesRemote)
         If ApplicationModel.FxbRemoteCurrent IsNot Nothing Then

@@ -26,6 +26,14 @@ Public Class PTMainForm
         ' The screens, one line each: the title key, how the screen is made, its workspace window type.
         AddScreen("title.cash.quotes.spot", Function() New Forms.PTFormCashQuoteExp(False, True, PTDefaultQuotes.QuoteGridTypes.Spot), GetType(Global.ProTrader.Workspace.PTWorkspaceWinCashQuotes))
         AddScreen("title.cash.quotes.cfd", Function() New Forms.PTFormCashQuoteExp(False, True, PTDefaultQuotes.QuoteGridTypes.CFD), GetType(Global.ProTrader.Workspace.PTWorkspaceWinCashQuotes))
+        AddScreen("title.reports", Function() New Forms.PTFormReports(False, True), GetType(Global.ProTrader.Workspace.PTWorkspaceWinReports))
+        AddScreen("ttip.tool.bar.button.report.contract.spec", Function() New Forms.PTFormReports(False, True) With {.contractSpecification = True}, GetType(Global.ProTrader.Workspace.PTWorkspaceWinReports))
+        AddScreen("title.chart.station", AddressOf ChartStationAfterDisclaimer, GetType(Global.ProTrader.Workspace.PTWorkspaceWinChartStation))
+        ' The back-office pages: one item each for the tabs the login's tab privileges list.
+        For Each tab As XElement In BackOfficeTabs()
+            Dim id As Integer = CInt(tab.Element("id").Value), name As String = tab.Element("name").Value
+            AddScreen(name, Function() New Forms.PTFormBTPages(False, True) With {.tab_id = id, .Text = name}, GetType(Global.ProTrader.Workspace.PTWorkspaceWinBTPages))
+        Next
     End Sub
 
     ''' <summary>
@@ -43,6 +51,32 @@ Public Class PTMainForm
                                        End Sub)
         mScreensMenu.Visible = True
     End Sub
+
+    ''' <summary>
+    ''' The tabs (id, name) the user's tab privileges page lists; none when the server does not
+    ''' answer. The request keeps to its own connections, apart from the broker link's.
+    ''' </summary>
+    Private Shared Function BackOfficeTabs() As IEnumerable(Of XElement)
+        Dim request As Net.HttpWebRequest = Net.WebRequest.Create(Main.ptApplication.ApplicationURL & "/" & BTLNET.bt_TabPrivs & "?" & BTLNET.sSESSIONID & Main.ptApplication.SessionID)
+        request.ConnectionGroupName = "tabs"
+        request.Timeout = My.Settings.Timeout
+        Try
+            Using response As Net.WebResponse = request.GetResponse(), reader As New IO.StreamReader(response.GetResponseStream())
+                Return XElement.Parse(reader.ReadToEnd()).Elements("tab").ToList()
+            End Using
+        Catch ex As Exception
+            Models.Application.ApplicationModel.AppMsgBox.LogErrorMsg("tab privileges", ex)
+            Return New XElement() {}
+        End Try
+    End Function
+
+    ''' <summary>The chart station, once the user agrees to the chart disclaimer (either chart type); else none.</summary>
+    Private Function ChartStationAfterDisclaimer() As Form
+        Using disclaimer As New Forms.PTFormChartQuoteDisclaimer(False, False)
+            If disclaimer.ShowDialog(Me) <> DialogResult.Yes Then Return Nothing
+        End Using
+        Return New Forms.PTFormChartStation(False, True)
+    End Function
 
     ''' <summary>Shows a workspace window: a dockable one inside the main window, any other above it.</summary>
     Public Sub DisplayForm(ByVal form As Form, ByVal formId As Guid)
