@@ -109,6 +109,7 @@ Public Class BrokerHttp
                 Return ExecuteOrders(request)
             Case SERVLET_BT_TRILLION_LINK
                 contentType = "text/html"
+                If BrokerPages.ShowsPreparing(request, args) Then Return BrokerPages.Preparing(request.Url.PathAndQuery)
                 Return _pages.Report(args(Name(DELIMIT_SERVLET_TARGET)), args, language)
             Case "charts/chartstation.php"
                 contentType = "text/html"
