@@ -79,7 +79,21 @@ Partial Public Class PTFormCashQuoteGrid
 
     ''' <summary>Adds the item that opens the chart of the row's symbol to the grid's menu.</summary>
     Protected Sub AddShowChartMenuItem()
-        PTQuoteGridView.ContextMenu.MenuItems.Add(New MenuItem(mStrings.GetValue("menu.grid.show.chart")))
+        PTQuoteGridView.ContextMenu.MenuItems.Add(New MenuItem(mStrings.GetValue("menu.grid.show.chart"), AddressOf ShowChartItem_Click))
+    End Sub
+
+    ''' <summary>The chart station of the row's symbol, once the user agrees to the chart disclaimer.</summary>
+    Private Sub ShowChartItem_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim handle As Integer = PTQuoteGridView.MenuShownForRowHandle
+        Dim longName As String = If(handle >= 0, TryCast(PTQuoteGridView.GetRowCellValue(handle, "col.cross.rate"), String), Nothing)
+        If String.IsNullOrEmpty(longName) Then Exit Sub
+        Using disclaimer As New PTFormChartQuoteDisclaimer(False, False)
+            If disclaimer.ShowDialog(Me) <> DialogResult.Yes Then Exit Sub
+        End Using
+        Dim chart As New PTFormChartStation(False, True) With {.symbol = Models.Application.ApplicationModel.SymbolShortName(longName)}
+        Dim id As Guid = Main.workspace.mainGroup.GetNewFormId()
+        Main.workspace.mainGroup.AddForm(chart, GetType(Workspace.PTWorkspaceWinChartStation), id)
+        Main.mainForm.DisplayForm(chart, id)
     End Sub
 
     ''' <summary>Tells the workspace the window's rows changed.</summary>
