@@ -60,8 +60,8 @@ Public Module Main
     ''' </summary>
     Public Sub Login(ByVal user As String, ByVal password As String)
         Dim bt As New BTLNET.CBridgeTrader(New MelneVio.CFXCalendar())
-        ' The link's own log: it closes the log it is given when it is disposed.
-        bt.Logger = New ElsymLogger.ThreadLogger(IO.Path.Combine(LogFolder, "BTLNET.log"))
+        ' Each link logs to a file of its own, which it closes when it is disposed.
+        bt.Logger = New ElsymLogger.ThreadLogger(IO.Path.Combine(LogFolder, "BTLNET-" & Date.Now.ToString("yyyyMMdd-HHmmss-fff") & ".log"))
         Dim link As IBridgeTrader = bt
         link.Timeout = My.Settings.Timeout
         link.TimeoutReports = My.Settings.TimeoutReports
