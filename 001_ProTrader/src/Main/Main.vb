@@ -50,7 +50,7 @@ Public Module Main
     ''' </summary>
     Public Sub Initialize()
         WindowsFormsSynchronizationContext.AutoInstall = False
-        Models.Application.ApplicationModel.Logger = New Utilities.PTLogger(IO.Path.Combine(LogFolder, "ProTrader.log"))
+        Models.Application.ApplicationModel.Logger = New Utilities.PTLogger(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "ProTrader", "ProTrader.log"))
         Strings = New Global.ProTrader.Strings.PTStrings(My.Settings.Language)
     End Sub
 
@@ -60,8 +60,7 @@ Public Module Main
     ''' </summary>
     Public Sub Login(ByVal user As String, ByVal password As String)
         Dim bt As New BTLNET.CBridgeTrader(New MelneVio.CFXCalendar())
-        ' Each link logs to a file of its own, which it closes when it is disposed.
-        bt.Logger = New ElsymLogger.ThreadLogger(IO.Path.Combine(LogFolder, "BTLNET-" & Date.Now.ToString("yyyyMMdd-HHmmss-fff") & ".log"))
+        bt.Logger = Models.Application.ApplicationModel.Logger.CreateLinkLog()
         Dim link As IBridgeTrader = bt
         link.Timeout = My.Settings.Timeout
         link.TimeoutReports = My.Settings.TimeoutReports
@@ -87,13 +86,6 @@ Public Module Main
         If ptApplication Is Nothing OrElse Not ptApplication.running Then Exit Sub
         ptApplication.LogOff()
     End Sub
-
-    ''' <summary>Where the program's logs go: the user's local application data.</summary>
-    Private ReadOnly Property LogFolder() As String
-        Get
-            Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "ProTrader")
-        End Get
-    End Property
 
     ''' <summary>The value after --name on the command line, or Nothing.</summary>
     Private Function Argument(ByVal args As String(), ByVal name As String) As String
