@@ -69,7 +69,7 @@ Public Class ServerAccountTests
     Public Sub OrdersOverHttp_EachGetsItsResult_RefusedOnesTheirFailureCode()
         Dim dealer As IBridgeTrader = StandInServer.Login("dealer", "dealer1")
         Dim good As IOrderOpen = Spot("1003", "GBPUSD", 1)
-        Dim unknown As IOrderOpen = Spot("1003", "XAUUSD", 1)
+        Dim unknown As IOrderOpen = Spot("1003", "XPTUSD", 1)
         Dim tooMany As IOrderOpen = Spot("1003", "EURUSD", 11)
         Dim notHis As IOrderOpen = Spot("100", "EURUSD", 1)
 

@@ -8,7 +8,7 @@ Public Class ServerPricesTests
         Dim remote As IxroLor.IMelneVioRemote2 = bt.ConfigureFxBRemote()
         Assert.IsType(Of MelneVio.CPricesRemote)(remote)
         Assert.Same(bt, remote.BridgeTraderLink)
-        Assert.Equal(5, remote.GetAllSymbols().Count())
+        Assert.Equal(7, remote.GetAllSymbols().Count())
 
         Dim prices As IxroLor.ICompanyPrices = bt.AccountCompanyPrices(bt.UserID, "EURUSD")
         Assert.Equal("1001", prices.AccountNumber)

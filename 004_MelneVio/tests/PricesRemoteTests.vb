@@ -96,7 +96,7 @@ Public Class PricesRemoteJobTests
     <Fact>
     Public Sub GetAllSymbolsListsTheServersSymbols()
         Dim symbols As ISymbolCollection = _remote.GetAllSymbols()
-        Assert.Equal(5, symbols.Count())
+        Assert.Equal(7, symbols.Count())
         Assert.Equal("USD/JPY", symbols("USDJPY").SymbolLongName)
         Assert.Equal(3, symbols("USD/JPY").DecimalPlaces)
         Assert.Equal("EUR", symbols(1).CCY1)
@@ -196,7 +196,7 @@ Public Class PricesRemoteJobTests
 
     <Fact>
     Public Sub WhatTheServerDoesNotKnowIsRefused()
-        Assert.Contains("XAUUSD", Assert.ThrowsAny(Of Exception)(Function() _remote.AccountCompanyPrices("1001", "XAUUSD")).Message)
+        Assert.Contains("XPTUSD", Assert.ThrowsAny(Of Exception)(Function() _remote.AccountCompanyPrices("1001", "XPTUSD")).Message)
         Assert.Contains("XYZ", Assert.ThrowsAny(Of Exception)(Function() _remote.GetExchangeRate("XYZ", "USD", _remote.ServerTime)).Message)
     End Sub
 End Class
@@ -211,7 +211,7 @@ Public Class PricesRemoteDownTests
             Assert.ThrowsAny(Of Exception)(Function() remote.GetAllSymbols())
             Assert.ThrowsAny(Of Exception)(Function() remote.AccountCompanyPrices("1001", "EURUSD"))
             server.Start()
-            Assert.Equal(5, remote.GetAllSymbols().Count())
+            Assert.Equal(7, remote.GetAllSymbols().Count())
             Assert.Equal("EURUSD", remote.AccountCompanyPrices("1001", "EURUSD").Prices.Symbol)
             remote.Dispose()
         End Using
@@ -221,7 +221,7 @@ Public Class PricesRemoteDownTests
     Public Sub TheSecondPricingServerServesWhenTheFirstIsDown()
         Using server As StandInServerProcess = New StandInServerProcess().Start()
             Dim remote As CPricesRemote = StandInServerProcess.NewClient(StandInServerProcess.PricingServer(StandInServerProcess.FreePort()), server.Url)
-            Assert.Equal(5, remote.GetAllSymbols().Count())
+            Assert.Equal(7, remote.GetAllSymbols().Count())
             remote.Dispose()
         End Using
     End Sub
