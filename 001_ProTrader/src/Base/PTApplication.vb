@@ -157,6 +157,14 @@ Public Class PTApplication
         Return CLng(prices.Settings.GetSAMData(SAMDataValues.ContractSize))
     End Function
 
+    ''' <summary>The symbol's id ("" for a product the company does not trade); symbols Nothing: the company's.</summary>
+    Public Function GetSymbolId(ByVal symbols As ISymbolCollection, ByVal product As String) As String
+        Dim symbol As ISymbol = Nothing
+        Dim list As ISymbolCollection = If(symbols, ApplicationModel.SymbolsCompany)
+        If list IsNot Nothing AndAlso Not String.IsNullOrEmpty(product) Then symbol = list(product)
+        Return If(symbol Is Nothing, "", CStr(symbol.ID))
+    End Function
+
     ''' <summary>Has the prices of the symbol (code) read and handed to the open price forms too.</summary>
     Public Sub AddSymbolToRaise(ByVal shortName As String)
         SyncLock mSymbolsToRaise
@@ -221,6 +229,33 @@ Public Class PTApplication
             mApplication.RaisePrices()
         End Sub
     End Class
+
+#End Region
+
+#Region "Lot sizes"
+
+    ''' <summary>The lot sizes the order screens offer besides the default lot size.</summary>
+    Public Shared ReadOnly LotSizes As Long() = {1, 2, 5, 10, 20, 50, 100}
+
+    ''' <summary>The lots an order starts with (the custom lot size dialog sets it).</summary>
+    Public Property DefaultLotSize As Long = 1
+
+    Public Function GetDefaultLotSize() As Long
+        Return DefaultLotSize
+    End Function
+
+    ''' <summary>
+    ''' The lot sizes to pick from, the default among them, each shown as its number; with
+    ''' includeCustom, last, the entry (value -1) that opens the custom lot size dialog.
+    ''' </summary>
+    Public Function GetLotSizeList(ByVal includeCustom As Boolean) As List(Of PTListItem(Of Long))
+        Dim list As New List(Of PTListItem(Of Long))
+        For Each size As Long In LotSizes.Union({DefaultLotSize}).Where(Function(s) s > 0).OrderBy(Function(s) s)
+            list.Add(New PTListItem(Of Long)(size, size.ToString()))
+        Next
+        If includeCustom Then list.Add(New PTListItem(Of Long)(-1, Main.Main.Strings.GetValue("lbl.lot.size.custom")))
+        Return list
+    End Function
 
 #End Region
 

@@ -168,7 +168,7 @@ Public Class PTFormOrderResult
         PTOrderResultGridView.CreateDataColumn("col.product", GetType(String), Nothing, DevExpress.Utils.HorzAlignment.Near, ProTrader.Controls.ptGridColumnType.Normal, ProTrader.Controls.ptGridFormatType.normal, False, -1, DevExpress.Utils.FormatType.None, Nothing, -1, Nothing, Nothing, Nothing, Nothing)
         ' col.quantity is hidden. col.qty.total is the displayed value.
         PTOrderResultGridView.CreateDataColumn("col.quantity", GetType(Int32), Nothing, DevExpress.Utils.HorzAlignment.Far, ProTrader.Controls.ptGridColumnType.notShownInGrid, ProTrader.Controls.ptGridFormatType.normal, False, -1, DevExpress.Utils.FormatType.None, Nothing, -1, Nothing, Nothing, Nothing, Nothing)
-        PTOrderResultGridView.CreateDataColumn("col.qty.total", GetType(String), Nothing, DevExpress.Utils.HorzAlignment.Center, ProTrader.Controls.ptGridColumnType.Normal, ProTrader.Controls.ptGridFormatType.fixedFormatString, False, -1, DevExpress.Utils.FormatType.None, Nothing, -1, Nothing, "{0,0:N0}", Nothing, Nothing)
+        PTOrderResultGridView.CreateDataColumn("col.qty.total", GetType(Decimal), Nothing, DevExpress.Utils.HorzAlignment.Center, ProTrader.Controls.ptGridColumnType.Normal, ProTrader.Controls.ptGridFormatType.fixedFormatString, False, -1, DevExpress.Utils.FormatType.None, Nothing, -1, Nothing, "{0,0:N0}", Nothing, Nothing)
 
         If showOptionDetail = True Then
             ' strike_precision is hidden and supplies col.strike's decimal places, which depend on
@@ -318,6 +318,11 @@ Public Class PTFormOrderResult
     ''' it runs whether the results apply, fail to apply or never arrive.
     ''' </summary>
     Private Sub m_order_BTLPlaceOrderStatus(ByVal sender As Object, ByVal e As PTOrder.BTLPlaceOrderStatusEventArgs) Handles m_order.BTLPlaceOrderStatus
+        ' The status comes on the thread that placed the batch; the grid changes on the window's.
+        If InvokeRequired Then
+            If Not IsDisposed Then Invoke(New Action(Of Object, PTOrder.BTLPlaceOrderStatusEventArgs)(AddressOf m_order_BTLPlaceOrderStatus), sender, e)
+            Exit Sub
+        End If
         Try
             If e.ExceptionMessage = "" Then
                 Try
@@ -458,19 +463,20 @@ Public Class PTFormOrderResult
     ''' no match.
     ''' </summary>
     Protected Overrides Function HasSymbolForUpdate(ByVal Symbol As IxroLor.ISymbol) As Boolean
-        If m_orders Is Nothing Then Return False
+        ' Once the batch is placed (m_order), its requested prices stay as they were sent.
+        If m_orders Is Nothing OrElse m_order IsNot Nothing Then Return False
 
         For Each order As BridgeTraderInterfaces.IOrder In m_orders
             If TypeOf order Is BridgeTraderInterfaces.IOrderOpen Then
                 ' GoTo Skip only moves on to the next order.
-                If DirectCast(order, BridgeTraderInterfaces.IOrderOpen).Symbol <> Symbol.SymbolLongName Then GoTo Skip
+                If Application.ApplicationModel.SymbolLongName(DirectCast(order, BridgeTraderInterfaces.IOrderOpen).Symbol) <> Symbol.SymbolLongName Then GoTo Skip
                 Return True
             ElseIf TypeOf order Is BridgeTraderInterfaces.IOrderClose Then
                 'Close orders in this dialog are designed around 1 contracts each
                 Try
                     Dim position As BridgeTraderInterfaces.IBTOpenPosition = Main.ptApplication.bridgeTrader.Accounts.GetOpenPosition(DirectCast(order, BridgeTraderInterfaces.IOrderClose).OpenTransactionNumber)
                     If position IsNot Nothing Then
-                        If position.Product.Trim = Symbol.SymbolLongName Then
+                        If Application.ApplicationModel.SymbolLongName(position.Product.Trim) = Symbol.SymbolLongName Then
                             Return True
                         End If
                     End If
@@ -542,7 +548,7 @@ Skip:
                         Try
                             Dim position As BridgeTraderInterfaces.IBTOpenPosition = Main.ptApplication.bridgeTrader.Accounts.GetOpenPosition(closeOrder.OpenTransactionNumber)
                             If position IsNot Nothing Then
-                                If position.Product.Trim = companyPrice.Prices.SymbolLongName.Trim Then
+                                If Application.ApplicationModel.SymbolLongName(position.Product.Trim) = companyPrice.Prices.SymbolLongName.Trim Then
                                     'This close order is for the modified symbol
                                     newPrice = position.Offset
                                 End If
@@ -790,8 +796,8 @@ Skip:
 
                 If newSize > LOT_SIZE_LIMIT Then
                     newSize = LOT_SIZE_LIMIT
-                    cboLots.Text = LOT_SIZE_LIMIT.ToString
                     cboLots.SelectedIndex = -1
+                    cboLots.Text = LOT_SIZE_LIMIT.ToString
                 End If
 
                 For Each order As BridgeTraderInterfaces.IOrder In m_orders

@@ -26,6 +26,7 @@ Public Class PTMainForm
         ' The screens, one line each: the title key, how the screen is made, its workspace window type.
         AddScreen("title.cash.quotes.spot", Function() New Forms.PTFormCashQuoteExp(False, True, PTDefaultQuotes.QuoteGridTypes.Spot), GetType(Global.ProTrader.Workspace.PTWorkspaceWinCashQuotes))
         AddScreen("title.cash.quotes.cfd", Function() New Forms.PTFormCashQuoteExp(False, True, PTDefaultQuotes.QuoteGridTypes.CFD), GetType(Global.ProTrader.Workspace.PTWorkspaceWinCashQuotes))
+        AddScreen("title.order.ticket", Function() New Forms.PTFormOrderTicketView(Main.ptApplication.companySymbols.FirstOrDefault()?.value, ""), GetType(Global.ProTrader.Workspace.PTWorkspaceWinOrderTicket))
         AddScreen("title.reports", Function() New Forms.PTFormReports(False, True), GetType(Global.ProTrader.Workspace.PTWorkspaceWinReports))
         AddScreen("ttip.tool.bar.button.report.contract.spec", Function() New Forms.PTFormReports(False, True) With {.contractSpecification = True}, GetType(Global.ProTrader.Workspace.PTWorkspaceWinReports))
         AddScreen("title.chart.station", AddressOf ChartStationAfterDisclaimer, GetType(Global.ProTrader.Workspace.PTWorkspaceWinChartStation))

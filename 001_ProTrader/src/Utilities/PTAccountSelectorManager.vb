@@ -17,8 +17,22 @@ Public Class PTAccountSelectorManager
 
     Public ShowAllPersonItemForUnselectedOffice As Boolean
 
+    ''' <summary>Another account was picked, or typed and left (SelectedValue changed).</summary>
+    Public Event AccountPanelUpdated As EventHandler
+    Private mLastAccount As String = ""
+
     Public Sub New(ByVal selector As Controls.PTAccountSelector)
         mSelector = selector
+        AddHandler selector.cboOffice.SelectedIndexChanged, AddressOf OnAccountChanged
+        AddHandler selector.cboPerson.SelectedIndexChanged, AddressOf OnAccountChanged
+        AddHandler selector.cboPerson.Validated, AddressOf OnAccountChanged
+        AddHandler selector.txtPerson.Validated, AddressOf OnAccountChanged
+    End Sub
+
+    Private Sub OnAccountChanged(ByVal sender As Object, ByVal e As EventArgs)
+        If SelectedValue = mLastAccount Then Exit Sub
+        mLastAccount = SelectedValue
+        RaiseEvent AccountPanelUpdated(Me, EventArgs.Empty)
     End Sub
 
     ''' <summary>The kind of person the screen asks for; setting it fills the lists anew.</summary>

@@ -1,0 +1,316 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports BridgeTraderInterfaces
+Imports PTPresentation.ViewModels
+Imports ProTrader.Base
+Imports ProTrader.Forms
+Imports ProgramMain = ProTrader.Main.Main
+
+''' <summary>
+''' The order ticket and the multiple-order summary, opened from the main window against the
+''' stand-in server. The server's configuration push never arrives (its keys are hidden strings),
+''' so each login is handed the configuration rows the server pushes, as the push would hand them.
+''' </summary>
+Public Class OrderTicketTests
+    Implements IClassFixture(Of StandInServer), IDisposable
+
+    Shared Sub New()
+        ' As the program's start has it: the broker link's page requests are not handed to a window's context.
+        WindowsFormsSynchronizationContext.AutoInstall = False
+    End Sub
+
+    Public Sub New()
+        ProgramMain.Strings = New ProTrader.Strings.PTStrings("en")
+        ProgramMain.ptApplication = Nothing
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each form As Form In Application.OpenForms.OfType(Of Form)().Where(Function(f) TypeOf f Is PTFormOrderResult OrElse TypeOf f Is PTFormOrderTicketView).ToList()
+            form.Close()
+        Next
+        If ProgramMain.mainForm IsNot Nothing AndAlso Not ProgramMain.mainForm.IsDisposed Then ProgramMain.mainForm.Close()
+    End Sub
+
+    ''' <summary>Logs in, opens the main window and hands the link the server's configuration (allowed position types "1,2,4,7,8", unless given).</summary>
+    Private Shared Sub LogIn(Optional ByVal allowedPositionTypes As String = Nothing)
+        ProgramMain.Login("trader", "trader1")
+        ProgramMain.OpenMainWindow()
+        ProgramMain.mainForm.Show()
+        Dim link As IBridgeTrader = ProgramMain.ptApplication.bridgeTrader
+        link.Timeout = 2000
+        link.TimeoutReports = 100
+        Dim folder As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until File.Exists(Path.Combine(folder.FullName, "stubs", "server", "data", "broker", "site.xml"))
+            folder = folder.Parent
+        Loop
+        Dim rows As XElement = XElement.Load(Path.Combine(folder.FullName, "stubs", "server", "data", "broker", "site.xml")).Element("configuration")
+        If allowedPositionTypes IsNot Nothing Then rows.Elements().First(Function(r) r.@tag = "ALLOW_POSITION_TYPES").@value = allowedPositionTypes
+        link.RemotingClient.LoadConfiguration(rows.ToString(), False)
+    End Sub
+
+    ''' <summary>The ticket the main window's Order Ticket item opens, once its tabs are ready.</summary>
+    Private Shared Function OpenTicket() As PTFormOrderTicketView
+        ProgramMain.mainForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripItem)()) _
+            .First(Function(i) i.Text = "Order Ticket").PerformClick()
+        Dim ticket As PTFormOrderTicketView = Application.OpenForms.OfType(Of PTFormOrderTicketView)().Last()
+        WaitUntil(Function() ticket.Ticket.CashTab.OrderTypesCollection IsNot Nothing)
+        Return ticket
+    End Function
+
+    ''' <summary>Runs the windows' messages until the condition holds (at most 20 s).</summary>
+    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
+        Dim deadline As Date = Date.UtcNow.AddSeconds(20)
+        Do Until condition()
+            Assert.True(Date.UtcNow < deadline, "timed out")
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        Loop
+    End Sub
+
+    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal match As Func(Of T, Boolean)) As T
+        For Each child As Control In parent.Controls
+            If TypeOf child Is T AndAlso match(DirectCast(child, T)) Then Return DirectCast(child, T)
+            Dim inner As T = Find(child, match)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Summary() As PTFormOrderResult
+        Return Application.OpenForms.OfType(Of PTFormOrderResult)().Last()
+    End Function
+
+    Private Shared Function Cell(ByVal form As PTFormOrderResult, ByVal row As Integer, ByVal field As String) As String
+        Return DirectCast(Find(Of ProTrader.Controls.PTGridDE)(form, Function(g) True).MainView, ProTrader.Controls.PTGridDEView).GetRowCellDisplayText(row, field)
+    End Function
+
+    Private Shared Sub Execute(ByVal form As PTFormOrderResult)
+        Find(Of Button)(form, Function(b) b.Name = "btnPlaceOrder").PerformClick()
+        WaitUntil(Function() Find(Of Button)(form, Function(b) b.Name = "ButtonOK").Enabled)
+    End Sub
+
+    Private Shared Function Status(ByVal ticket As PTFormOrderTicketView) As String
+        Return ticket.Controls.OfType(Of Label)().Single(Function(l) l.Dock = DockStyle.Bottom).Text
+    End Function
+
+    ''' <summary>The account's open positions as the server's positions report has them now.</summary>
+    Private Shared Function Positions(ByVal person As String) As List(Of IBTPosition)
+        Dim account As IBTAccount = ProgramMain.ptApplication.bridgeTrader.Accounts.GetAccount(person)
+        Dim updated As Boolean
+        Dim handler As New AccountUpdateHandler(Sub(e) updated = True)
+        AddHandler account.Update, handler
+        account.Reload()
+        WaitUntil(Function() updated)
+        RemoveHandler account.Update, handler
+        Return account.OpenPositions().Cast(Of IBTPosition)().ToList()
+    End Function
+
+    <Fact>
+    Public Sub SpotTicket_OrderGoesToTheSummary_ItsPriceFollowsTheMarketUntilExecuted_TheServerOpensThePosition()
+        LogIn()
+        Dim ticket As PTFormOrderTicketView = OpenTicket()
+        Dim spot As OrderTicketTabViewModel = ticket.Ticket.CashTab
+        Assert.Equal("Order Ticket - EUR/USD", ticket.Text)
+        Assert.Equal({"Market", "Stop", "Limit"}, spot.OrderTypesCollection.Select(Function(t) t.display))
+        ' The person may trade up to 50 lots.
+        Assert.Equal({"1", "2", "5", "10", "20", "50", "Custom..."}, spot.LotSizesCollection.Select(Function(l) l.display))
+
+        spot.LotSize = 2
+        Assert.Equal("200,000", spot.TotalQuantity)
+        Assert.Equal("10.00", spot.BuyCommission)
+        WaitUntil(Function() Not String.IsNullOrEmpty(spot.BidCostSummaryHeader))
+        Assert.StartsWith("200,000: ", spot.BidCostSummaryHeader)
+        ' The margin estimate fails (EstimatedBalanceInfo: no current FX price, its currency keys are hidden strings).
+        Assert.Equal("", If(spot.BidTotalCost, ""))
+
+        ticket.Ticket.BuyButtonClick(TicketViewModel.Tabs.Spot)
+        Dim result As PTFormOrderResult = Summary()
+        Dim order As IOrderOpen = DirectCast(Assert.Single(result.ProcessingOrders.Cast(Of IOrder)()), IOrderOpen)
+        Assert.Equal({"EURUSD", "2", "Market", "1001"}, {order.Symbol, CStr(order.Quantity), order.OrderType.ToString(), order.PersonNumber})
+        Assert.Equal(BridgeTraderBuyIndicator.Buy, order.BuyIndicator)
+        Assert.Equal({"Buy", "EUR/USD", "200,000"}, {Cell(result, 0, "col.buy.or.sell"), Cell(result, 0, "col.product"), Cell(result, 0, "col.qty.total")})
+        Assert.Equal("The order is in the summary: execute it there", Status(ticket))
+        Dim asked As Double? = order.RequestedPrice
+        WaitUntil(Function() order.RequestedPrice <> asked)
+
+        ' Execute sends the batch; the server executes it, but the execution event can't come back
+        ' (the push channel never attaches), so Execute times out and the result stays unknown.
+        Execute(result)
+        Assert.Equal("The result of the order is unknown", Cell(result, 0, "col.result"))
+        Dim sent As Double? = order.RequestedPrice
+        Threading.Thread.Sleep(2500)
+        Application.DoEvents()
+        Assert.Equal(sent, order.RequestedPrice)
+        Assert.Contains(Positions("1001"), Function(p) p.Product = "EURUSD" AndAlso p.isBuy AndAlso p.Quantity = 2 AndAlso p.OrderNumber > 5000)
+    End Sub
+
+    <Fact>
+    Public Sub OptionTickets_ExpiriesAndStrikesFromThePriceSettings_MultiLegSummarySetsOneLotSizeUpToTheLimit()
+        LogIn()
+        Dim ticket As PTFormOrderTicketView = OpenTicket()
+        ticket.Ticket.SelectedTab = TicketViewModel.Tabs.Options
+        Dim opt As OrderTicketTabViewModel = ticket.Ticket.OptionsTab
+        Assert.Equal({"1W", "1M", "3M", "6M", "1Y"}, opt.ExpiryCollection.Select(Function(e) e.display.Split(" "c)(0)))
+        Assert.InRange(CDbl(opt.Legs(0).Strike), ticket.LastBid - 0.002, ticket.LastAsk + 0.002)
+        opt.Legs(0).IsCall = False
+
+        ' MelneVio prices the put, but the quote comes back Disabled at 0: the feeds it prices from
+        ' are named by configuration that never arrives. The ticket has no price to fill at.
+        ticket.Ticket.BuyButtonClick(TicketViewModel.Tabs.Options)
+        Assert.Equal("There is no price to fill the order at", Status(ticket))
+        Assert.Empty(Application.OpenForms.OfType(Of PTFormOrderResult)())
+        Dim put As IOrderOpenOption = DirectCast(ticket.PlaceAnOrder(BridgeTraderBuyIndicator.Buy, False, PTOrder.orderMethods.option_ticket)(0), IOrderOpenOption)
+        Assert.Equal(BridgeTraderOptionType.Put, put.OptionType)
+        Assert.Equal(CDbl(opt.Legs(0).Strike), put.Strike)
+        Assert.Equal(opt.SelectedExpiry.valueObject, put.ExpireDate)
+
+        ' Two legs, a call spread unless changed; selling the whole turns each leg round.
+        ticket.Ticket.SelectedTab = TicketViewModel.Tabs.MultiLeg
+        Dim legs As OrderTicketTabViewModel = ticket.Ticket.MultilegOptionsTab
+        Assert.Equal(legs.Legs(0).Strike + 10 * legs.StrikeIncrement, legs.Legs(1).Strike)
+        ticket.PlaceAnOrder(BridgeTraderBuyIndicator.Sell, True, PTOrder.orderMethods.unspecified)
+        Dim result As PTFormOrderResult = Summary()
+        Assert.Equal("Multiple Order Summary (2)", result.Text)
+        Assert.Equal({"Sell", "Buy"}, {Cell(result, 0, "col.buy.or.sell"), Cell(result, 1, "col.buy.or.sell")})
+        Assert.Equal({"Call", "Call"}, {Cell(result, 0, "col.option.type"), Cell(result, 1, "col.option.type")})
+
+        Dim lots As ComboBox = Find(Of ComboBox)(result, Function(c) c.Name = "cboLots")
+        lots.Text = "80"
+        Assert.Equal("50", lots.Text)
+        Assert.All(result.ProcessingOrders.Cast(Of IOrderOpen)(), Sub(o) Assert.Equal(50, o.Quantity))
+        Assert.Equal("5,000,000", Cell(result, 1, "col.qty.total"))
+    End Sub
+
+    <Fact>
+    Public Sub OpenPositions_CloseTicketClosesLotsOfIt_ReverseTicketClosesItAllAndOpensTheOtherSide()
+        LogIn()
+        Dim ticket As PTFormOrderTicketView = OpenTicket()
+        Dim listed As Func(Of ComboBox) = Function() Find(Of ComboBox)(ticket, Function(c) c.Items.OfType(Of Models.PTListItem(Of IBTOpenPosition))().Any())
+        WaitUntil(Function() listed() IsNot Nothing)
+        Dim held As ComboBox = listed()
+
+        held.SelectedItem = held.Items.OfType(Of Models.PTListItem(Of IBTOpenPosition))().Single(Function(p) p.valueObject.OrderNumber = 4001)
+        Find(Of Button)(ticket, Function(b) b.Text = "Close").PerformClick()
+        Dim closing As PTFormOrderTicketView = Application.OpenForms.OfType(Of PTFormOrderTicketView)().Last()
+        WaitUntil(Function() closing.Ticket.CashTab.OrderTypesCollection IsNot Nothing)
+        Dim spot As OrderTicketTabViewModel = closing.Ticket.CashTab
+        Assert.Equal("Close Position - EUR/USD", closing.Text)
+        ' No more lots than the buy of 3 holds; only selling closes it.
+        Assert.Equal({"1", "2", "3"}, spot.LotSizesCollection.Select(Function(l) l.display))
+        Assert.False(spot.IsContingentExpanderVisible)
+        closing.Ticket.BuyButtonClick(TicketViewModel.Tabs.Spot)
+        Assert.Equal("Only the side that closes the position can be traded", Status(closing))
+        spot.LotSize = 1
+        closing.Ticket.SellButtonClick(TicketViewModel.Tabs.Spot)
+        Dim result As PTFormOrderResult = Summary()
+        Assert.Equal({"Close order 4001", "Sell", "100,000"}, {Cell(result, 0, "col.request"), Cell(result, 0, "col.buy.or.sell"), Cell(result, 0, "col.qty.total")})
+        Execute(result)
+        result.Close()
+        closing.Close()
+
+        held.SelectedItem = held.Items.OfType(Of Models.PTListItem(Of IBTOpenPosition))().Single(Function(p) p.valueObject.OrderNumber = 4002)
+        Find(Of Button)(ticket, Function(b) b.Text = "Reverse").PerformClick()
+        Dim reversing As PTFormOrderTicketView = Application.OpenForms.OfType(Of PTFormOrderTicketView)().Last()
+        WaitUntil(Function() reversing.Ticket.CashTab.OrderTypesCollection IsNot Nothing)
+        Assert.Equal("1", reversing.Ticket.CashTab.LotSize.ToString())
+        reversing.Ticket.BuyButtonClick(TicketViewModel.Tabs.Spot)
+        result = Summary()
+        Assert.Equal({"Close order 4002", "Buy"}, {Cell(result, 0, "col.request"), Cell(result, 1, "col.buy.or.sell")})
+        Execute(result)
+        result.Close()
+        reversing.Close()
+
+        Dim now As List(Of IBTPosition) = Positions("1001")
+        Assert.Equal(2L, now.Single(Function(p) p.OrderNumber = 4001).Quantity)
+        Assert.DoesNotContain(now, Function(p) p.OrderNumber = 4002)
+        Assert.Contains(now, Function(p) p.Product = "USDJPY" AndAlso p.isBuy AndAlso p.Quantity = 1)
+    End Sub
+
+    <Fact>
+    Public Sub Summary_RowShowsTheServersResult_ARefusedOrderItsFailureText()
+        LogIn()
+        Dim ticket As PTFormOrderTicketView = OpenTicket()
+        ticket.Ticket.CashTab.LotSize = 60
+        ticket.PlaceAnOrder(BridgeTraderBuyIndicator.Buy, True, PTOrder.orderMethods.spot_ticket)
+        Dim refused As PTFormOrderResult = Summary()
+        ticket.Ticket.CashTab.LotSize = 1
+        ticket.PlaceAnOrder(BridgeTraderBuyIndicator.Sell, True, PTOrder.orderMethods.spot_ticket)
+        Dim done As PTFormOrderResult = Summary()
+
+        ' Results as the server gives them on its HTTP order path (the program's remote path never gets them back).
+        For Each form As PTFormOrderResult In {refused, done}
+            Dim orders As IOrders = form.ProcessingOrders
+            DirectCast(ProgramMain.ptApplication.bridgeTrader, BTLNET.IBTConnector).ExecuteOrders(orders)
+            form.AddUpdateRow(orders(0), orders(0).ExecutionResult)
+        Next
+        Assert.Equal("Order failed: The quantity is out of range", Cell(refused, 0, "col.result"))
+        Assert.Equal("Processed", Cell(done, 0, "col.result"))
+        Dim executed As IOrderResult = done.ProcessingOrders(0).ExecutionResult
+        Assert.Equal(executed.TransactionNumber, Cell(done, 0, "col.order.number"))
+        Assert.Equal(executed.SettledPrice, CDbl(Cell(done, 0, "col.filled")), 5)
+        Assert.Equal("1", Cell(done, 0, "col.quantity"))
+    End Sub
+
+    <Fact>
+    Public Sub AllowedPositionTypes_OfferTheirOrderTypesAndTimesInForce_CustomLotSizeBecomesTheDefault()
+        LogIn("5,7")
+        Dim ticket As PTFormOrderTicketView = OpenTicket()
+        Dim spot As OrderTicketTabViewModel = ticket.Ticket.CashTab
+        ' 5 is a limit for the day (EOD), 7 a stop good to the end of the week (GTW); no market order.
+        Assert.Equal({"Stop", "Limit"}, spot.OrderTypesCollection.Select(Function(t) t.display))
+        Assert.Equal({"GTW"}, spot.OrderTypeExtCollection.Select(Function(t) t.display))
+        spot.OrderTypeSelectedIndex = 1
+        Assert.Equal({"EOD"}, spot.OrderTypeExtCollection.Select(Function(t) t.display))
+        ' The limit price defaults ten increments under the ask: a buy limit stands below the market.
+        Dim ask As Double = ticket.Manager(TicketViewModel.Tabs.Spot).GetDisplayedFillPrice(True)
+        Assert.InRange(CDbl(spot.RequestedPrice), ask - 0.0015, ask - 0.0005)
+        Assert.Equal({"Buy Limit", "Sell Limit"}, {spot.BuyButtonText, spot.SellButtonText})
+        spot.RequestedPrice += 0.01D
+        ticket.Ticket.BuyButtonClick(TicketViewModel.Tabs.Spot)
+        Assert.Equal("The limit price is on the wrong side of the market", Status(ticket))
+
+        spot.LotSizesSelectedIndex = spot.LotSizesCollection.Count - 1
+        Dim dialog As PTLotSizeEditDialog = Application.OpenForms.OfType(Of PTLotSizeEditDialog)().Single()
+        Find(Of NumericUpDown)(dialog, Function(n) True).Value = 7
+        Find(Of Button)(dialog, Function(b) b.Text = "OK").PerformClick()
+        WaitUntil(Function() spot.LotSize = 7)
+        Assert.Equal(7L, ProgramMain.ptApplication.GetDefaultLotSize())
+        Assert.Equal("7", spot.SelectedLotSizeItem.display)
+        Assert.Equal("700,000", spot.TotalQuantity)
+    End Sub
+
+End Class
+
+''' <summary>The rules the ticket's stop and limit prices and the summary's failure texts rest on.</summary>
+Public Class OrderTicketRuleTests
+
+    <Theory>
+    <InlineData(BridgeTraderOrderType.Stop, True, 1.1001, 1.1, True)>
+    <InlineData(BridgeTraderOrderType.Stop, True, 1.0999, 1.1, False)>
+    <InlineData(BridgeTraderOrderType.Stop, False, 1.0999, 1.1, True)>
+    <InlineData(BridgeTraderOrderType.Limit, True, 1.0999, 1.1, True)>
+    <InlineData(BridgeTraderOrderType.Limit, False, 1.0999, 1.1, False)>
+    <InlineData(BridgeTraderOrderType.Limit, False, 1.1, 1.1, False)>
+    <InlineData(BridgeTraderOrderType.Limit, True, 1.0999, 0, False)>
+    <InlineData(BridgeTraderOrderType.Market, True, 0, 0, True)>
+    Public Sub StopAndLimitPrices_StandOnTheirSideOfTheMarket(ByVal orderType As BridgeTraderOrderType, ByVal isBuy As Boolean, ByVal price As Double, ByVal market As Double, ByVal valid As Boolean)
+        Assert.Equal(valid, PTFormOrderTicketView.StopLimitPriceIsValid(orderType, isBuy, price, market))
+    End Sub
+
+    <Fact>
+    Public Sub DefaultStopAndLimitPrices_TenIncrementsToTheSideTheyMayStand_RoundedToTheProduct()
+        Assert.Equal(1.1011, PTFormOrderTicketView.DefaultStopLimitPrice(1.10013, 4, BridgeTraderOrderType.Stop, True), 6)
+        Assert.Equal(1.0991, PTFormOrderTicketView.DefaultStopLimitPrice(1.10013, 4, BridgeTraderOrderType.Stop, False), 6)
+        Assert.Equal(1.09913, PTFormOrderTicketView.DefaultStopLimitPrice(1.10013, 5, BridgeTraderOrderType.Limit, True), 6)
+        Assert.Equal(150.6, PTFormOrderTicketView.DefaultStopLimitPrice(150.5, 2, BridgeTraderOrderType.Limit, False), 6)
+        Assert.Equal(150.5, PTFormOrderTicketView.DefaultStopLimitPrice(150.5, 2, BridgeTraderOrderType.Market, False), 6)
+    End Sub
+
+    <Fact>
+    Public Sub FailureCodes_HaveTheirText_UnknownOnesTheCode()
+        Dim strings As New ProTrader.Strings.PTStrings("en")
+        Assert.Equal("Unknown product", PTOrder.ResultToString(52, strings))
+        Assert.Equal("The order was refused (code 99)", PTOrder.ResultToString(99, strings))
+    End Sub
+
+End Class
