@@ -8,40 +8,7 @@ Imports ProgramMain = ProTrader.Main.Main
 
 ''' <summary>The report, back-office page and chart screens, opened from the main window's menu against the stand-in server.</summary>
 Public Class BackOfficeScreensTests
-    Implements IClassFixture(Of StandInServer), IDisposable
-
-    Shared Sub New()
-        ' As the program's start has it: the broker link's page requests are not handed to a window's context.
-        WindowsFormsSynchronizationContext.AutoInstall = False
-    End Sub
-
-    Public Sub New()
-        ProgramMain.Strings = New ProTrader.Strings.PTStrings("en")
-        ProgramMain.ptApplication = Nothing
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If ProgramMain.mainForm IsNot Nothing AndAlso Not ProgramMain.mainForm.IsDisposed Then ProgramMain.mainForm.Close()
-    End Sub
-
-    Private Shared Sub LogIn(ByVal user As String, ByVal password As String)
-        ProgramMain.Login(user, password)
-        ProgramMain.OpenMainWindow()
-        ProgramMain.mainForm.Show()
-    End Sub
-
-    ''' <summary>Clicks the main window's menu item of that text.</summary>
-    Private Shared Sub Menu(ByVal text As String)
-        For Each menu As ToolStripMenuItem In ProgramMain.mainForm.MainMenuStrip.Items
-            For Each item As ToolStripItem In menu.DropDownItems
-                If item.Text = text Then
-                    item.PerformClick()
-                    Exit Sub
-                End If
-            Next
-        Next
-        Throw New InvalidOperationException("no menu item " & text)
-    End Sub
+    Inherits MainWindowTests
 
     Private Shared Function Find(Of T As Control)(ByVal form As Control, ByVal name As String) As T
         Return DirectCast(form.Controls.Find(name, True).Single(), T)
@@ -51,16 +18,6 @@ Public Class BackOfficeScreensTests
         If TypeOf form Is AxWebBrowser Then Return DirectCast(form, AxWebBrowser)
         Return form.Controls.Cast(Of Control)().Select(Function(c) Browser(c)).FirstOrDefault(Function(b) b IsNot Nothing)
     End Function
-
-    ''' <summary>Runs the windows' messages until the condition holds (at most 20 s).</summary>
-    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
-        Dim deadline As Date = Date.UtcNow.AddSeconds(20)
-        Do Until condition()
-            Assert.True(Date.UtcNow < deadline, "timed out")
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Loop
-    End Sub
 
     ''' <summary>Runs the action while the message boxes it shows are read and closed; answers their texts.</summary>
     Private Shared Function MessagesWhile(ByVal action As Action) As List(Of String)

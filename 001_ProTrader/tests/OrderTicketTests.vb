@@ -12,30 +12,18 @@ Imports ProgramMain = ProTrader.Main.Main
 ''' so each login is handed the configuration rows the server pushes, as the push would hand them.
 ''' </summary>
 Public Class OrderTicketTests
-    Implements IClassFixture(Of StandInServer), IDisposable
+    Inherits MainWindowTests
 
-    Shared Sub New()
-        ' As the program's start has it: the broker link's page requests are not handed to a window's context.
-        WindowsFormsSynchronizationContext.AutoInstall = False
-    End Sub
-
-    Public Sub New()
-        ProgramMain.Strings = New ProTrader.Strings.PTStrings("en")
-        ProgramMain.ptApplication = Nothing
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         For Each form As Form In Application.OpenForms.OfType(Of Form)().Where(Function(f) TypeOf f Is PTFormOrderResult OrElse TypeOf f Is PTFormOrderTicketView).ToList()
             form.Close()
         Next
-        If ProgramMain.mainForm IsNot Nothing AndAlso Not ProgramMain.mainForm.IsDisposed Then ProgramMain.mainForm.Close()
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>Logs in, opens the main window and hands the link the server's configuration (allowed position types "1,2,4,7,8", unless given).</summary>
-    Private Shared Sub LogIn(Optional ByVal allowedPositionTypes As String = Nothing)
-        ProgramMain.Login("trader", "trader1")
-        ProgramMain.OpenMainWindow()
-        ProgramMain.mainForm.Show()
+    Private Shared Overloads Sub LogIn(Optional ByVal allowedPositionTypes As String = Nothing)
+        LogIn("trader", "trader1")
         Dim link As IBridgeTrader = ProgramMain.ptApplication.bridgeTrader
         link.Timeout = 2000
         link.TimeoutReports = 100
@@ -50,22 +38,11 @@ Public Class OrderTicketTests
 
     ''' <summary>The ticket the main window's Order Ticket item opens, once its tabs are ready.</summary>
     Private Shared Function OpenTicket() As PTFormOrderTicketView
-        ProgramMain.mainForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripItem)()) _
-            .First(Function(i) i.Text = "Order Ticket").PerformClick()
+        Menu("Order Ticket")
         Dim ticket As PTFormOrderTicketView = Application.OpenForms.OfType(Of PTFormOrderTicketView)().Last()
         WaitUntil(Function() ticket.Ticket.CashTab.OrderTypesCollection IsNot Nothing)
         Return ticket
     End Function
-
-    ''' <summary>Runs the windows' messages until the condition holds (at most 20 s).</summary>
-    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
-        Dim deadline As Date = Date.UtcNow.AddSeconds(20)
-        Do Until condition()
-            Assert.True(Date.UtcNow < deadline, "timed out")
-            Application.DoEvents()
-            Threading.Thread.Sleep(50)
-        Loop
-    End Sub
 
     Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal match As Func(Of T, Boolean)) As T
         For Each child As Control In parent.Controls

@@ -4,28 +4,12 @@ Imports ProgramMain = ProTrader.Main.Main
 
 ''' <summary>The spot and CFD quote grids, opened from the main window against the stand-in server's moving prices.</summary>
 Public Class QuoteGridTests
-    Implements IClassFixture(Of StandInServer), IDisposable
-
-    Public Sub New()
-        ProgramMain.Strings = New ProTrader.Strings.PTStrings("en")
-        ProgramMain.ptApplication = Nothing
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If ProgramMain.mainForm IsNot Nothing AndAlso Not ProgramMain.mainForm.IsDisposed Then ProgramMain.mainForm.Close()
-    End Sub
+    Inherits MainWindowTests
 
     ''' <summary>Logs in, opens the main window and, from its menu, the screen titled by the key.</summary>
     Private Shared Function OpenGrid(ByVal user As String, ByVal password As String, ByVal titleKey As String) As PTFormCashQuoteExp
-        ProgramMain.Login(user, password)
-        ProgramMain.OpenMainWindow()
-        ProgramMain.mainForm.Show()
-        Dim title As String = ProgramMain.Strings.GetValue(titleKey)
-        For Each menu As Windows.Forms.ToolStripMenuItem In ProgramMain.mainForm.MainMenuStrip.Items
-            For Each item As Windows.Forms.ToolStripItem In menu.DropDownItems
-                If item.Text = title Then item.PerformClick()
-            Next
-        Next
+        LogIn(user, password)
+        Menu(ProgramMain.Strings.GetValue(titleKey))
         Return ProgramMain.mainForm.MdiChildren.OfType(Of PTFormCashQuoteExp)().Last()
     End Function
 
@@ -44,16 +28,6 @@ Public Class QuoteGridTests
     Private Shared Function MenuEntry(ByVal form As Windows.Forms.Form, ByVal key As String) As Windows.Forms.MenuItem
         Return View(form).ContextMenu.MenuItems.Cast(Of Windows.Forms.MenuItem)().FirstOrDefault(Function(i) i.Text = ProgramMain.Strings.GetValue(key))
     End Function
-
-    ''' <summary>Runs the window's messages until the condition holds (at most 20 s).</summary>
-    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
-        Dim deadline As Date = Date.UtcNow.AddSeconds(20)
-        Do Until condition()
-            Assert.True(Date.UtcNow < deadline, "timed out")
-            Windows.Forms.Application.DoEvents()
-            Threading.Thread.Sleep(50)
-        Loop
-    End Sub
 
     Private Shared Function AllPriced(ByVal form As Windows.Forms.Form) As Boolean
         Return Enumerable.Range(0, View(form).RowCount).All(Function(r) Cell(form, r, "col.bid") <> "" AndAlso Cell(form, r, "col.ask") <> "")

@@ -31,6 +31,51 @@ Public Class StandInServer
     End Sub
 End Class
 
+''' <summary>Tests that log in and work the main window against the stand-in server.</summary>
+Public MustInherit Class MainWindowTests
+    Implements IClassFixture(Of StandInServer), IDisposable
+
+    Public Sub New()
+        ' As the program's start has it: the broker link's page requests are not handed to a window's context.
+        Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
+        ProgramMain.Strings = New ProTrader.Strings.PTStrings("en")
+        ProgramMain.ptApplication = Nothing
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        If ProgramMain.mainForm IsNot Nothing AndAlso Not ProgramMain.mainForm.IsDisposed Then ProgramMain.mainForm.Close()
+    End Sub
+
+    Protected Shared Sub LogIn(ByVal user As String, ByVal password As String)
+        ProgramMain.Login(user, password)
+        ProgramMain.OpenMainWindow()
+        ProgramMain.mainForm.Show()
+    End Sub
+
+    ''' <summary>Clicks the main window's menu item of that text.</summary>
+    Protected Shared Sub Menu(ByVal text As String)
+        For Each menu As Windows.Forms.ToolStripMenuItem In ProgramMain.mainForm.MainMenuStrip.Items
+            For Each item As Windows.Forms.ToolStripItem In menu.DropDownItems
+                If item.Text = text Then
+                    item.PerformClick()
+                    Exit Sub
+                End If
+            Next
+        Next
+        Throw New InvalidOperationException("no menu item " & text)
+    End Sub
+
+    ''' <summary>Runs the windows' messages until the condition holds (at most 20 s).</summary>
+    Protected Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
+        Dim deadline As Date = Date.UtcNow.AddSeconds(20)
+        Do Until condition()
+            Assert.True(Date.UtcNow < deadline, "timed out")
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+    End Sub
+End Class
+
 Public Class StartTests
     Implements IClassFixture(Of StandInServer)
 
