@@ -34,7 +34,7 @@ Public Class BrokerData
     Public ReadOnly Reports As XElement
     Public ReadOnly Positions As XElement
     Public ReadOnly Market As PricesServiceMarket
-    Public ReadOnly Symbols As ISymbolCollection = New CSymbolCollection()
+    Public ReadOnly Symbols As ISymbolCollection
     Public ReadOnly PricesPort As Integer
     ''' <summary>One line per usage statistic the clients reported.</summary>
     Public ReadOnly Stats As New List(Of String)
@@ -47,7 +47,7 @@ Public Class BrokerData
         Reports = XElement.Load(Path.Combine(folder, "reports.xml"))
         Positions = XElement.Load(Path.Combine(folder, "positions.xml"))
         Market = New PricesServiceMarket(dataFolder)
-        Symbols.ImportXML(Market.SymbolsXml())
+        Symbols = Market.Symbols
         Me.PricesPort = pricesPort
     End Sub
 
@@ -119,6 +119,13 @@ Public Class BrokerData
         End SyncLock
     End Function
 
+    ''' <summary>The session of the id; an unknown or expired one is refused.</summary>
+    Public Function LiveSession(ByVal id As String) As BrokerSession
+        Dim s As BrokerSession = Session(id)
+        If s Is Nothing Then Throw New UnauthorizedAccessException("The session has expired.")
+        Return s
+    End Function
+
     Public Sub Logoff(ByVal id As String)
         SyncLock Me
             _sessions.Remove(id)
@@ -133,24 +140,28 @@ Public Class BrokerData
 #End Region
 
 #Region "Login, tabs, locales, reports and person answers"
+    ''' <summary>The element or attribute name in an XPath constant such as "//user_id" or "@person_type".</summary>
+    Public Shared Function Tag(ByVal constant As String) As String
+        Return constant.TrimStart("/"c, "@"c)
+    End Function
+
     ''' <summary>
     ''' The login answer's user info: ids, the site address the client reached, the price service
     ''' on this machine, the site's settings and the person's own.
     ''' </summary>
     Public Function UserInfo(ByVal s As BrokerSession, ByVal siteUrl As String) As XElement
         Dim pricing As XElement = Site.<pricing>.First()
-        Return <user_info>
-                   <user_id><%= s.Number %></user_id>
-                   <session_id><%= s.ID %></session_id>
-                   <site_url><%= siteUrl %></site_url>
-                   <site_name><%= Site.@name %></site_name>
-                   <pricing_server><%= pricing.@host %></pricing_server>
-                   <pricing_server_port><%= PricesPort %></pricing_server_port>
-                   <pricing_server0><%= pricing.@host0 %></pricing_server0>
-                   <pricing_server0_port><%= PricesPort %></pricing_server0_port>
-                   <%= Site.<settings>.Elements() %>
-                   <%= s.Person.<user_info>.Elements() %>
-               </user_info>
+        Return New XElement("user_info",
+                            New XElement(Tag(BTUSERID), s.Number),
+                            New XElement(Tag(BTSESSIONID), s.ID),
+                            New XElement(Tag(BTURL), siteUrl),
+                            New XElement(Tag(SITENAME), Site.@name),
+                            New XElement(Tag(PRICINGSERVER), pricing.@host),
+                            New XElement(Tag(PRICINGSERVERPORT), PricesPort),
+                            New XElement(Tag(PRICINGSERVER0), pricing.@host0),
+                            New XElement(Tag(PRICINGSERVER0PORT), PricesPort),
+                            Site.<settings>.Elements(),
+                            s.Person.<user_info>.Elements())
     End Function
 
     ''' <summary>The tabs the person's type may open, each with its page, and the remoting notify port.</summary>
@@ -158,33 +169,29 @@ Public Class BrokerData
         Return <tabs>
                    <%= From t In Site.<tabs>.<tab> Where Sees(t, p)
                        Select <tab><id><%= t.@id %></id><name><%= Text(t, language) %></name><menu_url>/tabs/<%= t.@id %></menu_url></tab> %>
-                   <notify_port><%= Site.@notify_port %></notify_port>
+                   <%= New XElement(Tag(NODE_NOTIFY_PORT), Site.@notify_port) %>
                </tabs>
     End Function
 
     Public Function Locales() As XElement
-        Return <locales><%= From l In Site.<locales>.<locale> Select <locale><country><%= l.@country %></country><language><%= l.@language %></language></locale> %></locales>
+        Return <locales><%= From l In Site.<locales>.<locale> Select <locale><%= New XElement(COUNTRY_TAG, l.@country) %><%= New XElement(TERMINALLANGUAGE_TAG, l.@language) %></locale> %></locales>
     End Function
 
     ''' <summary>The reports of the groups the person's type sees, named in the language.</summary>
     Public Function ReportList(ByVal p As XElement, ByVal language As String) As XElement
         Return <reports>
                    <%= From g In Reports.<group> Where Sees(g, p) From r In g.<report>
-                       Select <report group=<%= g.@id %> group_name=<%= Text(g, language) %> id=<%= r.@id %>>
-                                  <id><%= r.@id %></id>
-                                  <name><%= Text(r, language) %></name>
-                                  <%= r.Elements().Where(Function(e) e.Name <> "name") %>
-                              </report> %>
+                       Select New XElement("report", New XAttribute(AttrReportGroup, g.@id), New XAttribute(AttrReportGroupName, Text(g, language)), New XAttribute(AttrReportID, r.@id),
+                                           New XElement(XML_NODE_REPORT_ID, r.@id), New XElement(XML_NODE_REPORT_NAME, Text(r, language)),
+                                           r.Elements().Where(Function(e) e.Name <> XML_NODE_REPORT_NAME)) %>
                </reports>
     End Function
 
     ''' <summary>The person record: type and level as attributes, then its elements.</summary>
     Public Function PersonRecord(ByVal number As String) As XElement
         Dim p As XElement = Person(number)
-        Return <person person_type=<%= p.@type %> person_level=<%= p.@level %>>
-                   <person_number><%= number %></person_number>
-                   <%= p.Elements().Where(Function(e) e.Name <> "user_info") %>
-               </person>
+        Return New XElement("person", New XAttribute(Tag(NAME_ATTRIBUTE_PERSONTYPE), p.@type), New XAttribute(Tag(NAME_ATTRIBUTE_PERSONLEVEL), p.@level),
+                            New XElement(NAME_PERSONNUMBER, number), p.Elements().Where(Function(e) e.Name <> "user_info"))
     End Function
 #End Region
 
@@ -200,9 +207,7 @@ Public Class BrokerData
 
     ''' <summary>Bid and ask of one currency in another at the time, from the price service's data.</summary>
     Public Function Quote(ByVal fromCurrency As String, ByVal toCurrency As String, ByVal time As Date) As Double()
-        Dim prices As IPrices = New CPrices(Nothing)
-        prices.ImportXmlMerge(Market.ExchangeRateXml(fromCurrency, toCurrency, time))
-        Return {prices.PriceData(PriceValueTypes.Bid), prices.PriceData(PriceValueTypes.Ask)}
+        Return Market.Rate(fromCurrency, toCurrency, time)
     End Function
 
     Public Function Quote(ByVal sym As ISymbol) As Double()

@@ -74,12 +74,6 @@ Public Class BrokerHttp
         End Try
     End Sub
 
-    Private Function Session(ByVal id As String) As BrokerSession
-        Dim s As BrokerSession = _data.Session(id)
-        If s Is Nothing Then Throw New UnauthorizedAccessException("The session has expired.")
-        Return s
-    End Function
-
     Private Function Route(ByVal path As String, ByVal args As NameValueCollection, ByVal language As String, ByVal request As HttpListenerRequest, ByRef contentType As String, ByRef status As Integer) As String
         Select Case path.ToLowerInvariant()
             Case bt_Version
@@ -93,14 +87,14 @@ Public Class BrokerHttp
                 Return <logoff/>.ToString()
             Case bt_TabPrivs
                 SyncLock _data
-                    Return _data.TabPrivs(Session(args(Name(sSESSIONID))).Person, language).ToString()
+                    Return _data.TabPrivs(_data.LiveSession(args(Name(sSESSIONID))).Person, language).ToString()
                 End SyncLock
             Case bt_Reports
                 SyncLock _data
-                    Return _data.ReportList(Session(args(Name(sSESSIONID))).Person, language).ToString()
+                    Return _data.ReportList(_data.LiveSession(args(Name(sSESSIONID))).Person, language).ToString()
                 End SyncLock
             Case BTOWAPDCGETPERSON
-                Dim s As BrokerSession = Session(args("UID"))
+                Dim s As BrokerSession = _data.LiveSession(args("UID"))
                 SyncLock _data
                     If Not _data.CanSee(s.Person, args("PerN")) Then Return ErrorPage("Person " & args("PerN") & " is not available to this session")
                     Return _data.PersonRecord(args("PerN")).ToString()
@@ -140,8 +134,8 @@ Public Class BrokerHttp
         End SyncLock
         Return <login>
                    <session>
-                       <user_id><%= s.Number %></user_id>
-                       <session_id><%= s.ID %></session_id>
+                       <%= New XElement(BrokerData.Tag(USER_ID_XPATH), s.Number) %>
+                       <%= New XElement(BrokerData.Tag(SESSION_ID_XPATH), s.ID) %>
                        <user_info><%= HttpUtility.HtmlEncode(info) %></user_info>
                        <page_layout_def/>
                    </session>
@@ -155,6 +149,6 @@ Public Class BrokerHttp
         If cut >= 0 Then text = text.Substring(0, cut)
         Dim sessionId As String = Nothing
         Dim orders As List(Of BrokerOrder) = BrokerDesk.FromRequest(text, sessionId)
-        Return _desk.Execute(Session(sessionId), orders).ToString()
+        Return _desk.Execute(_data.LiveSession(sessionId), orders).ToString()
     End Function
 End Class

@@ -36,12 +36,6 @@ Public Class BrokerRemoting
         Return Nothing
     End Function
 
-    Private Function Live(ByVal sessionID As String) As BrokerSession
-        Dim s As BrokerSession = _data.Session(sessionID)
-        If s Is Nothing Then Throw New UnauthorizedAccessException("The session has expired.")
-        Return s
-    End Function
-
     ''' <summary>Sends an event to the session's client on a pool thread; a client that cannot be reached is dropped.</summary>
     Private Shared Sub Push(ByVal s As BrokerSession, ByVal type As fxbEventType, ByVal text As String)
         Dim callback As IFxBClientCallback = s.Callback
@@ -77,7 +71,7 @@ Public Class BrokerRemoting
     End Sub
 
     Public Sub AttachClient(ByVal sessionID As String, ByVal clientCallbackName As String, ByVal settings As Hashtable) Implements IBTRemotingServer.AttachClient
-        Dim s As BrokerSession = Live(sessionID)
+        Dim s As BrokerSession = _data.LiveSession(sessionID)
         FxBChannel.RegisterEndpoint(New Uri(clientCallbackName).GetLeftPart(UriPartial.Authority), SecurityOptions.pSec_SignAndEncryptMessage, CompressionOptions.pComp_High, sessionID)
         s.Callback = DirectCast(Activator.GetObject(GetType(IFxBClientCallback), clientCallbackName), IFxBClientCallback)
         Dim accounts, configuration, spreads, providers As XElement
@@ -102,7 +96,7 @@ Public Class BrokerRemoting
     End Sub
 
     Public Sub SubscribeDealFlow(ByVal sessionID As String, ByVal settings As Hashtable) Implements IBTRemotingServer.SubscribeDealFlow
-        Live(sessionID).DealFlow = If(settings, New Hashtable)
+        _data.LiveSession(sessionID).DealFlow = If(settings, New Hashtable)
     End Sub
 
     ''' <summary>Without a session the server cannot tell whose deal flow it is.</summary>
@@ -111,7 +105,7 @@ Public Class BrokerRemoting
     End Sub
 
     Public Sub UnsubscribeDealFlow(ByVal sessionID As String) Implements IBTRemotingServer.UnsubscribeDealFlow
-        Live(sessionID).DealFlow = Nothing
+        _data.LiveSession(sessionID).DealFlow = Nothing
     End Sub
 
     Public Sub UnsubscribeDealFlow() Implements IBTRemotingServer.UnsubscribeDealFlow
@@ -119,7 +113,7 @@ Public Class BrokerRemoting
     End Sub
 
     Public Function DealFlowSubscribed(ByVal sessionID As String) As Boolean Implements IBTRemotingServer.DealFlowSubscribed
-        Return Live(sessionID).DealFlow IsNot Nothing
+        Return _data.LiveSession(sessionID).DealFlow IsNot Nothing
     End Function
 
     Public Function ServerDateTime() As Date Implements IBTRemotingServer.ServerDateTime
@@ -128,7 +122,7 @@ Public Class BrokerRemoting
 
     ''' <summary>Gives the result's key at once and pushes the result (key, separator, text) to the session's client.</summary>
     Public Function RunReportAsync(ByVal sessionID As String, ByVal reportName As String, ByVal personNumber As String, ByVal referenceDate As String, ByVal dateCoverage As String, ByVal reportFormat As BridgeTraderReportFormats) As String Implements IBTRemotingServer.RunReportAsync
-        Dim s As BrokerSession = Live(sessionID)
+        Dim s As BrokerSession = _data.LiveSession(sessionID)
         Dim key As String = Guid.NewGuid().ToString("N")
         If s.Callback IsNot Nothing Then
             ThreadPool.QueueUserWorkItem(Sub(state) Push(s, fxbEventType.be_fix_string, key & ReportSeparator & RunReport(sessionID, reportName, personNumber, referenceDate, dateCoverage, reportFormat)))
@@ -151,13 +145,13 @@ Public Class BrokerRemoting
 
     ''' <summary>An instruction (such as a calendar version check) is written to the server's console.</summary>
     Public Sub SendInstruction(ByVal sessionID As String, ByVal instruction As Hashtable) Implements IBTRemotingServer.SendInstruction
-        Dim s As BrokerSession = Live(sessionID)
+        Dim s As BrokerSession = _data.LiveSession(sessionID)
         Console.WriteLine("Instruction from " & s.Number & ": " & String.Join(", ", instruction.Keys.Cast(Of Object)().Select(Function(k) k & "=" & CStr(instruction(k)))))
     End Sub
 
     ''' <summary>Executes the batch, then pushes it back with its results (executions).</summary>
     Public Sub ExecuteAsync(ByVal sessionID As String, ByVal orders As String) Implements IBTRemotingServer.ExecuteAsync
-        Dim s As BrokerSession = Live(sessionID)
+        Dim s As BrokerSession = _data.LiveSession(sessionID)
         Dim batch As IOrders = DirectCast(New COrders().Deserialize(orders), IOrders)
         batch.DeserializeResults(_desk.ExecuteBatch(s, batch).ToString(), Nothing, False)
         Push(s, fxbEventType.executions, DirectCast(batch, COrders).Serialize(True))
@@ -165,7 +159,7 @@ Public Class BrokerRemoting
 
     ''' <summary>Quotes the batch and pushes it back with its prices and quote attributes.</summary>
     Public Sub QuoteRequest(ByVal sessionID As String, ByVal orders As String, ByVal requestSettings As Hashtable) Implements IBTRemotingServer.QuoteRequest
-        Dim s As BrokerSession = Live(sessionID)
+        Dim s As BrokerSession = _data.LiveSession(sessionID)
         Dim batch As IOrders = DirectCast(New COrders().Deserialize(orders), IOrders)
         _desk.Quote(s, batch, requestSettings)
         Push(s, fxbEventType.oi, DirectCast(batch, COrders).Serialize(True))
@@ -173,7 +167,7 @@ Public Class BrokerRemoting
 
     ''' <summary>Withdraws the quotes of the request and pushes their new status.</summary>
     Public Sub QuoteCancel(ByVal sessionID As String, ByVal quoteId As Guid) Implements IBTRemotingServer.QuoteCancel
-        Dim s As BrokerSession = Live(sessionID)
+        Dim s As BrokerSession = _data.LiveSession(sessionID)
         If Not _desk.CancelQuote(s, quoteId) Then Exit Sub
         Dim status As New QuoteRequestStatusEventArgs With {.ClientOrdersID = quoteId, .Status = QuoteStatus.Unknown, .StatusText = "Cancelled"}
         Using text As New StringWriter()
@@ -186,7 +180,7 @@ Public Class BrokerRemoting
 
     ''' <summary>Keeps one line per statistic: when, who, what kind and on which screen.</summary>
     Public Sub ReportStats(ByVal sessionID As String, ByVal stats As String) Implements IBTRemotingServer.ReportStats
-        Dim s As BrokerSession = Live(sessionID)
+        Dim s As BrokerSession = _data.LiveSession(sessionID)
         Dim received As CFXBStats = CFXBStats.Deserialize(stats)
         SyncLock _data
             For Each stat As CFXBStat In received.Stats

@@ -12,6 +12,11 @@ Public Class PricesServiceMarket
     Private Shared ReadOnly Epoch As New Date(2000, 1, 1)
 
     Private ReadOnly _symbols As ISymbolCollection = New CSymbolCollection()
+    Public ReadOnly Property Symbols As ISymbolCollection
+        Get
+            Return _symbols
+        End Get
+    End Property
     Private ReadOnly _symbolList As New List(Of ISymbol)
     Private ReadOnly _spots As New Dictionary(Of String, XmlElement)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>Account number, then symbol code: the settings model's XML.</summary>
@@ -144,9 +149,14 @@ Public Class PricesServiceMarket
     Public Function ExchangeRateXml(ByVal symbol As String, ByVal baseCurrency As String, ByVal time As Date) As String
         Dim sym As ISymbol = If(String.IsNullOrEmpty(symbol), Nothing, _symbols(symbol))
         Dim fromCurrency As String = If(sym Is Nothing, symbol, sym.CCY2)
-        Dim rate As Double() = CrossRate(UCase(fromCurrency), UCase(baseCurrency), time)
-        If rate Is Nothing Then Throw New ArgumentException("No exchange rate from " & fromCurrency & " to " & baseCurrency)
-        Return PriceData(New XmlDocument, UCase(fromCurrency & baseCurrency), rate, 0).OuterXml
+        Return PriceData(New XmlDocument, UCase(fromCurrency & baseCurrency), Rate(fromCurrency, baseCurrency, time), 0).OuterXml
+    End Function
+
+    ''' <summary>Bid and ask of one currency in another at the time (see ExchangeRateXml); an unknown pair is refused.</summary>
+    Public Function Rate(ByVal fromCurrency As String, ByVal toCurrency As String, ByVal time As Date) As Double()
+        Dim result As Double() = CrossRate(UCase(fromCurrency), UCase(toCurrency), time)
+        If result Is Nothing Then Throw New ArgumentException("No exchange rate from " & fromCurrency & " to " & toCurrency)
+        Return result
     End Function
 
     Private Function CrossRate(ByVal fromCurrency As String, ByVal toCurrency As String, ByVal time As Date) As Double()
