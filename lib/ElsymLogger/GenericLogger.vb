@@ -84,14 +84,7 @@ Public Class ThreadLogger
 
     ''' <summary>Writes what is still queued, then closes the file.</summary>
     Public Overrides Sub Dispose()
-        Do
-            Dim entry As KeyValuePair(Of String, LogLevel)
-            SyncLock _pending
-                If _pending.Count = 0 Then Exit Do
-                entry = _pending.Dequeue()
-            End SyncLock
-            WriteEntry(entry.Key, entry.Value)
-        Loop
+        Drain(Nothing)
         MyBase.Dispose()
     End Sub
 End Class

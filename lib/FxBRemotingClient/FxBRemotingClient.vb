@@ -50,7 +50,6 @@ Public MustInherit Class FxBRemotingClient
             For Each server As Uri In _servers
                 FxBChannel.RegisterEndpoint(server.GetLeftPart(UriPartial.Authority), security, compression, sessionId)
             Next
-            If security <> SecurityOptions.pSec_None Then FxBChannel.RegisterSession(sessionId)
             Publish()
             _connectRequested = True
         End SyncLock

@@ -87,13 +87,10 @@ Partial Public Class PTFormCashQuoteGrid
         Dim handle As Integer = PTQuoteGridView.MenuShownForRowHandle
         Dim longName As String = If(handle >= 0, TryCast(PTQuoteGridView.GetRowCellValue(handle, "col.cross.rate"), String), Nothing)
         If String.IsNullOrEmpty(longName) Then Exit Sub
-        Using disclaimer As New PTFormChartQuoteDisclaimer(False, False)
-            If disclaimer.ShowDialog(Me) <> DialogResult.Yes Then Exit Sub
-        End Using
-        Dim chart As New PTFormChartStation(False, True) With {.symbol = Models.Application.ApplicationModel.SymbolShortName(longName)}
-        Dim id As Guid = Main.workspace.mainGroup.GetNewFormId()
-        Main.workspace.mainGroup.AddForm(chart, GetType(Workspace.PTWorkspaceWinChartStation), id)
-        Main.mainForm.DisplayForm(chart, id)
+        Dim chart As PTFormChartStation = Main.mainForm.ChartStationAfterDisclaimer()
+        If chart Is Nothing Then Exit Sub
+        chart.symbol = Models.Application.ApplicationModel.SymbolShortName(longName)
+        Main.mainForm.OpenScreen(chart, GetType(Workspace.PTWorkspaceWinChartStation))
     End Sub
 
     ''' <summary>Tells the workspace the window's rows changed.</summary>

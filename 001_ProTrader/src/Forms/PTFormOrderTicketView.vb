@@ -649,9 +649,7 @@ Public Class PTFormOrderTicketView
             ticket.Show()
             Exit Sub
         End If
-        Dim id As Guid = Main.Main.workspace.mainGroup.GetNewFormId()
-        Main.Main.workspace.mainGroup.AddForm(ticket, GetType(Global.ProTrader.Workspace.PTWorkspaceWinOrderTicket), id)
-        Main.Main.mainForm.DisplayForm(ticket, id)
+        Main.Main.mainForm.OpenScreen(ticket, GetType(Global.ProTrader.Workspace.PTWorkspaceWinOrderTicket))
     End Sub
 
 #End Region

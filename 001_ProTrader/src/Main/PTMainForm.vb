@@ -45,26 +45,25 @@ Public Class PTMainForm
         mScreensMenu.DropDownItems.Add(Main.Strings.GetValue(titleKey), Nothing,
                                        Sub()
                                            Dim form As Form = create()
-                                           If form Is Nothing Then Exit Sub
-                                           Dim id As Guid = Main.workspace.mainGroup.GetNewFormId()
-                                           Main.workspace.mainGroup.AddForm(form, windowType, id)
-                                           DisplayForm(form, id)
+                                           If form IsNot Nothing Then OpenScreen(form, windowType)
                                        End Sub)
         mScreensMenu.Visible = True
     End Sub
 
+    ''' <summary>Adds the window to the workspace's main group as a windowType and shows it.</summary>
+    Public Sub OpenScreen(ByVal form As Form, ByVal windowType As Type)
+        Dim id As Guid = Main.workspace.mainGroup.GetNewFormId()
+        Main.workspace.mainGroup.AddForm(form, windowType, id)
+        DisplayForm(form, id)
+    End Sub
+
     ''' <summary>
     ''' The tabs (id, name) the user's tab privileges page lists; none when the server does not
-    ''' answer. The request keeps to its own connections, apart from the broker link's.
+    ''' answer.
     ''' </summary>
     Private Shared Function BackOfficeTabs() As IEnumerable(Of XElement)
-        Dim request As Net.HttpWebRequest = Net.WebRequest.Create(Main.ptApplication.ApplicationURL & "/" & BTLNET.bt_TabPrivs & "?" & BTLNET.sSESSIONID & Main.ptApplication.SessionID)
-        request.ConnectionGroupName = "tabs"
-        request.Timeout = My.Settings.Timeout
         Try
-            Using response As Net.WebResponse = request.GetResponse(), reader As New IO.StreamReader(response.GetResponseStream())
-                Return XElement.Parse(reader.ReadToEnd()).Elements("tab").ToList()
-            End Using
+            Return XElement.Parse(DirectCast(Main.ptApplication.bridgeTrader, BTLNET.IBTConnector).TabPrivs()).Elements("tab").ToList()
         Catch ex As Exception
             Models.Application.ApplicationModel.AppMsgBox.LogErrorMsg("tab privileges", ex)
             Return New XElement() {}
@@ -72,7 +71,7 @@ Public Class PTMainForm
     End Function
 
     ''' <summary>The chart station, once the user agrees to the chart disclaimer (either chart type); else none.</summary>
-    Private Function ChartStationAfterDisclaimer() As Form
+    Friend Function ChartStationAfterDisclaimer() As Forms.PTFormChartStation
         Using disclaimer As New Forms.PTFormChartQuoteDisclaimer(False, False)
             If disclaimer.ShowDialog(Me) <> DialogResult.Yes Then Return Nothing
         End Using
