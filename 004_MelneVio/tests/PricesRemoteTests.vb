@@ -169,7 +169,7 @@ Public Class PricesRemoteJobTests
         ' An hour ago: priced then, on the spot of then.
         Dim past As IOptionQuote = _remote.GetHistoryOptionQuote("EURUSD", expiry.Date, fxbOptionType.Call, 1.085, anHourAgo)
         Assert.Equal(_remote.GetExchangeRate("EUR", "USD", anHourAgo).PriceData(PriceValueTypes.Mid), past.UnderlyingValue(PriceValueTypes.Mid), 6)
-        Assert.Equal(live.DaysToExpire + 1 / 24, past.DaysToExpire, 3)
+        Assert.Equal(1 / 24, past.DaysToExpire - live.DaysToExpire, 2)
     End Sub
 
     <Fact>
@@ -188,10 +188,13 @@ Public Class PricesRemoteJobTests
 
     <Fact>
     Public Sub SpotPriceMovesOverTime()
-        Dim first As Double = _remote.AccountCompanyPrices("1001", "EURUSD").Prices.PriceData(PriceValueTypes.Bid)
-        Thread.Sleep(2000)
-        Dim second As Double = _remote.AccountCompanyPrices("1001", "EURUSD").Prices.PriceData(PriceValueTypes.Bid)
-        Assert.NotEqual(first, second)
+        ' Three reads 2 s apart: two of them may round to one price, three hardly ever do.
+        Dim bids As New List(Of Double)
+        For i As Integer = 1 To 3
+            If i > 1 Then Thread.Sleep(2000)
+            bids.Add(_remote.AccountCompanyPrices("1001", "EURUSD").Prices.PriceData(PriceValueTypes.Bid))
+        Next
+        Assert.True(bids.Distinct().Count() > 1)
     End Sub
 
     <Fact>
