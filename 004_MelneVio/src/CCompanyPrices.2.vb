@@ -53,10 +53,10 @@ Partial Public Class CCompanyPrices
     Friend ReadOnly Property DefaultContractStyle() As IxroLor.OptionContractStyle
         Get
             SyncLock _accountCache.accountCacheLock
-                If Not _accountCache.defaultContractStyle.HasValue Then
+                If Not _accountCache.contractStyle.HasValue Then
                     LoadSettings()
                 End If
-                Return _accountCache.defaultContractStyle.GetValueOrDefault()
+                Return _accountCache.contractStyle.GetValueOrDefault()
             End SyncLock
         End Get
     End Property
@@ -76,10 +76,10 @@ Partial Public Class CCompanyPrices
     Friend ReadOnly Property AggregateModelsType() As AggregateFeedType
         Get
             SyncLock _accountCache.accountCacheLock
-                If Not _accountCache.aggregateModelsType.HasValue Then
+                If Not _accountCache.aggregateFeedType.HasValue Then
                     LoadSettings()
                 End If
-                Return _accountCache.aggregateModelsType.GetValueOrDefault
+                Return _accountCache.aggregateFeedType.GetValueOrDefault
             End SyncLock
         End Get
     End Property

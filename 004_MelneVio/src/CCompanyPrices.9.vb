@@ -105,36 +105,6 @@ Partial Public Class CCompanyPrices
         Public allowFixedInterpolationFeedIDs As List(Of Integer)
         Public denyAnyInterpolationFeedIDs As List(Of Integer)
 
-        ''' <summary>The contract style LoadSettings stores, read back as the default style.</summary>
-        Public Property defaultContractStyle As OptionContractStyle?
-            Get
-                Return contractStyle
-            End Get
-            Set(ByVal value As OptionContractStyle?)
-                contractStyle = value
-            End Set
-        End Property
-
-        ''' <summary>The aggregate feed type LoadSettings stores, under the name it writes.</summary>
-        Public Property FeedType As AggregateFeedType?
-            Get
-                Return aggregateFeedType
-            End Get
-            Set(ByVal value As AggregateFeedType?)
-                aggregateFeedType = value
-            End Set
-        End Property
-
-        ''' <summary>The aggregate feed type under the name the readers use.</summary>
-        Public Property aggregateModelsType As AggregateFeedType?
-            Get
-                Return aggregateFeedType
-            End Get
-            Set(ByVal value As AggregateFeedType?)
-                aggregateFeedType = value
-            End Set
-        End Property
-
         ''' <summary>
         ''' The providers changed: the provider snapshot and the feed lists made from it are
         ''' dropped, and option depth built before now is rebuilt.

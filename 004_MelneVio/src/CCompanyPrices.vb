@@ -76,9 +76,9 @@ Partial Public Class CCompanyPrices
                 mCache.OptionOffset = 0
             End Try
             Try
-                mCache.FeedType = CType(GetConfigurationInt3(CompName, Sym, OptionSection, FeedTypeKey, 0), AggregateFeedType)
+                mCache.aggregateFeedType = CType(GetConfigurationInt3(CompName, Sym, OptionSection, FeedTypeKey, 0), AggregateFeedType)
             Catch ex As Exception
-                mCache.FeedType = 0
+                mCache.aggregateFeedType = 0
             End Try
             ' If any entry throws, the whole table is discarded, including the days already
             ' parsed.

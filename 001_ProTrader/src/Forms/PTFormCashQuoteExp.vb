@@ -208,7 +208,7 @@ Namespace Forms
 
         Private Sub LoadPricesAsync(ByVal listSymbols As List(Of String))
             Dim dlgPricesLoaded As New PTPricesAsync.PricesLoadedDelegate(AddressOf PricesLoaded)
-            Dim async As New PTPricesAsync(Models.Application.ApplicationModel.MibevanRemoteCurrent, listSymbols, dlgPricesLoaded)
+            Dim async As New PTPricesAsync(Models.Application.ApplicationModel.FxbRemoteCurrent, listSymbols, dlgPricesLoaded)
             async.Start()
         End Sub
 

@@ -13,13 +13,6 @@ Public NotInheritable Class ApplicationModel
     ''' <summary>The price service client; Nothing until a login configures it.</summary>
     Public Shared Property FxbRemoteCurrent As MelneVio.CPricesRemote
 
-    ''' <summary>The price service client under its other name.</summary>
-    Public Shared ReadOnly Property MibevanRemoteCurrent() As MelneVio.CPricesRemote
-        Get
-            Return FxbRemoteCurrent
-        End Get
-    End Property
-
     ''' <summary>The symbols the company trades, by code, long name or position (from 1).</summary>
     Public Shared Property SymbolsCompany As ISymbolCollection
 
