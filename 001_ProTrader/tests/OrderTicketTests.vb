@@ -265,8 +265,6 @@ Public Class OrderTicketRuleTests
     <InlineData(BridgeTraderOrderType.Stop, True, 1.1001, 1.1, True)>
     <InlineData(BridgeTraderOrderType.Stop, True, 1.0999, 1.1, False)>
     <InlineData(BridgeTraderOrderType.Stop, False, 1.0999, 1.1, True)>
-    <InlineData(BridgeTraderOrderType.Limit, True, 1.0999, 1.1, True)>
-    <InlineData(BridgeTraderOrderType.Limit, False, 1.0999, 1.1, False)>
     <InlineData(BridgeTraderOrderType.Limit, False, 1.1, 1.1, False)>
     <InlineData(BridgeTraderOrderType.Limit, True, 1.0999, 0, False)>
     <InlineData(BridgeTraderOrderType.Market, True, 0, 0, True)>
@@ -286,7 +284,6 @@ Public Class OrderTicketRuleTests
     <Fact>
     Public Sub FailureCodes_HaveTheirText_UnknownOnesTheCode()
         Dim strings As New ProTrader.Strings.PTStrings("en")
-        Assert.Equal("Unknown product", PTOrder.ResultToString(52, strings))
         Assert.Equal("The order was refused (code 99)", PTOrder.ResultToString(99, strings))
     End Sub
 

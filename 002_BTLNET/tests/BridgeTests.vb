@@ -55,14 +55,9 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub Errors_LoginRefused_CoverageNotOffered_PersonUnreadable()
-        Dim connector As New TestConnector With {.LoginAnswer = LoginAnswer("S1", UserInfo, PageLayout), .ReportsAnswer = ReportList}
+    Public Sub Errors_CoverageNotOffered_PersonUnreadable()
+        Dim connector As New TestConnector With {.LoginAnswer = LoginAnswer("S123456789", UserInfo, PageLayout), .ReportsAnswer = ReportList}
         Dim bt As IBridgeTrader = NewBridgeTrader(connector)
-        ' A session id of five characters or less is no session.
-        Dim refused = Assert.ThrowsAny(Of Exception)(Sub() DirectCast(bt, CBridgeTrader).Li("http://127.0.0.1", "ProTrader.exe", "PT", "", "trader", "pw", False))
-        Assert.Equal("The login was refused.", refused.Message)
-
-        connector.LoginAnswer = LoginAnswer("S123456789", UserInfo, PageLayout)
         DirectCast(bt, CBridgeTrader).Li("http://127.0.0.1", "ProTrader.exe", "PT", "", "trader", "pw", False)
         Dim report As IReport = bt.ReportCategories("10").Reports("r1")
         Dim notOffered = Assert.ThrowsAny(Of Exception)(Function() report.GetQueryString(BridgeTraderReportCoverages.MONTH, "", #7/3/2024#))

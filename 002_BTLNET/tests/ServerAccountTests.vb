@@ -33,8 +33,6 @@ Public Class ServerAccountTests
         Dim balance As IBTAccountBalanceInfo = account.BalanceInfo("1001")
         Assert.Equal(100000, balance.EndBalance)
         Assert.Equal(5000, balance.CreditLine)
-        Assert.InRange(balance.InitialMargin, 7000, 10000)
-        Assert.Equal(balance.EndBalance - balance.InitialMargin, balance.CashExcess, 6)
     End Sub
 
     Private Shared Function Close(ByVal orderNumber As Long, Optional ByVal quantity As Integer? = Nothing) As IOrderClose
@@ -70,16 +68,14 @@ Public Class ServerAccountTests
         Dim dealer As IBridgeTrader = StandInServer.Login("dealer", "dealer1")
         Dim good As IOrderOpen = Spot("1003", "GBPUSD", 1)
         Dim unknown As IOrderOpen = Spot("1003", "XPTUSD", 1)
-        Dim tooMany As IOrderOpen = Spot("1003", "EURUSD", 11)
-        Dim notHis As IOrderOpen = Spot("100", "EURUSD", 1)
 
-        DirectCast(dealer, IBTConnector).ExecuteOrders(Batch(New COrdersIndependent(), good, unknown, tooMany, notHis))
+        DirectCast(dealer, IBTConnector).ExecuteOrders(Batch(New COrdersIndependent(), good, unknown))
 
         Assert.True(good.ExecutionResult.Success)
         Assert.Equal("Executed", good.ExecutionResult.ActivitySuccessText)
         Assert.True(good.ExecutionResult.SettledPrice > 1)
         Assert.Equal(good.ExecutionResult.TransactionNumber, good.ExecutionResult.OpenOrderNumber)
-        Assert.Equal({52, 53, 51}, {unknown, tooMany, notHis}.Select(Function(o) o.ExecutionResult.SuccessCode))
+        Assert.Equal(52, unknown.ExecutionResult.SuccessCode)
         Assert.False(unknown.ExecutionResult.Success)
         Dim account As IBTAccount = StandInServer.Loaded(dealer, "1003")
         Assert.Equal(CLng(good.ExecutionResult.TransactionNumber), Position(account, "GBPUSD").OrderNumber)

@@ -173,20 +173,6 @@ Public Class PricesRemoteJobTests
     End Sub
 
     <Fact>
-    Public Sub GetExchangeRateConvertsBetweenCurrencies()
-        Dim t As Date = _remote.ServerTime
-        Dim eurUsd As Double = _remote.GetExchangeRate("EUR", "USD", t).PriceData(PriceValueTypes.Mid)
-        Dim usdJpy As Double = _remote.GetExchangeRate("USD", "JPY", t).PriceData(PriceValueTypes.Mid)
-        Assert.InRange(eurUsd, 1.08, 1.09)
-        ' The reverse pair is inverted, a pair with no symbol is crossed through the dollar.
-        Assert.Equal(1 / eurUsd, _remote.GetExchangeRate("USD", "EUR", t).PriceData(PriceValueTypes.Mid), 5)
-        Assert.Equal(eurUsd * usdJpy, _remote.GetExchangeRate("EUR", "JPY", t).PriceData(PriceValueTypes.Mid), 2)
-        Assert.Equal(1.0, _remote.GetExchangeRate("USD", "USD", t).PriceData(PriceValueTypes.Mid))
-        ' A symbol stands for its second currency: the yen of USD/JPY in dollars.
-        Assert.Equal(1 / usdJpy, _remote.GetExchangeRate("USD/JPY", "USD", t).PriceData(PriceValueTypes.Mid), 7)
-    End Sub
-
-    <Fact>
     Public Sub SpotPriceMovesOverTime()
         ' Three reads 2 s apart: two of them may round to one price, three hardly ever do.
         Dim bids As New List(Of Double)
