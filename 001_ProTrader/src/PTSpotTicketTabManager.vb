@@ -11,16 +11,12 @@ Imports ProTrader.Forms
 Public Class PTSpotTicketTabManager
     Inherits PTTicketTabManager
 
-    ''' <summary>The tab this manager works.</summary>
-    Protected ReadOnly mThisTab As TicketViewModel.Tabs
-
     Public Sub New(ByRef ticket As TicketViewModel, ByRef view As PTFormOrderTicketView)
         MyClass.New(ticket, TicketViewModel.Tabs.Spot, view)
     End Sub
 
     Protected Sub New(ByRef ticket As TicketViewModel, ByVal tab As TicketViewModel.Tabs, ByRef view As PTFormOrderTicketView)
         MyBase.New(ticket, tab, view)
-        mThisTab = tab
     End Sub
 
     ''' <summary>A new price of the ticket's product: the tab's quote, then, withCostSummary, its cost summary and margin.</summary>
@@ -70,7 +66,7 @@ Public Class PTSpotTicketTabManager
     End Sub
 
     Protected Overrides Function CanUpdateCostSummary() As Boolean
-        Return tktViewModel.SelectedTab = mThisTab AndAlso Not IsOrderInProgress
+        Return tktViewModel.SelectedTab = mTab AndAlso Not IsOrderInProgress
     End Function
 
     Protected Overrides Sub ClearBidMargin()

@@ -40,7 +40,7 @@ Public MustInherit Class PTTicketTabManager
     ''' The <see cref="TicketViewModel"/> that represent the viewmodel of the entire ticket.
     ''' </summary>
     Protected tktViewModel As TicketViewModel
-    Private ReadOnly mTab As TicketViewModel.Tabs
+    Protected ReadOnly mTab As TicketViewModel.Tabs
     Private ReadOnly mTabOrderMethod As PTOrder.orderMethods = PTOrder.orderMethods.unspecified
     Private ReadOnly mTabOrderLimitType As UpDownControlIds
     Protected baseViewModel As OrderTicketTabViewModel

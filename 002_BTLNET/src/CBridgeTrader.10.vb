@@ -9,17 +9,8 @@ Partial Public Class CBridgeTrader
         ServerDateTime
     End Enum
 
-    Private m_loadedCalendarVersion As Version
-
     ''' <summary>The calendar version the server's configuration names, once loaded.</summary>
     Friend Property LoadedCalendarVersion As Version
-        Get
-            Return m_loadedCalendarVersion
-        End Get
-        Set(value As Version)
-            m_loadedCalendarVersion = value
-        End Set
-    End Property
 
 #Region "Logging"
     ' Messages go to the host's Logger as state entries, exceptions as exception entries; without

@@ -22,19 +22,15 @@ Public Class CConfiguration
         Public ValidFrom As Date
     End Class
 
-    Private ReadOnly _client As BTRemotingClient
-    Private ReadOnly _bridgeTrader As CBridgeTrader
     Private _rows As New List(Of CConfigurationRow)
-    Private _exportXml As String
 
+    ''' <summary>The remoting client and bridge trader it is made for keep no part in the lookups.</summary>
     Public Sub New(ByVal client As BTRemotingClient, ByVal bridgeTrader As CBridgeTrader)
-        _client = client
-        _bridgeTrader = bridgeTrader
     End Sub
 
     ''' <summary>
-    ''' Replaces every row with those read. With createExportXMLCache the text read is kept for
-    ''' ExportXml. Rows without a category or tag are skipped.
+    ''' Replaces every row with those read; rows without a category or tag are skipped. Nothing
+    ''' reads an export of the text, so createExportXMLCache keeps none.
     ''' </summary>
     Public Function Load(ByVal reader As XmlReader, ByVal createExportXMLCache As Boolean) As Boolean
         Dim doc As New XmlDocument()
@@ -53,16 +49,8 @@ Public Class CConfiguration
             If row.Category.Length > 0 AndAlso row.Tag.Length > 0 Then rows.Add(row)
         Next
         _rows = rows
-        _exportXml = If(createExportXMLCache, doc.OuterXml, Nothing)
         Return True
     End Function
-
-    ''' <summary>The configuration text last loaded with createExportXMLCache, else Nothing.</summary>
-    Public ReadOnly Property ExportXml As String
-        Get
-            Return _exportXml
-        End Get
-    End Property
 
     Public Function GetConfigRows(ByVal tag As String) As List(Of CConfigurationRow)
         Return _rows.Where(Function(r) String.Equals(r.Tag, tag, StringComparison.OrdinalIgnoreCase)).ToList()
@@ -88,8 +76,7 @@ Public Class CConfiguration
 
     ''' <summary>The latest value for the key, or Nothing.</summary>
     Public Function GetConfiguration(ByVal AccountNumber As Integer, ByVal Symbol As String, ByVal Category As String, ByVal Tag As String) As String
-        Dim values = Lookup(AccountNumber, Symbol, Category, Tag, Date.MaxValue)
-        Return If(values.Count = 0, Nothing, values(values.Count - 1))
+        Return GetConfigurationString(AccountNumber, Symbol, Category, Tag, Nothing, Date.MaxValue)
     End Function
 
     Public Function GetConfigurationString(ByVal AccountNumber As Integer, ByVal Symbol As String, ByVal Category As String, ByVal Tag As String, Optional ByVal DefaultValue As String = "", Optional ByVal Time As Date = #9/9/9999#) As String Implements IConfiguration.GetConfigurationString

@@ -8,9 +8,9 @@ Public Module Broker
     ''' price service on pricesPort. When a port is taken the broker says so and stays down, and the
     ''' rest of the stand-in runs on.
     ''' </summary>
-    Public Sub Start(ByVal dataFolder As String, ByVal pricesPort As Integer)
+    Public Sub Start(ByVal dataFolder As String, ByVal pricesPort As Integer, ByVal market As PricesServiceMarket)
         Try
-            Dim data As New BrokerData(dataFolder, pricesPort)
+            Dim data As New BrokerData(dataFolder, pricesPort, market)
             Dim desk As New BrokerDesk(data)
             BrokerRemoting.Start(data, desk)
             BrokerHttp.Start(data, desk)

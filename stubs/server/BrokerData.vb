@@ -40,13 +40,13 @@ Public Class BrokerData
     Public ReadOnly Stats As New List(Of String)
     Private ReadOnly _sessions As New Dictionary(Of String, BrokerSession)
 
-    Public Sub New(ByVal dataFolder As String, ByVal pricesPort As Integer)
+    Public Sub New(ByVal dataFolder As String, ByVal pricesPort As Integer, ByVal market As PricesServiceMarket)
         Dim folder As String = Path.Combine(dataFolder, "broker")
         Site = XElement.Load(Path.Combine(folder, "site.xml"))
         Persons = XElement.Load(Path.Combine(folder, "persons.xml"))
         Reports = XElement.Load(Path.Combine(folder, "reports.xml"))
         Positions = XElement.Load(Path.Combine(folder, "positions.xml"))
-        Market = New PricesServiceMarket(dataFolder)
+        Me.Market = market
         Symbols = Market.Symbols
         Me.PricesPort = pricesPort
     End Sub
@@ -196,13 +196,9 @@ Public Class BrokerData
 #End Region
 
 #Region "Prices"
-    ''' <summary>The symbol of the code, or Nothing.</summary>
+    ''' <summary>The symbol of the code or long name, or Nothing.</summary>
     Public Function Symbol(ByVal code As String) As ISymbol
-        If String.IsNullOrEmpty(code) Then Return Nothing
-        For i As Integer = 1 To Symbols.Count()
-            If String.Equals(Symbols(i).Symbol, code, StringComparison.OrdinalIgnoreCase) Then Return Symbols(i)
-        Next
-        Return Nothing
+        Return If(String.IsNullOrEmpty(code), Nothing, Symbols(code))
     End Function
 
     ''' <summary>Bid and ask of one currency in another at the time, from the price service's data.</summary>

@@ -18,6 +18,8 @@ Public Class BrokerOrder
     ''' <summary>A close's position or a cancel's order.</summary>
     Public Number As String
     Public ClientOrderID As String
+    ''' <summary>The failure code the order is refused with before it is tried, else 0.</summary>
+    Public Refusal As Integer
     Public LegID As String
     Public Group As String
     Public StopPrice As Double?
@@ -237,7 +239,7 @@ Public Class BrokerDesk
                         list(i).LP = q.LP
                         list(i).Price = q.Prices(i)
                     Else
-                        list(i).PositionType = -QuoteNotValid
+                        list(i).Refusal = QuoteNotValid
                     End If
                 Next
             End SyncLock
@@ -255,7 +257,7 @@ Public Class BrokerDesk
                 Dim row As XElement = Nothing
                 Dim code As Integer = Executed
                 Try
-                    If o.PositionType < 0 Then Throw New BrokerRefusal(-o.PositionType)
+                    If o.Refusal <> 0 Then Throw New BrokerRefusal(o.Refusal)
                     Select Case o.Kind
                         Case "close" : row = Close(s, o)
                         Case "cancel" : row = Cancel(s, o)

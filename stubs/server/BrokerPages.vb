@@ -120,10 +120,7 @@ Public Class BrokerPages
     ''' <summary>The chart station page of a symbol (code or long name): its bid and ask each minute of the last ten, for the login and company asked.</summary>
     Public Function Chart(ByVal args As NameValueCollection) As String
         Dim asked As String = If(args("symbol"), "")
-        Dim sym As ISymbol = Nothing
-        For i As Integer = 1 To _data.Symbols.Count()
-            If String.Equals(_data.Symbols(i).Symbol, asked, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(_data.Symbols(i).SymbolLongName, asked, StringComparison.OrdinalIgnoreCase) Then sym = _data.Symbols(i)
-        Next
+        Dim sym As ISymbol = _data.Symbol(asked)
         If sym Is Nothing Then Return BrokerHttp.ErrorPage("Unknown symbol " & asked)
         Dim now As Date = Date.UtcNow
         Return Html("Chart station: " & sym.SymbolLongName,

@@ -170,12 +170,7 @@ Public Class BrokerRemoting
         Dim s As BrokerSession = _data.LiveSession(sessionID)
         If Not _desk.CancelQuote(s, quoteId) Then Exit Sub
         Dim status As New QuoteRequestStatusEventArgs With {.ClientOrdersID = quoteId, .Status = QuoteStatus.Unknown, .StatusText = "Cancelled"}
-        Using text As New StringWriter()
-            Using writer As XmlWriter = XmlWriter.Create(text, New XmlWriterSettings With {.OmitXmlDeclaration = True})
-                Call New Runtime.Serialization.DataContractSerializer(GetType(QuoteRequestStatusEventArgs)).WriteObject(writer, status)
-            End Using
-            Push(s, fxbEventType.oq_cancel, text.ToString())
-        End Using
+        Push(s, fxbEventType.oq_cancel, SerializeDataContract(status, GetType(QuoteRequestStatusEventArgs), True))
     End Sub
 
     ''' <summary>Keeps one line per statistic: when, who, what kind and on which screen.</summary>

@@ -13,10 +13,11 @@ Public Class PricesService
 
     Public Const DefaultPort As Integer = 8081
 
-    Private ReadOnly _market As PricesServiceMarket
+    ''' <summary>What the service knows; the broker prices its deals from it too.</summary>
+    Public ReadOnly Market As PricesServiceMarket
 
     Private Sub New(ByVal market As PricesServiceMarket)
-        _market = market
+        Me.Market = market
     End Sub
 
     ''' <summary>
@@ -41,14 +42,14 @@ Public Class PricesService
     End Function
 
     Public Function GetAllSymbols() As String Implements IPricesServer.GetAllSymbols
-        Return _market.SymbolsXml()
+        Return Market.SymbolsXml()
     End Function
 
     Public Function GetCompanyPrices(ByVal accountNumber As String, ByVal symbol As String, ByVal asOf As Date?) As String Implements IPricesServer.GetCompanyPrices
-        Return _market.CompanyPricesXml(accountNumber, symbol, If(asOf, Date.UtcNow))
+        Return Market.CompanyPricesXml(accountNumber, symbol, If(asOf, Date.UtcNow))
     End Function
 
     Public Function GetExchangeRate(ByVal symbol As String, ByVal baseCurrency As String, ByVal dateRequest As Date) As String Implements IPricesServer.GetExchangeRate
-        Return _market.ExchangeRateXml(symbol, baseCurrency, dateRequest)
+        Return Market.ExchangeRateXml(symbol, baseCurrency, dateRequest)
     End Function
 End Class

@@ -640,16 +640,7 @@ Public Class PTFormOrderTicketView
         Dim item As PTListItem(Of IBTOpenPosition) = TryCast(cboPosition.SelectedItem, PTListItem(Of IBTOpenPosition))
         If item Is Nothing Then Exit Sub
         Dim position As IBTOpenPosition = item.valueObject
-        Display(New PTFormOrderTicketView(position.Product, position.AccountNumber, operation, position))
-    End Sub
-
-    ''' <summary>Adds a ticket to the workspace and shows it from the main window (shows it alone without one).</summary>
-    Public Shared Sub Display(ByVal ticket As PTFormOrderTicketView)
-        If Main.Main.workspace Is Nothing OrElse Main.Main.mainForm Is Nothing Then
-            ticket.Show()
-            Exit Sub
-        End If
-        Main.Main.mainForm.OpenScreen(ticket, GetType(Global.ProTrader.Workspace.PTWorkspaceWinOrderTicket))
+        Main.Main.mainForm.OpenScreen(New PTFormOrderTicketView(position.Product, position.AccountNumber, operation, position), GetType(Global.ProTrader.Workspace.PTWorkspaceWinOrderTicket))
     End Sub
 
 #End Region

@@ -13,27 +13,15 @@ Public Class PTWorkspace
 
 End Class
 
-''' <summary>
-''' A group of workspace windows: each has an id and the kind of workspace window it is (a type from
-''' this namespace); a window leaves the group when it closes.
-''' </summary>
+''' <summary>A group of workspace windows; each window added knows its group.</summary>
 Public Class PTWorkspaceGroup
-
-    Private ReadOnly mForms As New Dictionary(Of Guid, Form)
-    Private ReadOnly mWindowTypes As New Dictionary(Of Guid, Type)
 
     Public Function GetNewFormId() As Guid
         Return Guid.NewGuid()
     End Function
 
     Public Sub AddForm(ByVal form As Form, ByVal windowType As Type, ByVal id As Guid)
-        mForms(id) = form
-        mWindowTypes(id) = windowType
         If TypeOf form Is Forms.PTForm Then DirectCast(form, Forms.PTForm).workspaceGroup = Me
-        AddHandler form.FormClosed, Sub()
-                                        mForms.Remove(id)
-                                        mWindowTypes.Remove(id)
-                                    End Sub
     End Sub
 
 End Class

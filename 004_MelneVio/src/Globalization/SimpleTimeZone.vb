@@ -1,29 +1,20 @@
 Namespace Globalization
     ''' <summary>
     ''' A fixed offset from UTC with one daylight saving rule: daylight time runs from the begin
-    ''' change to the end change of the year (across the new year when the end comes first).
+    ''' change to the end change of the year (across the new year when the end comes first). The
+    ''' calendar only asks whether a time is daylight time, so offset and names are not kept.
     ''' </summary>
     <Serializable()>
     Public Class SimpleTimeZone
 
-        Private ReadOnly _standardOffset As TimeSpan
-        Private ReadOnly _standardName As String
-        Private ReadOnly _standardAbbreviation As String
         Private ReadOnly _daylightDelta As TimeSpan
-        Private ReadOnly _daylightName As String
-        Private ReadOnly _daylightAbbreviation As String
         Private ReadOnly _daylightBegin As DaylightTimeChange
         Private ReadOnly _daylightEnd As DaylightTimeChange
 
         Public Sub New(ByVal standardOffset As TimeSpan, ByVal standardName As String, ByVal standardAbbreviation As String,
                        ByVal daylightDelta As TimeSpan, ByVal daylightName As String, ByVal daylightAbbreviation As String,
                        ByVal daylightBegin As DaylightTimeChange, ByVal daylightEnd As DaylightTimeChange)
-            _standardOffset = standardOffset
-            _standardName = standardName
-            _standardAbbreviation = standardAbbreviation
             _daylightDelta = daylightDelta
-            _daylightName = daylightName
-            _daylightAbbreviation = daylightAbbreviation
             _daylightBegin = daylightBegin
             _daylightEnd = daylightEnd
         End Sub
