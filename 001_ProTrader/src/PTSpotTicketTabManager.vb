@@ -53,8 +53,8 @@ Public Class PTSpotTicketTabManager
         baseViewModel.AskCostSummaryHeader = String.Format("{0:N0}: ", lotSize) & String.Format(CostSummaryPriceFormatString, askCost) & " " & currency
         baseViewModel.BidCost = String.Format(CostPriceFormatString, bidCost) & " " & currency
         baseViewModel.AskCost = String.Format(CostPriceFormatString, askCost) & " " & currency
-        baseViewModel.BidCommissionsAndFees = baseViewModel.BuyCommission
-        baseViewModel.AskCommissionsAndFees = baseViewModel.SellCommission
+        baseViewModel.BidCommissionsAndFees = baseViewModel.SellCommission
+        baseViewModel.AskCommissionsAndFees = baseViewModel.BuyCommission
     End Sub
 
     Protected Overrides Sub ClearBidCostSummaryHeader()

@@ -475,9 +475,9 @@ Public MustInherit Class PTTicketTabManager
                 ' Any failure while building the orders is swallowed. A side whose list stays
                 ' Nothing gets no estimate, and its pane is cleared when the worker completes.
                 Try
-                    ' Validate an ask order (Sell button).
-                    If formOrderTicketView.ValidOrder(False, True) Then
-                        ' The orders priced at the ask (the Sell button) are collected in
+                    ' Validate an ask order (Buy button).
+                    If formOrderTicketView.ValidOrder(True, True) Then
+                        ' The orders priced at the ask (the Buy button) are collected in
                         ' buyOrderList. DoWork turns that list into askBalanceInfo.
                         Dim orders As IOrders = formOrderTicketView.PlaceAnOrder(BridgeTraderBuyIndicator.ask, _
                                                                              False, mTabOrderMethod)
@@ -490,9 +490,9 @@ Public MustInherit Class PTTicketTabManager
                         End If
                     End If
 
-                    ' Validate a bid order (Buy button).
-                    If formOrderTicketView.ValidOrder(True, True) Then
-                        ' The orders priced at the bid (the Buy button) are collected in
+                    ' Validate a bid order (Sell button).
+                    If formOrderTicketView.ValidOrder(False, True) Then
+                        ' The orders priced at the bid (the Sell button) are collected in
                         ' sellOrderList. DoWork turns that list into bidBalanceInfo.
                         Dim orders As IOrders = formOrderTicketView.PlaceAnOrder(BridgeTraderBuyIndicator.bid, _
                                                                              False, mTabOrderMethod)

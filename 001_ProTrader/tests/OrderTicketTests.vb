@@ -97,6 +97,11 @@ Public Class OrderTicketTests
         Assert.Equal("10.00", spot.BuyCommission)
         WaitUntil(Function() Not String.IsNullOrEmpty(spot.BidCostSummaryHeader))
         Assert.StartsWith("200,000: ", spot.BidCostSummaryHeader)
+        ' The bid (what a sell gets) stands under Sell, the ask (what a buy pays) under Buy.
+        Dim grid As TableLayoutPanel = Find(Of TableLayoutPanel)(ticket, Function(g) g.CellBorderStyle = TableLayoutPanelCellBorderStyle.Single)
+        Dim cost As Func(Of Integer, Decimal) = Function(column) Decimal.Parse(grid.GetControlFromPosition(column, 1).Text.Split(" "c)(1))
+        Assert.Equal({"Sell", "Buy"}, {grid.GetControlFromPosition(1, 0).Text, grid.GetControlFromPosition(2, 0).Text})
+        Assert.True(cost(1) < cost(2))
         ' The margin estimate fails (EstimatedBalanceInfo: no current FX price, its currency keys are hidden strings).
         Assert.Equal("", If(spot.BidTotalCost, ""))
 

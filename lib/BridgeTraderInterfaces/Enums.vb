@@ -33,13 +33,13 @@ Public Enum BridgeTraderTimeInForce
     BT_TIMEINFORCE_MOC = 4
 End Enum
 
-''' <summary>The side of an order. The Buy button trades at the bid, the Sell button at the ask.</summary>
+''' <summary>The side of an order. The Buy button trades at the ask, the Sell button at the bid.</summary>
 Public Enum BridgeTraderBuyIndicator
     NONE = 0
     Buy = 1
-    bid = 1
+    ask = 1
     Sell = 2
-    ask = 2
+    bid = 2
 End Enum
 
 Public Enum BridgeTraderOptionType

@@ -774,7 +774,7 @@ Public Class PTFormOrderTicketView
         End Function
 
         Private Sub AddSummary()
-            ' The Sell button's (Ask) column, then the Buy button's (Bid), as the buttons stand.
+            ' The Sell button's (Bid) column, then the Buy button's (Ask), as the buttons stand.
             Dim grid As New TableLayoutPanel With {.AutoSize = True, .ColumnCount = 3, .CellBorderStyle = TableLayoutPanelCellBorderStyle.Single}
             For Each column As KeyValuePair(Of Integer, String) In {New KeyValuePair(Of Integer, String)(1, "lbl.sell"), New KeyValuePair(Of Integer, String)(2, "lbl.buy")}
                 Dim heading As New Label With {.AutoSize = True, .Font = New Font(Font, FontStyle.Bold)}
@@ -788,7 +788,7 @@ Public Class PTFormOrderTicketView
                 For Each side As String In {"Ask", "Bid"}
                     Dim value As New Label With {.AutoSize = True, .MinimumSize = New Size(120, 0), .TextAlign = ContentAlignment.MiddleRight}
                     mSummary(side & SummaryRows(i)) = value
-                    grid.Controls.Add(value, If(side = "Ask", 1, 2), i + 1)
+                    grid.Controls.Add(value, If(side = "Bid", 1, 2), i + 1)
                 Next
             Next
             Controls.Add(grid, 0, RowCount)

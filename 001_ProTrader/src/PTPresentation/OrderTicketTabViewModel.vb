@@ -7,7 +7,7 @@ Namespace Global.PTPresentation.ViewModels
 ''' <summary>
 ''' One tab of the order ticket: what it shows and what the user chose in it. PTTicketTabManager
 ''' fills and reads it; the view shows it and writes the user's choices back. The Bid side is the
-''' Buy button's, the Ask side the Sell button's. Each change raises PropertyChanged (on the thread
+''' Sell button's, the Ask side the Buy button's. Each change raises PropertyChanged (on the thread
 ''' that made it); a new order type, time in force or lot size selection, a new requested price and
 ''' the contingent expander opening or closing also raise their own events. Selections are kept as
 ''' indexes into their lists (-1 for none); a list replaced selects nothing.
@@ -508,7 +508,7 @@ Public Class OrderTicketTabViewModel
 
 #Region "Cost summaries"
 
-    ''' <summary>The cost of the Buy order, shown when its summary pane is collapsed.</summary>
+    ''' <summary>The cost of the Sell order, shown when its summary pane is collapsed.</summary>
     Public Property BidCostSummaryHeader As String
         Get
             Return GetValue(Of String)()
