@@ -48,7 +48,6 @@ namespace IxroLor
         Theta = 2, gkTheta = 2,
         Vega = 3, gkVega = 3,
         Rho = 4, gkRho = 4,
-        Volga = 5,
         Strike = 6, StrikeFromDelta = 6,
         psi = 7, gkCarry = 7
     }

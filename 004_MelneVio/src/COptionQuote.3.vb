@@ -346,15 +346,15 @@ checkVolFinished:
             Select Case p_greekType
                 Case GreekValueTypes.Delta
                     l_greek = ApplyDeltaSign(ComputeDelta(internalOptionType, l_underlying, l_strike, l_time, l_volatility, l_domestic, l_foreign, l_daysInYear))
-                Case GreekValueTypes.Vega
+                Case GreekValueTypes.Gamma
                     l_greek = ComputeVega(internalOptionType, l_underlying, l_strike, l_time, l_volatility, l_domestic, l_foreign, True, l_daysInYear)
                 Case GreekValueTypes.Theta
                     l_greek = CalcTheta(internalOptionType, l_underlying, l_strike, l_time, l_volatility, l_domestic, l_foreign, l_daysInYear)
-                Case GreekValueTypes.Gamma
+                Case GreekValueTypes.psi
                     l_greek = CalcDelta(internalOptionType, l_underlying, l_strike, l_time, l_volatility, l_domestic, l_foreign, l_daysInYear)
                 Case GreekValueTypes.Rho
                     l_greek = CalcRho(internalOptionType, l_underlying, l_strike, l_time, l_volatility, l_domestic, l_foreign, l_daysInYear)
-                Case GreekValueTypes.Volga
+                Case GreekValueTypes.Vega
                     l_greek = CalcVega(internalOptionType, l_underlying, l_strike, l_time, l_volatility, l_domestic, l_foreign, l_daysInYear)
                 Case GreekValueTypes.Strike
                     ' Returns the strike that was used, not a sensitivity.

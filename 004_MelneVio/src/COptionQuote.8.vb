@@ -91,16 +91,16 @@ Partial Public Class COptionQuote
 
 
         ' Every type other than Put_Vanilla is treated as a call. A call is in the money only
-        ' above the threshold and a put only below it. With value 1.10 and threshold 1.10, neither
-        ' is in the money.
+        ' with the strike below the threshold and a put only above it. With strike 1.10 and
+        ' threshold 1.10, neither is in the money.
         If Me.internalOptionType <> fxbOptionType.Put_Vanilla Then
-            If nativePrice <= GetPriceThreshold(priceType) Then
+            If nativePrice >= GetPriceThreshold(priceType) Then
                 r = False
             Else
                 r = True
             End If
         Else
-            If nativePrice < GetPriceThreshold(priceType) Then
+            If nativePrice > GetPriceThreshold(priceType) Then
                 r = True
             Else
                 r = False

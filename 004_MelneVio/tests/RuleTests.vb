@@ -64,12 +64,43 @@ Public Class RuleTests
             Assert.Equal(1.0, callQuote.GreekDataRaw(GreekValueTypes.Delta, PriceValueTypes.Mid) - putQuote.GreekDataRaw(GreekValueTypes.Delta, PriceValueTypes.Mid), 2)
         Next
         ' In the common contract style a call names its other leg: it is priced as the vanilla put,
-        ' and it is in the money below the spot.
+        ' and it is in the money above the spot.
         For Each strike As Double In {1.08, 1.12}
             Dim common As IOptionQuote = NewQuote(prices, fxbOptionType.Call, strike, #8/5/2024#)
             DirectCast(common, COptionQuote).ContractStyle = OptionContractStyle.Common
             Assert.Equal(NewQuote(prices, fxbOptionType.Put, strike, #8/5/2024#).PriceData(PriceValueTypes.Mid), common.PriceData(PriceValueTypes.Mid))
-            Assert.Equal(strike < 1.1, common.InTheMoney(PriceValueTypes.Bid))
+            Assert.Equal(strike > 1.1, common.InTheMoney(PriceValueTypes.Bid))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GreeksAnswerUnderTheirNames()
+        ' Garman-Kohlhagen for the at-the-money call on the mid: spot 1.1, 8%, rates 5% and 3%.
+        Dim quote As IOptionQuote = NewQuote(LoadCompanyPrices(), fxbOptionType.Call, 1.1, #8/5/2024#)
+        Dim t As Double = quote.DaysToExpire / 365
+        Dim d1 As Double = (0.05 - 0.03 + 0.08 ^ 2 / 2) * t / (0.08 * Math.Sqrt(t))
+        Dim density As Double = Math.Exp(-d1 ^ 2 / 2) / Math.Sqrt(2 * Math.PI)
+        ' N(d1): a half plus the density summed from 0 to d1 (midpoint rule).
+        Dim cumulative As Double = 0.5 + Enumerable.Range(0, 100).Sum(Function(i) Math.Exp(-(d1 * (i + 0.5) / 100) ^ 2 / 2)) * d1 / 100 / Math.Sqrt(2 * Math.PI)
+        Dim discount As Double = Math.Exp(-0.03 * t)
+        ' Gamma per 100 pips (0.01 of spot); vega and the foreign rate's rho per 1%.
+        Assert.Equal(discount * density / (1.1 * 0.08 * Math.Sqrt(t)) * 0.01, quote.GreekDataRaw(GreekValueTypes.Gamma, PriceValueTypes.Mid), 0.000001)
+        Assert.Equal(discount * 1.1 * Math.Sqrt(t) * density / 100, quote.GreekDataRaw(GreekValueTypes.Vega, PriceValueTypes.Mid), 0.00000001)
+        Assert.Equal(-t * discount * 1.1 * cumulative / 100, quote.GreekDataRaw(GreekValueTypes.psi, PriceValueTypes.Mid), 0.00000001)
+    End Sub
+
+    <Fact>
+    Public Sub InTheMoneyComparesStrikeWithSpot()
+        ' Spot 1.0998/1.1002: a call struck below it and a put struck above it are in the money.
+        ' The spot is read from the priced quote, so each is priced first.
+        Dim prices As ICompanyPrices = LoadCompanyPrices()
+        For Each strike As Double In {1.08, 1.12}
+            Dim callQuote As IOptionQuote = NewQuote(prices, fxbOptionType.Call, strike, #8/5/2024#)
+            Dim putQuote As IOptionQuote = NewQuote(prices, fxbOptionType.Put, strike, #8/5/2024#)
+            callQuote.PriceData(PriceValueTypes.Bid)
+            putQuote.PriceData(PriceValueTypes.Bid)
+            Assert.Equal(strike < 1.1, callQuote.InTheMoney(PriceValueTypes.Bid))
+            Assert.Equal(strike > 1.1, putQuote.InTheMoney(PriceValueTypes.Bid))
         Next
     End Sub
 
