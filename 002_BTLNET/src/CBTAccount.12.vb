@@ -67,13 +67,13 @@ Partial Public Class CBTAccount
         Return GetBalanceInfo(IsolateToExistingOrdersCurrency, AccountNumber, NewOrders, IsolateToNewOrders, "", OverrideSpotPrice)
     End Function
 
-    ''' <summary>The product's open positions grouped by their group order number (ungrouped ones left out).</summary>
+    ''' <summary>The product's open positions of a group order (ungrouped ones left out), keyed by the currency they are held in.</summary>
     Private Function CustomPositionGroups(ByVal ProductID As String) As Dictionary(Of String, List(Of IBTPosition))
         Dim groups As New Dictionary(Of String, List(Of IBTPosition))
         Dim container As CBTAccountPositionsCollection = OpenPositionsContainer
         If container Is Nothing Then Return groups
         For Each position As IBTPosition In container.GetByProduct(ProductID)
-            If position.GroupOrderNumber > 0 Then AddToCollection(groups, position.GroupOrderNumber.ToString(), position)
+            If position.GroupOrderNumber > 0 Then AddToCollection(groups, position.BaseCurrency, position)
         Next
         Return groups
     End Function

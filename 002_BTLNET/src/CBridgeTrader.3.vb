@@ -199,7 +199,7 @@ Partial Public Class CBridgeTrader
     Private Sub RefreshSession() Implements IBridgeTrader.RefreshSession
         ' Re-runs the login with an empty user and password, so the reply is accepted only if it
         ' returns the current session id.
-        Li(SiteURL, AppName, AppPrefix, SessionID, "", "", m_EnablePriceStream)
+        Li(SiteURL, AppName, AppPrefix, SessionID, "", "", _logsactive)
     End Sub
 
     Private Sub SetLocale(ByVal Language As String, ByVal Country As String) Implements IBridgeTrader.SetLocale

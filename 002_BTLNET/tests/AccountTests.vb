@@ -70,6 +70,18 @@ Public Class AccountTests
     End Sub
 
     <Fact>
+    Public Sub CustomSummaries_SumUpOnlyTheGroupedPositions_PerProduct()
+        Dim update As accountUpdateEventArgs = Nothing
+        Dim account As IBTAccount = ReloadedAccount(OpenReport, update)
+
+        Dim summaries As Dictionary(Of String, List(Of IBTAccountProductSummary)) = account.CustomSummaries(BridgeTraderTxnTypes.FXSpot, Nothing, Nothing)
+
+        Assert.Equal({"EURUSD"}, summaries.Keys)
+        Dim summary As IBTAccountProductSummary = Assert.Single(summaries("EURUSD"))
+        Assert.Equal(1, summary.QuantityBuy)
+    End Sub
+
+    <Fact>
     Public Sub ClosedPositions_AreReadFromTheClosedReport_OncePerDay()
         Dim update As accountUpdateEventArgs = Nothing
         Dim account As TestAccount = ReloadedAccount(OpenReport, update)
