@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Windows.Forms
 Imports BridgeTraderInterfaces
 Imports PTPresentation.ViewModels
@@ -8,8 +7,7 @@ Imports ProgramMain = ProTrader.Main.Main
 
 ''' <summary>
 ''' The order ticket and the multiple-order summary, opened from the main window against the
-''' stand-in server. The server's configuration push never arrives (its keys are hidden strings),
-''' so each login is handed the configuration rows the server pushes, as the push would hand them.
+''' stand-in server, whose push gives the link the configuration (the allowed position types).
 ''' </summary>
 Public Class OrderTicketTests
     Inherits MainWindowTests
@@ -21,19 +19,13 @@ Public Class OrderTicketTests
         MyBase.Dispose()
     End Sub
 
-    ''' <summary>Logs in, opens the main window and hands the link the server's configuration (allowed position types "1,2,4,7,8", unless given).</summary>
-    Private Shared Overloads Sub LogIn(Optional ByVal allowedPositionTypes As String = Nothing)
-        LogIn("trader", "trader1")
+    ''' <summary>Logs in (the password is the user's name and 1), opens the main window and waits for the pushed configuration.</summary>
+    Private Shared Overloads Sub LogIn(Optional ByVal user As String = "trader")
+        LogIn(user, user & "1")
         Dim link As IBridgeTrader = ProgramMain.ptApplication.bridgeTrader
         link.Timeout = 2000
         link.TimeoutReports = 100
-        Dim folder As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until File.Exists(Path.Combine(folder.FullName, "stubs", "server", "data", "broker", "site.xml"))
-            folder = folder.Parent
-        Loop
-        Dim rows As XElement = XElement.Load(Path.Combine(folder.FullName, "stubs", "server", "data", "broker", "site.xml")).Element("configuration")
-        If allowedPositionTypes IsNot Nothing Then rows.Elements().First(Function(r) r.@tag = "ALLOW_POSITION_TYPES").@value = allowedPositionTypes
-        link.RemotingClient.LoadConfiguration(rows.ToString(), False)
+        WaitUntil(Function() link.RemotingClient.Configuration().GetConfigurationString(CInt(link.UserID), "", "PRODUCT_SETTINGS", "ALLOW_POSITION_TYPES", "") <> "")
     End Sub
 
     ''' <summary>The ticket the main window's Order Ticket item opens, once its tabs are ready.</summary>
@@ -115,15 +107,15 @@ Public Class OrderTicketTests
         Dim asked As Double? = order.RequestedPrice
         WaitUntil(Function() order.RequestedPrice <> asked)
 
-        ' Execute sends the batch; the server executes it, but the execution event can't come back
-        ' (the push channel never attaches), so Execute times out and the result stays unknown.
+        ' Execute sends the batch; the server's execution event gives the row its result.
         Execute(result)
-        Assert.Equal("The result of the order is unknown", Cell(result, 0, "col.result"))
+        Assert.Equal({"Processed", "EUR/USD"}, {Cell(result, 0, "col.result"), Cell(result, 0, "col.product")})
+        Assert.InRange(CDbl(Cell(result, 0, "col.filled")), 1.08, 1.09)
         Dim sent As Double? = order.RequestedPrice
         Threading.Thread.Sleep(2500)
         Application.DoEvents()
         Assert.Equal(sent, order.RequestedPrice)
-        Assert.Contains(Positions("1001"), Function(p) p.Product = "EURUSD" AndAlso p.isBuy AndAlso p.Quantity = 2 AndAlso p.OrderNumber > 5000)
+        Assert.Contains(Positions("1001"), Function(p) p.Product = "EURUSD" AndAlso p.isBuy AndAlso p.Quantity = 2 AndAlso p.OrderNumber = CLng(Cell(result, 0, "col.order.number")))
     End Sub
 
     <Fact>
@@ -137,7 +129,7 @@ Public Class OrderTicketTests
         opt.Legs(0).IsCall = False
 
         ' MelneVio prices the put, but the quote comes back Disabled at 0: the feeds it prices from
-        ' are named by configuration that never arrives. The ticket has no price to fill at.
+        ' are named under configuration keys that are hidden strings. The ticket has no price to fill at.
         ticket.Ticket.BuyButtonClick(TicketViewModel.Tabs.Options)
         Assert.Equal("There is no price to fill the order at", Status(ticket))
         Assert.Empty(Application.OpenForms.OfType(Of PTFormOrderResult)())
@@ -209,33 +201,21 @@ Public Class OrderTicketTests
     End Sub
 
     <Fact>
-    Public Sub Summary_RowShowsTheServersResult_ARefusedOrderItsFailureText()
+    Public Sub Summary_ARefusedOrderShowsItsFailureText()
         LogIn()
         Dim ticket As PTFormOrderTicketView = OpenTicket()
         ticket.Ticket.CashTab.LotSize = 60
         ticket.PlaceAnOrder(BridgeTraderBuyIndicator.Buy, True, PTOrder.orderMethods.spot_ticket)
-        Dim refused As PTFormOrderResult = Summary()
-        ticket.Ticket.CashTab.LotSize = 1
-        ticket.PlaceAnOrder(BridgeTraderBuyIndicator.Sell, True, PTOrder.orderMethods.spot_ticket)
-        Dim done As PTFormOrderResult = Summary()
 
-        ' Results as the server gives them on its HTTP order path (the program's remote path never gets them back).
-        For Each form As PTFormOrderResult In {refused, done}
-            Dim orders As IOrders = form.ProcessingOrders
-            DirectCast(ProgramMain.ptApplication.bridgeTrader, BTLNET.IBTConnector).ExecuteOrders(orders)
-            form.AddUpdateRow(orders(0), orders(0).ExecutionResult)
-        Next
-        Assert.Equal("Order failed: The quantity is out of range", Cell(refused, 0, "col.result"))
-        Assert.Equal("Processed", Cell(done, 0, "col.result"))
-        Dim executed As IOrderResult = done.ProcessingOrders(0).ExecutionResult
-        Assert.Equal(executed.TransactionNumber, Cell(done, 0, "col.order.number"))
-        Assert.Equal(executed.SettledPrice, CDbl(Cell(done, 0, "col.filled")), 5)
-        Assert.Equal("1", Cell(done, 0, "col.quantity"))
+        Execute(Summary())
+
+        Assert.Equal("Order failed: The quantity is out of range", Cell(Summary(), 0, "col.result"))
     End Sub
 
     <Fact>
     Public Sub AllowedPositionTypes_OfferTheirOrderTypesAndTimesInForce_CustomLotSizeBecomesTheDefault()
-        LogIn("5,7")
+        ' The stand-in allows the demo account 1003 position types 5 and 7 only.
+        LogIn("demo")
         Dim ticket As PTFormOrderTicketView = OpenTicket()
         Dim spot As OrderTicketTabViewModel = ticket.Ticket.CashTab
         ' 5 is a limit for the day (EOD), 7 a stop good to the end of the week (GTW); no market order.

@@ -239,9 +239,9 @@ Public Class BTRemotingClient
         End If
 
         attachSettings = New Hashtable
-        attachSettings.Add("", "")
-        attachSettings.Add("", "")
-        attachSettings.Add("", "")
+        attachSettings("") = ""
+        attachSettings("") = ""
+        attachSettings("") = ""
 
         Try
             WriteSessionLog("")
@@ -453,7 +453,7 @@ Public Class BTRemotingClient
                             ' Each deal updates the saved dealflow settings with the current
                             ' server time. ConnectedToServer later passes these saved settings
                             ' back to SubscribeDealFlow after a reconnect.
-                            reconnectConfiguration = DirectCast(ReconnectSetting(""), Hashtable)
+                            reconnectConfiguration = TryCast(ReconnectSetting(""), Hashtable)
 
                             If reconnectConfiguration IsNot Nothing Then
                                 reconnectConfiguration("") = ServerTime()
@@ -1034,7 +1034,7 @@ Public Class BTRemotingClient
                 End If
 
                 If _reconnectSettings.ContainsKey("") Then
-                    reconnectConfiguration = DirectCast(_reconnectSettings.Item(""), Hashtable)
+                    reconnectConfiguration = TryCast(_reconnectSettings.Item(""), Hashtable)
                     resubscribe = True
                 End If
             End SyncLock

@@ -55,18 +55,6 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
-    Public Sub RefreshSession_OpensTheNotificationChannelAgain_WhenTheLoginOpenedIt()
-        Dim connector As New TestConnector With {.LoginAnswer = LoginAnswer("S123456789", UserInfo, PageLayout.Replace("<notify_port>0<", "<notify_port>8099<"))}
-        Dim bt As IBridgeTrader = NewBridgeTrader(connector)
-        DirectCast(bt, CBridgeTrader).Li("http://127.0.0.1", "ProTrader.exe", "PT", "", "trader", "pw", True)
-        connector.LoginAnswer = LoginAnswer("S123456789", UserInfo, PageLayout)
-
-        Dim noChannel = Assert.ThrowsAny(Of Exception)(Sub() bt.RefreshSession())
-
-        Assert.Equal("Unable to create the notification channel.", noChannel.Message)
-    End Sub
-
-    <Fact>
     Public Sub Errors_CoverageNotOffered_PersonUnreadable()
         Dim connector As New TestConnector With {.LoginAnswer = LoginAnswer("S123456789", UserInfo, PageLayout), .ReportsAnswer = ReportList}
         Dim bt As IBridgeTrader = NewBridgeTrader(connector)

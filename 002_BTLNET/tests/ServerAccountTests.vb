@@ -47,17 +47,28 @@ Public Class ServerAccountTests
     End Function
 
     <Fact>
-    Public Sub OrdersOverRemoting_OpenAddsAPositionAndCloseTakesItAway()
+    Public Sub OrdersOverRemoting_ExecuteGivesEachItsResult_DealFlowAndMarginUpdatesReachTheSubscriber()
         Dim bt As IBridgeTrader = StandInServer.Login("client", "client1")
+        Dim office As IBridgeTrader = StandInServer.Login("office", "office1")
+        Dim deals As New List(Of String), margins As New List(Of Integer)
+        AddHandler office.RemotingClient.DealCreated, Sub(deal) deals.Add(deal)
+        AddHandler office.RemotingClient.PersonMarginUpdate, Sub(person) margins.Add(person)
+        office.RemotingClient.SubscribeDealFlow(New Hashtable)
+        Assert.True(office.RemotingClient.DealFlowSubscribed)
+        Dim statuses As New List(Of ExecutionStatusEventArgs)
+        AddHandler bt.ExecutionStatus, Sub(sender, e) statuses.Add(e)
 
-        bt.ExecuteAsync(Batch(New COrders(), Spot("1002", "USDCHF", 2, BridgeTraderBuyIndicator.Sell)))
+        Dim open As IOrder = bt.Execute(Batch(New COrders(), Spot("1002", "USDCHF", 2, BridgeTraderBuyIndicator.Sell)))(0)
+
+        Assert.True(open.ExecutionResult.Success)
+        Assert.Equal("USD/CHF", open.ExecutionResult.Currency)
+        Assert.Single(statuses)
+        WaitFor(Function() deals.Count = 1 AndAlso margins.Contains(1002))
+        Assert.Contains("<AccountNumber>1002</AccountNumber>", deals(0))
         Dim opened As IBTPosition = Position(StandInServer.Loaded(bt, "1002"), "USDCHF")
-        Assert.Equal(2L, opened.Quantity)
-        Assert.True(opened.isSell AndAlso opened.Filled > 0)
-
-        ' The executions event that would end the wait cannot arrive (the client never attaches).
-        bt.Timeout = 1000
-        Assert.ThrowsAny(Of Exception)(Function() bt.Execute(Batch(New COrders(), Close(opened.OrderNumber, 1))))
+        Assert.Equal(CLng(open.ExecutionResult.TransactionNumber), opened.OrderNumber)
+        Dim closed As IOrders = bt.Execute(Batch(New COrders(), Close(opened.OrderNumber, 1), Close(opened.OrderNumber, 3)))
+        Assert.Equal(53, closed(1).ExecutionResult.SuccessCode)
         Assert.Equal(1L, Position(StandInServer.Loaded(bt, "1002"), "USDCHF").Quantity)
         bt.ExecuteAsync(Batch(New COrders(), Close(opened.OrderNumber)))
         Assert.Null(Position(StandInServer.Loaded(bt, "1002"), "USDCHF"))
@@ -92,11 +103,20 @@ Public Class ServerAccountTests
     End Sub
 
     <Fact>
-    Public Sub Quotes_AreRequestedAndCancelledAtTheServer()
+    Public Sub Quotes_AreAnsweredWithPrices_ACancelledQuoteWithItsStatus()
         Dim bt As IBridgeTrader = StandInServer.Login("trader", "trader1")
+        Dim quoted As QuoteResponseEventArgs = Nothing, status As QuoteRequestStatusEventArgs = Nothing
+        AddHandler bt.QuoteResponse, Sub(sender, e) quoted = e
+        AddHandler bt.QuoteRequestStatus, Sub(sender, e) status = e
         Dim orders As IOrders = Batch(New COrders(), Spot("1001", "EURUSD", 1))
 
         bt.QuoteRequest(orders)
+        WaitFor(Function() quoted IsNot Nothing)
+        Assert.InRange(CDbl(DirectCast(quoted.Orders(0), IOrderOpen).RequestedPrice), 1.08, 1.09)
         bt.QuoteCancel(orders.ClientOrdersID)
+        WaitFor(Function() status IsNot Nothing)
+
+        Assert.Equal(orders.ClientOrdersID, status.ClientOrdersID)
+        Assert.Equal("Cancelled", status.StatusText)
     End Sub
 End Class

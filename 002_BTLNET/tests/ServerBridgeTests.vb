@@ -88,6 +88,29 @@ Public Class ServerBridgeTests
     End Sub
 
     <Fact>
+    Public Sub Attach_PushesConfigurationSpreadsProvidersAndTheCustomersTheUserSees()
+        Dim office As IBridgeTrader = StandInServer.Login("office", "office1")
+        Dim dealer As IBridgeTrader = StandInServer.Login("dealer", "dealer1")
+        WaitFor(Function() office.CustomerList("200").Length > 0 AndAlso dealer.CustomerList("").Length > 0 AndAlso dealer.RemotingClient.LiquidityProviders().Count = 2)
+
+        Assert.Equal({"1001", "1002"}, office.CustomerList("200"))
+        Assert.Equal({"200"}, dealer.CustomerList(""))
+        Assert.Equal("1,2,4,7,8", dealer.RemotingClient.Configuration().GetConfigurationString(1001, "", "PRODUCT_SETTINGS", "ALLOW_POSITION_TYPES", ""))
+        Assert.Equal(0.01, dealer.RemotingClient.Spreads().SpotAskIncrement("1001", "USDJPY"))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshSession_SendsTheRecordedUsageStatistics()
+        Dim dealer As IBridgeTrader = StandInServer.Login("dealer", "dealer1")
+        dealer.RecordScreenView("OrderTicket", 800, 600)
+
+        dealer.RefreshSession()
+
+        Dim stats As IReport = dealer.ReportCategories("0").Reports("7")
+        Assert.Contains("<td>ScreenView</td><td>ProTrader.exe</td><td>OrderTicket</td>", stats.GetReportResults(BridgeTraderReportCoverages.TODAY, "", Date.Today))
+    End Sub
+
+    <Fact>
     Public Sub Errors_WrongPassword_ExpiredSession_ServerErrorPage()
         Dim refused = Assert.ThrowsAny(Of Exception)(Sub() StandInServer.Login("trader", "wrong"))
         Assert.Equal("The login was refused.", refused.Message)

@@ -19,7 +19,7 @@ Public Class ServerPricesTests
         Assert.InRange(bt.GetExchangeRate("EUR", "JPY", bt.ServerDateTime).PriceData(IxroLor.PriceValueTypes.Mid), 160.0, 168.0)
 
         ' The quote is made for the option asked; it prices from the feeds the account configuration
-        ' names, and that configuration never arrives (the push channel's keys are hidden strings).
+        ' names under keys that are hidden strings.
         Dim quote As IxroLor.IOptionQuote = bt.AccountOptionQuote(bt.UserID, "EURUSD", expiry.Date, 1.085, True)
         Assert.Equal(IxroLor.fxbOptionType.Put, quote.OptionType)
         Assert.Equal(1.085, quote.StrikePrice)

@@ -288,7 +288,7 @@ Public Class BrokerDesk
                    <settled_price><%= filled %></settled_price>
                    <processedind><%= CInt(If(priceChanged, BridgeTraderProcessIndicator.PriceChange, BridgeTraderProcessIndicator.None)) %></processedind>
                    <person_number><%= If(row Is Nothing, o.Person, row.<AccountNumber>.Value) %></person_number>
-                   <currency_symbol><%= If(sym Is Nothing, "", sym.CCY2) %></currency_symbol>
+                   <currency_symbol><%= If(sym Is Nothing, "", sym.SymbolLongName) %></currency_symbol>
                    <decimal_places><%= If(sym Is Nothing, 0, sym.DecimalPlaces) %></decimal_places>
                    <buyind><%= CInt(If(If(row Is Nothing, o.Buy, row.<buyInd>.Value = "B"), BridgeTraderBuyIndicator.Buy, BridgeTraderBuyIndicator.Sell)) %></buyind>
                    <client_order_id><%= o.ClientOrderID %></client_order_id>

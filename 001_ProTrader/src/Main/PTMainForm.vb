@@ -1,7 +1,8 @@
 Namespace Main
 ''' <summary>
 ''' The main window, titled with the site's name. Its Screens menu opens the program's screens,
-''' one item each (see AddScreen); the windows open inside it (DisplayForm). Closing it logs off.
+''' one item each (see AddScreen); the windows open inside it (DisplayForm). Closing it closes the
+''' windows it owns (so none is left waiting for the ended message loop) and logs off.
 ''' </summary>
 Public Class PTMainForm
     Inherits Form
@@ -106,6 +107,9 @@ Public Class PTMainForm
 
     Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
         RemoveHandler Main.ptApplication.OnInvalidSession, AddressOf InvalidSession
+        For Each owned As Form In OwnedForms
+            owned.Close()
+        Next
         MyBase.OnFormClosed(e)
         Main.LogOff()
     End Sub
