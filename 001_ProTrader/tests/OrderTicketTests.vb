@@ -201,7 +201,7 @@ Public Class OrderTicketTests
     End Sub
 
     <Fact>
-    Public Sub Summary_ARefusedOrderShowsItsFailureText()
+    Public Sub Summary_ARefusedOrderShowsItsFailureText_ClosingTheMainWindowClosesTheScreens()
         LogIn()
         Dim ticket As PTFormOrderTicketView = OpenTicket()
         ticket.Ticket.CashTab.LotSize = 60
@@ -210,6 +210,10 @@ Public Class OrderTicketTests
         Execute(Summary())
 
         Assert.Equal("Order failed: The quantity is out of range", Cell(Summary(), 0, "col.result"))
+        ' Closing the main window closes the screens it opened, which no longer wait on its messages.
+        Dim result As PTFormOrderResult = Summary()
+        ProgramMain.mainForm.Close()
+        Assert.True(ticket.IsDisposed AndAlso result.IsDisposed)
     End Sub
 
     <Fact>
