@@ -128,15 +128,15 @@ Public Class OrderTicketTests
         Assert.InRange(CDbl(opt.Legs(0).Strike), ticket.LastBid - 0.002, ticket.LastAsk + 0.002)
         opt.Legs(0).IsCall = False
 
-        ' MelneVio prices the put, but the quote comes back Disabled at 0: the feeds it prices from
-        ' are named under configuration keys that are hidden strings. The ticket has no price to fill at.
+        ' MelneVio prices the put from the feeds the account configuration names; the buy goes to the summary.
         ticket.Ticket.BuyButtonClick(TicketViewModel.Tabs.Options)
-        Assert.Equal("There is no price to fill the order at", Status(ticket))
-        Assert.Empty(Application.OpenForms.OfType(Of PTFormOrderResult)())
-        Dim put As IOrderOpenOption = DirectCast(ticket.PlaceAnOrder(BridgeTraderBuyIndicator.Buy, False, PTOrder.orderMethods.option_ticket)(0), IOrderOpenOption)
+        Assert.Equal("The order is in the summary: execute it there", Status(ticket))
+        Dim put As IOrderOpenOption = DirectCast(Assert.Single(Summary().ProcessingOrders.Cast(Of IOrder)()), IOrderOpenOption)
         Assert.Equal(BridgeTraderOptionType.Put, put.OptionType)
         Assert.Equal(CDbl(opt.Legs(0).Strike), put.Strike)
         Assert.Equal(opt.SelectedExpiry.valueObject, put.ExpireDate)
+        Assert.InRange(CDbl(put.RequestedPrice), 0.001, 0.02)
+        Summary().Close()
 
         ' Two legs, a call spread unless changed; selling the whole turns each leg round.
         ticket.Ticket.SelectedTab = TicketViewModel.Tabs.MultiLeg

@@ -18,13 +18,15 @@ Public Class ServerPricesTests
 
         Assert.InRange(bt.GetExchangeRate("EUR", "JPY", bt.ServerDateTime).PriceData(IxroLor.PriceValueTypes.Mid), 160.0, 168.0)
 
-        ' The quote is made for the option asked; it prices from the feeds the account configuration
-        ' names under keys that are hidden strings.
+        ' The quote is made for the option asked; it prices from the feeds the pushed configuration
+        ' names (Symbol/FeedIds).
+        WaitFor(Function() bt.RemotingClient.Configuration().GetConfigurationString(1001, "1", "Symbol", "FeedIds", "") = "0")
         Dim quote As IxroLor.IOptionQuote = bt.AccountOptionQuote(bt.UserID, "EURUSD", expiry.Date, 1.085, True)
         Assert.Equal(IxroLor.fxbOptionType.Put, quote.OptionType)
         Assert.Equal(1.085, quote.StrikePrice)
         ' Asked with no cut time, the option expires at midnight of the day.
         Assert.Equal(expiry.Date, quote.ExpirationDate)
-        Assert.Equal(IxroLor.PriceDataStatus.Disabled, quote.Status())
+        Assert.Equal(IxroLor.PriceDataStatus.Valid, quote.Status())
+        Assert.InRange(quote.PriceData(IxroLor.PriceValueTypes.Bid), 0.005, quote.PriceData(IxroLor.PriceValueTypes.Ask))
     End Sub
 End Class
