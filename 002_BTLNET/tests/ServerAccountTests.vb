@@ -62,8 +62,7 @@ Public Class ServerAccountTests
 
         Assert.True(open.ExecutionResult.Success)
         Assert.Equal("USD/CHF", open.ExecutionResult.Currency)
-        Assert.Single(statuses)
-        WaitFor(Function() deals.Count = 1 AndAlso margins.Contains(1002))
+        WaitFor(Function() statuses.Count = 1 AndAlso deals.Count = 1 AndAlso margins.Contains(1002))
         Assert.Contains("<AccountNumber>1002</AccountNumber>", deals(0))
         Dim opened As IBTPosition = Position(StandInServer.Loaded(bt, "1002"), "USDCHF")
         Assert.Equal(CLng(open.ExecutionResult.TransactionNumber), opened.OrderNumber)

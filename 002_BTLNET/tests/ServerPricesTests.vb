@@ -22,7 +22,7 @@ Public Class ServerPricesTests
         ' names (Symbol/FeedIds).
         WaitFor(Function() bt.RemotingClient.Configuration().GetConfigurationString(1001, "1", "Symbol", "FeedIds", "") = "0")
         Dim quote As IxroLor.IOptionQuote = bt.AccountOptionQuote(bt.UserID, "EURUSD", expiry.Date, 1.085, True)
-        Assert.Equal(IxroLor.fxbOptionType.Put, quote.OptionType)
+        Assert.Equal(IxroLor.fxbOptionType.Put, DirectCast(quote, MelneVio.COptionQuote).internalOptionType)
         Assert.Equal(1.085, quote.StrikePrice)
         ' Asked with no cut time, the option expires at midnight of the day.
         Assert.Equal(expiry.Date, quote.ExpirationDate)

@@ -29,7 +29,13 @@ Public Class StandInServer
         Call New Threading.Thread(Sub() _process.StandardError.ReadToEnd()) With {.IsBackground = True}.Start()
     End Sub
 
+    ''' <summary>The traders the tests made; each logs off before the server stops, so no server push starts work after it.</summary>
+    Private Shared ReadOnly Traders As New List(Of IBridgeTrader)
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        For Each bt As IBridgeTrader In Traders
+            bt.Dispose()
+        Next
         If Not _process.HasExited Then _process.Kill()
         _process.WaitForExit()
     End Sub
@@ -45,6 +51,7 @@ Public Class StandInServer
         Dim bt As IBridgeTrader = New CBridgeTrader(New MelneVio.CFXCalendar())
         bt.Timeout = 10000
         bt.TimeoutReports = 100
+        Traders.Add(bt)
         Return bt
     End Function
 
