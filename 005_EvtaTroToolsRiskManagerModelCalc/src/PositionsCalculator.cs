@@ -130,10 +130,10 @@ namespace EvtaTro.Tools.RiskManager.Model.Calculations.Utils
                         lngQtySigned = -position.Qty;
                     }
 
-                    // The signed quantity is flipped for customers, so the same trade carries
+                    // The signed quantity is flipped for dealers, so the same trade carries
                     // opposite signs for dealer and customer views; the intrinsic value inherits
                     // that sign.
-                    if (m_Info.PersonType == PersonType.Customer)
+                    if (m_Info.PersonType == PersonType.Dealer)
                     {
                         lngQtySigned = (-1) * lngQtySigned;
                     }

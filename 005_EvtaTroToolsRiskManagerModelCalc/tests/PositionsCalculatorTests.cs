@@ -167,8 +167,8 @@ namespace EvtaTro.Tools.RiskManager.Tests
             Assert.True(sign * put.Delta > 0 && sign * put.Gamma < 0 && sign * put.Vega < 0 && sign * put.Premium < 0);
             Assert.InRange(put.Premium - sign * -put.Offset * 300000, -0.02, 0.02);
             Assert.InRange(put.ProfitLoss - (put.Premium + sign * 2400), -0.02, 0.02);
-            // The intrinsic value (mid 1.1000 over the 1.08 strike) takes the opposite sign.
-            Assert.InRange(inTheMoney.Intrinsic + sign * 2000, -1e-6, 1e-6);
+            // The intrinsic value (mid 1.1000 over the 1.08 strike) takes the same sign.
+            Assert.InRange(inTheMoney.Intrinsic - sign * 2000, -1e-6, 1e-6);
             Assert.Equal(0, put.Intrinsic);
         }
 
