@@ -575,28 +575,28 @@ namespace EvtaTro.Tools.RiskManager.Model.Calculations.Utils
 
                     using (m_EvtaTroTraderService.CreateBenchmarkingSection(bm, "horizonintrinsicvalues_option"))
                     {
+                        double unitIntrinsic = 0;
                         double unitIntrinsicPlatform = 0;
-                        double unitIntrinsicToday = 0;
 
                         if (optionPosition.OffsetType == "a")
                         {
-                            // long platform - get Bid for Today
-                            unitIntrinsicPlatform = todayOptionQuote.SpotIntrinsicValue(PriceValueTypes.Bid);
+                            // long - the bid of the modified quote
+                            unitIntrinsic = todayOptionQuote.SpotIntrinsicValue(PriceValueTypes.Bid);
 
-                            // long platform - get Bid for Platform
-                            unitIntrinsicToday = platformOptionQuote.SpotIntrinsicValue(PriceValueTypes.Bid);
+                            // long - the bid of the platform quote
+                            unitIntrinsicPlatform = platformOptionQuote.SpotIntrinsicValue(PriceValueTypes.Bid);
                         }
                         else if (optionPosition.OffsetType == "b")
                         {
-                            // short platform - get Ask for Today
-                            unitIntrinsicPlatform = todayOptionQuote.SpotIntrinsicValue(PriceValueTypes.Ask);
+                            // short - the ask of the modified quote
+                            unitIntrinsic = todayOptionQuote.SpotIntrinsicValue(PriceValueTypes.Ask);
 
-                            // short platform - get offer for Platform
-                            unitIntrinsicToday = platformOptionQuote.SpotIntrinsicValue(PriceValueTypes.Ask);
+                            // short - the ask of the platform quote
+                            unitIntrinsicPlatform = platformOptionQuote.SpotIntrinsicValue(PriceValueTypes.Ask);
                         }
 
-                        optionPosition.Intrinsic = CalculateIntrinsicValue(symbol, optionPosition.ContractSize, lngQtySigned, calcDate, unitIntrinsicPlatform);
-                        optionPosition.IntrinsicPlatform = CalculateIntrinsicValue(symbol, optionPosition.ContractSize, lngQtySigned, calcDate, unitIntrinsicToday);
+                        optionPosition.Intrinsic = CalculateIntrinsicValue(symbol, optionPosition.ContractSize, lngQtySigned, calcDate, unitIntrinsic);
+                        optionPosition.IntrinsicPlatform = CalculateIntrinsicValue(symbol, optionPosition.ContractSize, lngQtySigned, calcDate, unitIntrinsicPlatform);
                     }
 
                     // When the header date is today or earlier, calcDate equals the server run
@@ -646,12 +646,12 @@ namespace EvtaTro.Tools.RiskManager.Model.Calculations.Utils
 
                             if (optionPosition.OffsetType == "a")
                             {
-                                // long platform - get Bid for Today
+                                // long - the bid of today's quote
                                 unitIntrinsicToday = todayOptionQuote.SpotIntrinsicValue(PriceValueTypes.Bid);
                             }
                             else if (optionPosition.OffsetType == "b")
                             {
-                                // short platform - get Ask for Today
+                                // short - the ask of today's quote
                                 unitIntrinsicToday = todayOptionQuote.SpotIntrinsicValue(PriceValueTypes.Ask);
                             }
 
