@@ -114,10 +114,10 @@ Public Class PricesServiceMarket
     ''' </summary>
     Private Shared Function PriceData(ByVal doc As XmlDocument, ByVal identifier As String, ByVal bidAsk As Double(), ByVal precision As Integer) As XmlElement
         Dim price As XmlElement = doc.CreateElement(mConstPriceData)
-        price.SetAttribute(MelneVio.Constants.cjMWdyGndnynTMiJdEPEPrIuKLYM, identifier)
-        price.SetAttribute(MelneVio.Constants.vODnxNIVkixUUBLFpNnfPzVuMTgS, bidAsk(0).ToString("R", CultureInfo.InvariantCulture))
-        price.SetAttribute(MelneVio.Constants.NlEqbVWdPmyEBZCOppQkODGPpOHO, bidAsk(1).ToString("R", CultureInfo.InvariantCulture))
-        If precision <> 0 Then price.SetAttribute(MelneVio.Constants.yvkIixWoenHaOEKADLtZtYRNPnUEA, precision.ToString(CultureInfo.InvariantCulture))
+        price.SetAttribute(MelneVio.Constants.XmlAttrPriceIdentifier, identifier)
+        price.SetAttribute(MelneVio.Constants.XmlAttrPriceBid, bidAsk(0).ToString("R", CultureInfo.InvariantCulture))
+        price.SetAttribute(MelneVio.Constants.XmlAttrPriceAsk, bidAsk(1).ToString("R", CultureInfo.InvariantCulture))
+        If precision <> 0 Then price.SetAttribute(MelneVio.Constants.XmlAttrPricePrecision, precision.ToString(CultureInfo.InvariantCulture))
         Return price
     End Function
 

@@ -426,152 +426,152 @@ Namespace Global.OptionQuoteCache
                 ' then, or Nothing if the element itself was never created.
                 Try
                     If Me._xmlFormat <> FxBXMLFormat.Version_1 Then
-                        hRes = CreateXmlElement(hDocument, LXpNhIqnTANEbWLbGkMdlwBIRqov)
+                        hRes = CreateXmlElement(hDocument, XmlPriceDataNode)
 
                         If Me.Identifier.Length > 0 Then
-                            SetXmlAttribute(hRes, cjMWdyGndnynTMiJdEPEPrIuKLYM, Me.Identifier)
+                            SetXmlAttribute(hRes, XmlAttrPriceIdentifier, Me.Identifier)
                         End If
 
                         If Me.Tag.Length > 0 Then
-                            SetXmlAttribute(hRes, GshfxniogboWWsaYhruFkFMpgeodb, Me.Tag)
+                            SetXmlAttribute(hRes, XmlAttrPriceTag, Me.Tag)
                         End If
 
                         If Me.Source.Length > 0 Then
-                            SetXmlAttribute(hRes, TrMOUJtdDHWFjjkEwHjJHrOWxmQj, Me.Source)
+                            SetXmlAttribute(hRes, XmlAttrPriceSource, Me.Source)
                         End If
 
                         If Me.Timestamp <> Date.FromOADate(0) Then
-                            SetXmlAttribute(hRes, lsGYQFCGuwMCZOnXTPPpOCHcWzZA, FormatDateKey(Me.Timestamp))
+                            SetXmlAttribute(hRes, XmlAttrPriceTimestamp, FormatDateKey(Me.Timestamp))
                         End If
 
                         If Me.ValueDate <> Date.FromOADate(0) Then
-                            SetXmlAttribute(hRes, yAOHBumtvLkUXuCFcHOEGQjyucdD, FormatDateKey(Me.ValueDate))
+                            SetXmlAttribute(hRes, XmlAttrPriceValueDate, FormatDateKey(Me.ValueDate))
                         End If
 
                         If Me.Currency.Length > 0 Then
-                            SetXmlAttribute(hRes, DNpcbIOqNeErMXgAfgrHTtIRMHWs, Me.Currency)
+                            SetXmlAttribute(hRes, XmlAttrPriceCurrency, Me.Currency)
                         End If
 
                         If Me.Note.Length > 0 Then
-                            SetXmlAttribute(hRes, sslbwygeVdKChwMyiEbHEnbcRJAUb, Me.Note)
+                            SetXmlAttribute(hRes, XmlAttrPriceNote, Me.Note)
                         End If
 
                         If Me.Precision <> 0 Then
-                            SetXmlAttribute(hRes, yvkIixWoenHaOEKADLtZtYRNPnUEA, Me.Precision)
+                            SetXmlAttribute(hRes, XmlAttrPricePrecision, Me.Precision)
                         End If
 
                         If Me.optValue(PriceValueTypes.Bid) <> 0.0# Then
-                            SetXmlAttribute(hRes, vODnxNIVkixUUBLFpNnfPzVuMTgS, Me.optValue(PriceValueTypes.Bid))
+                            SetXmlAttribute(hRes, XmlAttrPriceBid, Me.optValue(PriceValueTypes.Bid))
                         End If
 
                         If Me.optValue(PriceValueTypes.Mid) <> 0.0# Then
-                            SetXmlAttribute(hRes, fDEiMOJJmjIezmvrenSsHPilDWPG, Me.optValue(PriceValueTypes.Mid))
+                            SetXmlAttribute(hRes, XmlAttrPriceMid, Me.optValue(PriceValueTypes.Mid))
                         End If
 
                         If Me.optValue(PriceValueTypes.Ask) <> 0.0# Then
-                            SetXmlAttribute(hRes, NlEqbVWdPmyEBZCOppQkODGPpOHO, Me.optValue(PriceValueTypes.Ask))
+                            SetXmlAttribute(hRes, XmlAttrPriceAsk, Me.optValue(PriceValueTypes.Ask))
                         End If
 
                         If Me.optValue(PriceValueTypes.HiBid) <> 0.0# Then
-                            SetXmlAttribute(hRes, JFRMatFPKOdOSKRwtdYgUlkBcHYS, Me.optValue(PriceValueTypes.HiBid))
+                            SetXmlAttribute(hRes, XmlAttrPriceHiBid, Me.optValue(PriceValueTypes.HiBid))
                         End If
 
                         If Me.optValue(PriceValueTypes.LoAsk) <> 0.0# Then
-                            SetXmlAttribute(hRes, rPacxjgPwwowsKyaUdtedUPNWtzUA, Me.optValue(PriceValueTypes.LoAsk))
+                            SetXmlAttribute(hRes, XmlAttrPriceLoAsk, Me.optValue(PriceValueTypes.LoAsk))
                         End If
 
                         If Me.optValue(PriceValueTypes.Last) <> 0.0# Then
-                            SetXmlAttribute(hRes, fUCAFYALNFGztStMGrFiLjtKGhKlA, Me.optValue(PriceValueTypes.Last))
+                            SetXmlAttribute(hRes, XmlAttrPriceLast, Me.optValue(PriceValueTypes.Last))
                         End If
 
                         If Me.optValue(PriceValueTypes.Settlement) <> 0.0# Then
-                            SetXmlAttribute(hRes, qIlSdxWoHcwBklYAKypeBYluCIHC, Me.optValue(PriceValueTypes.Settlement))
+                            SetXmlAttribute(hRes, XmlAttrPriceSettlement, Me.optValue(PriceValueTypes.Settlement))
                         End If
 
                         If Me.optValue(PriceValueTypes.Spread) <> 0.0# Then
-                            SetXmlAttribute(hRes, taUpPKcQvqgSrzuohapjNUmrDVcx, Me.optValue(PriceValueTypes.Spread))
+                            SetXmlAttribute(hRes, XmlAttrPriceSpread, Me.optValue(PriceValueTypes.Spread))
                         End If
 
                         If GetModifier(PriceModifierTypes.RefBid) <> 0.0# Then
-                            SetXmlAttribute(hRes, puWGJwbwhVKBNsJkvkjvCCouKomD, GetModifier(PriceModifierTypes.RefBid))
+                            SetXmlAttribute(hRes, XmlAttrPriceRefBid, GetModifier(PriceModifierTypes.RefBid))
                         End If
 
                         If GetModifier(PriceModifierTypes.DeviationPerc) <> 0.0# Then
-                            SetXmlAttribute(hRes, TWMGrRqxVfRcjdnZVfXbCebyuJxC, GetModifier(PriceModifierTypes.DeviationPerc))
+                            SetXmlAttribute(hRes, XmlAttrPriceDeviationPerc, GetModifier(PriceModifierTypes.DeviationPerc))
                         End If
                     Else
-                        hRes = CreateXmlElement(hDocument, YVsIRHASlvecFEsAVWoFxkmXcrHD)
+                        hRes = CreateXmlElement(hDocument, XmlPricesNode)
 
                         If Me.Identifier.Length > 0 Then
-                            AppendXmlText(hDocument, hRes, MNMFYDEMwjPSJaCajnNiLWUAAMELb, Me.Identifier)
+                            AppendXmlText(hDocument, hRes, XmlNodePriceIdentifier, Me.Identifier)
                         End If
 
                         If Me.Tag.Length > 0 Then
-                            AppendXmlText(hDocument, hRes, pJfFlEogrndCTDcWwFXjkmsCkGTj, Me.Tag)
+                            AppendXmlText(hDocument, hRes, XmlNodePriceTag, Me.Tag)
                         End If
 
                         If Me.Source.Length > 0 Then
-                            AppendXmlText(hDocument, hRes, RvWaVjDmsHRKZqyyicvRtmaMSYANA, Me.Source)
+                            AppendXmlText(hDocument, hRes, XmlNodePriceSource, Me.Source)
                         End If
 
                         If Me.Timestamp <> Date.FromOADate(0) Then
-                            AppendXmlText(hDocument, hRes, ZCNSHHzwdchyPdwCLEMUAtjUIDho, FormatDateKey(Me.Timestamp))
+                            AppendXmlText(hDocument, hRes, XmlNodePriceTimestamp, FormatDateKey(Me.Timestamp))
                         End If
 
                         If Me.ValueDate <> Date.FromOADate(0) Then
-                            AppendXmlText(hDocument, hRes, cJADJeIqJlhYboMAaspprFzjRmSF, FormatDateKey(Me.ValueDate))
+                            AppendXmlText(hDocument, hRes, XmlNodePriceValueDate, FormatDateKey(Me.ValueDate))
                         End If
 
                         If Me.Currency.Length > 0 Then
-                            AppendXmlText(hDocument, hRes, rNACmoPzSikaIEyiBYvHIeoEBDMb, Me.Currency)
+                            AppendXmlText(hDocument, hRes, XmlNodePriceCurrency, Me.Currency)
                         End If
 
                         If Me.Note.Length > 0 Then
-                            AppendXmlText(hDocument, hRes, tOaABFqtpFbELtdPNzlVzhPmeJgO, Me.Note)
+                            AppendXmlText(hDocument, hRes, XmlNodePriceNote, Me.Note)
                         End If
 
                         If Me.Precision <> 0 Then
-                            AppendXmlText(hDocument, hRes, QqNhGwTRueESBmuiNLsXBJdwJRIj, CStr(Me.Precision))
+                            AppendXmlText(hDocument, hRes, XmlNodePricePrecision, CStr(Me.Precision))
                         End If
 
                         If Me.optValue(PriceValueTypes.Bid) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, lSjMfuIduWFlqctmTxsryPmSgMZN, Me.optValue(PriceValueTypes.Bid))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceBid, Me.optValue(PriceValueTypes.Bid))
                         End If
 
                         If Me.optValue(PriceValueTypes.Mid) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, IETyOfIZvIGgZZJautHwFakNBgpgA, Me.optValue(PriceValueTypes.Mid))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceMid, Me.optValue(PriceValueTypes.Mid))
                         End If
 
                         If Me.optValue(PriceValueTypes.Ask) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, GxyGEqRJAeeeZyMFpsUfZFxVwkUu, Me.optValue(PriceValueTypes.Ask))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceAsk, Me.optValue(PriceValueTypes.Ask))
                         End If
 
                         If Me.optValue(PriceValueTypes.HiBid) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, WpegUKBLzcsubbjncXjbQkofWONE, Me.optValue(PriceValueTypes.HiBid))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceHiBid, Me.optValue(PriceValueTypes.HiBid))
                         End If
 
                         If Me.optValue(PriceValueTypes.LoAsk) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, HPFIPMoXvhCkpbmRLuPjuFfVxpHG, Me.optValue(PriceValueTypes.LoAsk))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceLoAsk, Me.optValue(PriceValueTypes.LoAsk))
                         End If
 
                         If Me.optValue(PriceValueTypes.Last) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, mjUMFcWVBPfVuUsrCCyWijJPNhjP, Me.optValue(PriceValueTypes.Last))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceLast, Me.optValue(PriceValueTypes.Last))
                         End If
 
                         If Me.optValue(PriceValueTypes.Settlement) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, lovMUmQsotnSnezoYwYTvYgZbyQV, Me.optValue(PriceValueTypes.Settlement))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceSettlement, Me.optValue(PriceValueTypes.Settlement))
                         End If
 
                         If Me.optValue(PriceValueTypes.Spread) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, DmcEIGFRBhXLjKESMvYPNnQiZOhlA, Me.optValue(PriceValueTypes.Spread))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceSpread, Me.optValue(PriceValueTypes.Spread))
                         End If
 
                         If GetModifier(PriceModifierTypes.RefBid) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, CxhWFkWBxaSabmKIeFORwwtseIcO, GetModifier(PriceModifierTypes.RefBid))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceRefBid, GetModifier(PriceModifierTypes.RefBid))
                         End If
 
                         If GetModifier(PriceModifierTypes.DeviationPerc) <> 0.0# Then
-                            AppendXmlNumber(hDocument, hRes, JLPngETlCuhqXDVGLidjkuDAsRvt, GetModifier(PriceModifierTypes.DeviationPerc))
+                            AppendXmlNumber(hDocument, hRes, XmlNodePriceDeviationPerc, GetModifier(PriceModifierTypes.DeviationPerc))
                         End If
                     End If
                 Catch ex As Exception
@@ -616,50 +616,50 @@ Namespace Global.OptionQuoteCache
                 End If
 
                 If r IsNot Nothing Then
-                    If r.Name = LXpNhIqnTANEbWLbGkMdlwBIRqov Then
+                    If r.Name = XmlPriceDataNode Then
 
                         Dim hAttr As XmlAttribute
                         For Each hAttr In r.Attributes
                             Select Case hAttr.Name
-                                Case cjMWdyGndnynTMiJdEPEPrIuKLYM
+                                Case XmlAttrPriceIdentifier
                                     Identifier = hAttr.Value
-                                Case GshfxniogboWWsaYhruFkFMpgeodb
+                                Case XmlAttrPriceTag
                                     Tag = hAttr.Value
-                                Case TrMOUJtdDHWFjjkEwHjJHrOWxmQj
+                                Case XmlAttrPriceSource
                                     Source = hAttr.Value
-                                Case lsGYQFCGuwMCZOnXTPPpOCHcWzZA
+                                Case XmlAttrPriceTimestamp
                                     Timestamp = ParseDateTimeText(hAttr.Value)
-                                Case yAOHBumtvLkUXuCFcHOEGQjyucdD
+                                Case XmlAttrPriceValueDate
                                     ValueDate = ParseDateTimeText(hAttr.Value)
-                                Case DNpcbIOqNeErMXgAfgrHTtIRMHWs
+                                Case XmlAttrPriceCurrency
                                     Currency = hAttr.Value
-                                Case sslbwygeVdKChwMyiEbHEnbcRJAUb
+                                Case XmlAttrPriceNote
                                     Note = hAttr.Value
-                                Case yvkIixWoenHaOEKADLtZtYRNPnUEA
+                                Case XmlAttrPricePrecision
                                     Precision = ParseInt32(hAttr.Value)
-                                Case vODnxNIVkixUUBLFpNnfPzVuMTgS
+                                Case XmlAttrPriceBid
                                     ' Every field is assigned through its setter, so each changed
                                     ' value advances Revision and clears the cached copy. For
                                     ' example, a load that changes both Bid and Ask advances
                                     ' Revision and ModifierRevision by 2 each.
                                     Me.optValue(PriceValueTypes.Bid) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case fDEiMOJJmjIezmvrenSsHPilDWPG
+                                Case XmlAttrPriceMid
                                     Me.optValue(PriceValueTypes.Mid) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case NlEqbVWdPmyEBZCOppQkODGPpOHO
+                                Case XmlAttrPriceAsk
                                     Me.optValue(PriceValueTypes.Ask) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case JFRMatFPKOdOSKRwtdYgUlkBcHYS
+                                Case XmlAttrPriceHiBid
                                     Me.optValue(PriceValueTypes.HiBid) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case rPacxjgPwwowsKyaUdtedUPNWtzUA
+                                Case XmlAttrPriceLoAsk
                                     Me.optValue(PriceValueTypes.LoAsk) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case fUCAFYALNFGztStMGrFiLjtKGhKlA
+                                Case XmlAttrPriceLast
                                     Me.optValue(PriceValueTypes.Last) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case qIlSdxWoHcwBklYAKypeBYluCIHC
+                                Case XmlAttrPriceSettlement
                                     Me.optValue(PriceValueTypes.Settlement) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case taUpPKcQvqgSrzuohapjNUmrDVcx
+                                Case XmlAttrPriceSpread
                                     Me.optValue(PriceValueTypes.Spread) = ParseDoubleOrDefault(hAttr.Value, 0.0#)
-                                Case puWGJwbwhVKBNsJkvkjvCCouKomD
+                                Case XmlAttrPriceRefBid
                                     SetModifier(PriceModifierTypes.RefBid, ParseDoubleOrDefault(hAttr.Value, 0.0#))
-                                Case TWMGrRqxVfRcjdnZVfXbCebyuJxC
+                                Case XmlAttrPriceDeviationPerc
                                     SetModifier(PriceModifierTypes.DeviationPerc, ParseDoubleOrDefault(hAttr.Value, 0.0#))
                             End Select
                         Next
@@ -668,41 +668,41 @@ Namespace Global.OptionQuoteCache
                         Dim hNode As XmlNode
                         For Each hNode In r.ChildNodes
                             Select Case hNode.Name
-                                Case MNMFYDEMwjPSJaCajnNiLWUAAMELb
+                                Case XmlNodePriceIdentifier
                                     Identifier = hNode.InnerText
-                                Case pJfFlEogrndCTDcWwFXjkmsCkGTj
+                                Case XmlNodePriceTag
                                     Tag = hNode.InnerText
-                                Case RvWaVjDmsHRKZqyyicvRtmaMSYANA
+                                Case XmlNodePriceSource
                                     Source = hNode.InnerText
-                                Case ZCNSHHzwdchyPdwCLEMUAtjUIDho
+                                Case XmlNodePriceTimestamp
                                     Timestamp = ParseDateTimeText(hNode.InnerText)
-                                Case cJADJeIqJlhYboMAaspprFzjRmSF
+                                Case XmlNodePriceValueDate
                                     ValueDate = ParseDateTimeText(hNode.InnerText)
-                                Case rNACmoPzSikaIEyiBYvHIeoEBDMb
+                                Case XmlNodePriceCurrency
                                     Currency = hNode.InnerText
-                                Case tOaABFqtpFbELtdPNzlVzhPmeJgO
+                                Case XmlNodePriceNote
                                     Note = hNode.InnerText
-                                Case QqNhGwTRueESBmuiNLsXBJdwJRIj
+                                Case XmlNodePricePrecision
                                     Precision = ParseInt32(hNode.InnerText)
-                                Case lSjMfuIduWFlqctmTxsryPmSgMZN
+                                Case XmlNodePriceBid
                                     Me.optValue(PriceValueTypes.Bid) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case IETyOfIZvIGgZZJautHwFakNBgpgA
+                                Case XmlNodePriceMid
                                     Me.optValue(PriceValueTypes.Mid) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case GxyGEqRJAeeeZyMFpsUfZFxVwkUu
+                                Case XmlNodePriceAsk
                                     Me.optValue(PriceValueTypes.Ask) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case WpegUKBLzcsubbjncXjbQkofWONE
+                                Case XmlNodePriceHiBid
                                     Me.optValue(PriceValueTypes.HiBid) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case HPFIPMoXvhCkpbmRLuPjuFfVxpHG
+                                Case XmlNodePriceLoAsk
                                     Me.optValue(PriceValueTypes.LoAsk) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case mjUMFcWVBPfVuUsrCCyWijJPNhjP
+                                Case XmlNodePriceLast
                                     Me.optValue(PriceValueTypes.Last) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case lovMUmQsotnSnezoYwYTvYgZbyQV
+                                Case XmlNodePriceSettlement
                                     Me.optValue(PriceValueTypes.Settlement) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case DmcEIGFRBhXLjKESMvYPNnQiZOhlA
+                                Case XmlNodePriceSpread
                                     Me.optValue(PriceValueTypes.Spread) = ParseDoubleOrDefault(hNode.InnerText, 0.0#)
-                                Case CxhWFkWBxaSabmKIeFORwwtseIcO
+                                Case XmlNodePriceRefBid
                                     SetModifier(PriceModifierTypes.RefBid, ParseDoubleOrDefault(hNode.InnerText, 0.0#))
-                                Case JLPngETlCuhqXDVGLidjkuDAsRvt
+                                Case XmlNodePriceDeviationPerc
                                     SetModifier(PriceModifierTypes.DeviationPerc, ParseDoubleOrDefault(hNode.InnerText, 0.0#))
                             End Select
                         Next
