@@ -187,13 +187,13 @@ Partial Public Class CCompanyPrices
     ''' </summary>
     Friend Class ConfigOverride
         Public ReadOnly optionCacheLock As New Object
-        Public ReadOnly hcwhkYFqspzKadwUjYuBKXxVrHTkA As New Dictionary(Of Int32, OptionFeedInfo)
+        Public ReadOnly feedInfos As New Dictionary(Of Int32, OptionFeedInfo)
         Public ReadOnly quoteKeys As New Dictionary(Of CacheKey, OptionQuoteCache.OptionCacheStore)
         Public ReadOnly optionPrices As New Dictionary(Of OptionPriceKey, CachedOptionPrice)
 
         Public Sub Reset()
             SyncLock optionCacheLock
-                hcwhkYFqspzKadwUjYuBKXxVrHTkA.Clear()
+                feedInfos.Clear()
                 quoteKeys.Clear()
                 optionPrices.Clear()
             End SyncLock

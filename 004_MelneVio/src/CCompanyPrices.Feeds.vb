@@ -236,9 +236,9 @@ Partial Public Class CCompanyPrices
             Dim feedInfo As OptionFeedInfo = Nothing
             ' The first request for a displayID creates and stores its OptionFeedInfo, and later
             ' calls return that same instance.
-            If (_configOverride.hcwhkYFqspzKadwUjYuBKXxVrHTkA.TryGetValue(displayID, feedInfo) = False) Then
+            If (_configOverride.feedInfos.TryGetValue(displayID, feedInfo) = False) Then
                 feedInfo = New OptionFeedInfo(displayID)
-                _configOverride.hcwhkYFqspzKadwUjYuBKXxVrHTkA(displayID) = feedInfo
+                _configOverride.feedInfos(displayID) = feedInfo
 
             End If
 
