@@ -78,7 +78,7 @@ Partial Public Class CCompanyPrices
         ''' <summary>The settings stamp of model 0 when the entry was made.</summary>
         Public Model0Date As DateTime
         ''' <summary>The calendar day a tenor was resolved on.</summary>
-        Public REWJbwJURcyibAHTTJiJDjYxxtEM As Date
+        Public CalendarDay As Date
     End Class
 
     Partial Private Class AccountCache

@@ -35,7 +35,7 @@ Partial Public Class CCompanyPrices
 
                     If entry Is Nothing OrElse _
                         entry.Model0Date <> settingsStamp OrElse _
-                        (ID.TextValue IsNot Nothing AndAlso calendarDay <> entry.REWJbwJURcyibAHTTJiJDjYxxtEM) Then
+                        (ID.TextValue IsNot Nothing AndAlso calendarDay <> entry.CalendarDay) Then
 
                         Dim settingsCopy As IPricesSettings = Nothing
                         If (ID.TextValue Is Nothing) Then
@@ -48,7 +48,7 @@ Partial Public Class CCompanyPrices
                         entry = New AccountCacheEntry
                         entry.Settings = CType(settingsCopy, CPricesSettings).GetCachedSettings()
                         entry.Model0Date = settingsStamp
-                        entry.REWJbwJURcyibAHTTJiJDjYxxtEM = calendarDay
+                        entry.CalendarDay = calendarDay
                         ' The replacement is made under accountCacheLock, so concurrent readers
                         ' see either the old entry or the complete new one.
                         _accountCache.accountOptionKeys(ID) = entry
