@@ -170,7 +170,7 @@ Partial Public Class COptionQuote
                     calendar = Me._companyPrices.Calendar.DeliveryDate(.CCY1, .CCY2, Me.ExpirationDate).Date
                 End With
 
-                Return CDate(calendar)
+                Return calendar
             End If
             ' Without a pricing calendar, a fixed fallback date is returned instead of a delivery
             ' date.
@@ -188,7 +188,7 @@ Partial Public Class COptionQuote
                     calendar = Me._companyPrices.Calendar.SpotDate(.CCY1, .CCY2, Me.GetDateOfOption(True)).Date
                 End With
 
-                Return CDate(calendar)
+                Return calendar
             End If
             Return New Date(630822816000000000L)
         End Get

@@ -64,7 +64,7 @@ Public Class CSymbolCollection
             Do While i <= max
                 Sym = mcolSymHash(CStr(mcolSymbols(i)))
                 ' hard set auto sim format so that we get the xml upline
-                CType(Sym, IxroLor.ISymbol).XMLFormat = mFormat
+                Sym.XMLFormat = mFormat
                 node.AppendChild(Sym.BuildXmlNode(xmldoc))
                 i = i + 1
             Loop
