@@ -165,8 +165,7 @@ Public Class CFXCalendar
       ' thread do not block. Holding the lock across both keeps the expiry and its counts from one
       ' consistent cache state.
       SyncLock Me.m_lock
-        Dim result As dteDayCache = Me.DteCache(todayUTC, Me.ExpiryDate(todayUTC, Tenor, ccy1, ccy2), ccy1, ccy2, Tenor)
-        Return result
+        Return Me.DteCache(todayUTC, Me.ExpiryDate(todayUTC, Tenor, ccy1, ccy2), ccy1, ccy2, Tenor)
       End SyncLock
     End Get
   End Property

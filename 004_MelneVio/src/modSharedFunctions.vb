@@ -22,10 +22,8 @@ Public Module modSharedFunctions
     Friend ReadOnly InterestRateSet As COptionQuote.InterestRates = New COptionQuote.InterestRates(DefaultInterestRateValues)
 
     Friend Function CreateXmlElement(ByRef x As XmlDocument, ByVal LocalName As String) As XmlNode
-        Dim xnode As XmlNode
         ' An empty namespace URI puts the element in no namespace.
-        xnode = x.CreateNode(XmlNodeType.Element, LocalName, "")
-        Return xnode
+        Return x.CreateNode(XmlNodeType.Element, LocalName, "")
     End Function
 
     Friend Sub SetXmlAttribute(ByRef x As XmlNode, ByVal attributeName As String, ByVal attributeValue As Object)
