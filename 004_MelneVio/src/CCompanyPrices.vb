@@ -167,7 +167,7 @@ Partial Public Class CCompanyPrices
         _prices = New CPrices(Me, priceExport)
         _remote = remote
         _settingsCollection = New CCompanySettingsCollection(Me)
-        _exportOptions = 0
+        _exportOptions = ExportOptionValues.All
         _configOverride = [overrides]
         ' A missing override is replaced with an empty one, so later reads need no Nothing check.
         If _configOverride Is Nothing Then _configOverride = New ConfigOverride

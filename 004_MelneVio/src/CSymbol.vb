@@ -341,7 +341,7 @@ Public Class CSymbol
         ' A format of 0 writes one child element per field. Any other value writes a single node
         ' that carries attributes. ReadXmlNode picks the form from the node name, not from this
         ' property.
-        If XMLFormat = 0 Then
+        If XMLFormat = IxroLor.FxBXMLFormat.Version_1 Then
             nodeTmp = CreateXmlElement(r, XML_ELEM_SYMBOL_NODE)
 
             ' Fields at their Clear default are left out. Reading calls Clear first, so they come
