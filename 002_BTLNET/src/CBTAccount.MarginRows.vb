@@ -4,19 +4,15 @@ Imports IxroLor
 Partial Public Class CBTAccount
     Implements BridgeTraderInterfaces.IBTAccount
 
-    Partial Private Class bDOfQbbukVHGGUYPnMoQuLVbnTUB
-        Public ReadOnly dkDcSemahsQpXYdiwIHYKnFwqEYH As BridgeTraderInterfaces.BridgeTraderReportCoverages
-        Public ReadOnly ghbuGHfqLgytgWtfgksChTBhDEXs As Date
-        Public ReadOnly JVKGmJGLrEbivRWExZZzsCtzCNqjA As CBTAccountPositionsCollection
-
+    Partial Private Class CBTCoverageSnapshot
         ''' <summary>
         ''' The report time and coverages are stored as given. The third field is built from the
         ''' bridge trader here.
         ''' </summary>
         Public Sub New(ByVal pReportTime As Date, ByVal pCoverages As BridgeTraderInterfaces.BridgeTraderReportCoverages, ByRef pBridgeTrader As BridgeTraderInterfaces.IBridgeTrader)
-            ghbuGHfqLgytgWtfgksChTBhDEXs = pReportTime
-            dkDcSemahsQpXYdiwIHYKnFwqEYH = pCoverages
-            JVKGmJGLrEbivRWExZZzsCtzCNqjA = New CBTAccountPositionsCollection(pBridgeTrader)
+            Time = pReportTime
+            Coverages = pCoverages
+            Positions = New CBTAccountPositionsCollection(pBridgeTrader)
         End Sub
     End Class
 

@@ -180,18 +180,18 @@ Partial Public Class CBTAccount
                 ' Parsing happens before the lock is taken, so the lock covers only the container
                 ' refill.
                 Dim row As XmlPositions = CType(modBridgeTraderHelper.DeserializeXmlSerializer(xmlString, GetType(XmlPositions)), XmlPositions)
-                Dim container As bDOfQbbukVHGGUYPnMoQuLVbnTUB = Nothing
+                Dim container As CBTCoverageSnapshot = Nothing
                 Dim key As String = closedPosKey(RequestDate, DateCoverage)
                 SyncLock DirectCast(m_closedPositions, ICollection).SyncRoot
                     ' An existing container is reused, then cleared and refilled under the lock,
                     ' so readers never see it half filled.
                     If Not m_closedPositions.TryGetValue(key, container) Then
                         ' è la prima volta che arriva questa request... 
-                        container = New bDOfQbbukVHGGUYPnMoQuLVbnTUB(RequestDate, DateCoverage, m_btl)
+                        container = New CBTCoverageSnapshot(RequestDate, DateCoverage, m_btl)
                     End If
-                    container.JVKGmJGLrEbivRWExZZzsCtzCNqjA.ClearAll()
+                    container.Positions.ClearAll()
                     For Each row2 As IBTPosition In row.Rows
-                        container.JVKGmJGLrEbivRWExZZzsCtzCNqjA.Add(row2)
+                        container.Positions.Add(row2)
                     Next
                     m_closedPositions(key) = container
                 End SyncLock

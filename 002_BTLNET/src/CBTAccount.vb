@@ -21,7 +21,7 @@ Partial Public Class CBTAccount
 
     Private m_maxAccountLastUpdated As Date
 
-    Private m_closedPositions As Dictionary(Of String, bDOfQbbukVHGGUYPnMoQuLVbnTUB)
+    Private m_closedPositions As Dictionary(Of String, CBTCoverageSnapshot)
     Private m_total As Double
 
     Private WithEvents m_parentAcct As CBTAccount
@@ -37,7 +37,7 @@ Partial Public Class CBTAccount
 
         m_maxAccountLastUpdated = New Date(2000, 1, 1)
 
-        m_closedPositions = New Dictionary(Of String, bDOfQbbukVHGGUYPnMoQuLVbnTUB)
+        m_closedPositions = New Dictionary(Of String, CBTCoverageSnapshot)
         m_total = 0
 
         m_parentAcct = Nothing
@@ -77,7 +77,7 @@ Partial Public Class CBTAccount
         m_blnReloadedOnce = False
         m_persons = New Dictionary(Of String, IBridgeTraderPerson)
         m_maxAccountLastUpdated = New Date(2000, 1, 1)
-        m_closedPositions = New Dictionary(Of String, bDOfQbbukVHGGUYPnMoQuLVbnTUB)
+        m_closedPositions = New Dictionary(Of String, CBTCoverageSnapshot)
         m_total = 0
         m_parentAcct = Nothing
         m_updateInProgress = False
@@ -186,7 +186,7 @@ Partial Public Class CBTAccount
     ''' Children walk up to the root, so every account in a tree shares one closed-positions
     ''' dictionary.
     ''' </summary>
-    Private ReadOnly Property ClosedPositionsHash() As Dictionary(Of String, bDOfQbbukVHGGUYPnMoQuLVbnTUB)
+    Private ReadOnly Property ClosedPositionsHash() As Dictionary(Of String, CBTCoverageSnapshot)
         Get
             If m_parentAcct Is Nothing Then
                 Return m_closedPositions
@@ -199,14 +199,14 @@ Partial Public Class CBTAccount
     Private ReadOnly Property ClosedPositions_Positions(ByVal accountNumber As String) As List(Of IBTPosition)
         Get
             Dim hash = ClosedPositionsHash
-            Dim cp As bDOfQbbukVHGGUYPnMoQuLVbnTUB = Nothing
+            Dim cp As CBTCoverageSnapshot = Nothing
             ' Dictionary(Of K,V) has no public lock object. The lock goes through the ICollection
             ' SyncRoot, so every reader of this shared dictionary must lock the same way.
             SyncLock DirectCast(hash, ICollection).SyncRoot
                 hash.TryGetValue(accountNumber, cp)
             End SyncLock
             If cp IsNot Nothing Then
-                SyncLock cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.SyncRoot
+                SyncLock cp.Positions.SyncRoot
 
                     Dim ienum As IEnumerable(Of IBTPosition)
                     ienum = Nothing
@@ -214,9 +214,9 @@ Partial Public Class CBTAccount
 
                     'FIX: copy as list so that the caller owns the array if m_parent not set
                     If m_parentAcct Is Nothing Then
-                        ienum = cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.GetPositions
+                        ienum = cp.Positions.GetPositions
                     Else
-                        ienum = cp.JVKGmJGLrEbivRWExZZzsCtzCNqjA.GetBySearch(Accounts())
+                        ienum = cp.Positions.GetBySearch(Accounts())
                     End If
                     If ienum Is Nothing Then Return Nothing
                     ' The copy is made inside the lock, so the caller gets a snapshot that later
