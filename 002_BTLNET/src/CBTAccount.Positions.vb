@@ -167,10 +167,10 @@ Partial Public Class CBTAccount
         Return DirectCast(m_btl, CBridgeTrader).BridgeTraderReport("pc_GetOpenPositions", getExtAppUsername, m_btl.ServerDateTime, BridgeTraderReportCoverages.Daily)  ' GetOpenPositions
     End Function
 
-    Friend Sub tHKbupWRMlXeyEJnpBNCaBLsalST(ByVal RequestDate As Date, ByVal DateCoverage As BridgeTraderInterfaces.BridgeTraderReportCoverages)
+    Friend Sub LoadClosedPositions(ByVal RequestDate As Date, ByVal DateCoverage As BridgeTraderInterfaces.BridgeTraderReportCoverages)
         If Me.m_parentAcct IsNot Nothing Then
             ' Se è not null, significa che è un account aggregato...
-            m_parentAcct.tHKbupWRMlXeyEJnpBNCaBLsalST(RequestDate, DateCoverage)
+            m_parentAcct.LoadClosedPositions(RequestDate, DateCoverage)
             ' non fare altro...
         Else
             Dim xmlString As String = GetClosedPositions(RequestDate, DateCoverage)
@@ -215,7 +215,7 @@ Partial Public Class CBTAccount
         Dim res = ClosedPositions_Positions(key)
         Try
             If res Is Nothing Then
-                tHKbupWRMlXeyEJnpBNCaBLsalST(RequestDate, DateCoverage)
+                LoadClosedPositions(RequestDate, DateCoverage)
                 res = ClosedPositions_Positions(key)
             End If
         Catch excpt As Exception
