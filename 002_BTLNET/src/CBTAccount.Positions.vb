@@ -179,7 +179,7 @@ Partial Public Class CBTAccount
             If xmlString?.Trim.Length > 0 Then
                 ' Parsing happens before the lock is taken, so the lock covers only the container
                 ' refill.
-                Dim row As XmlPositions = CType(modBridgeTraderHelper.DeserializeXmlSerializer(xmlString, GetType(XmlPositions)), XmlPositions)
+                Dim positions As XmlPositions = CType(modBridgeTraderHelper.DeserializeXmlSerializer(xmlString, GetType(XmlPositions)), XmlPositions)
                 Dim container As CBTCoverageSnapshot = Nothing
                 Dim key As String = closedPosKey(RequestDate, DateCoverage)
                 SyncLock DirectCast(m_closedPositions, ICollection).SyncRoot
@@ -190,8 +190,8 @@ Partial Public Class CBTAccount
                         container = New CBTCoverageSnapshot(RequestDate, DateCoverage, m_btl)
                     End If
                     container.Positions.ClearAll()
-                    For Each row2 As IBTPosition In row.Rows
-                        container.Positions.Add(row2)
+                    For Each position As IBTPosition In positions.Rows
+                        container.Positions.Add(position)
                     Next
                     m_closedPositions(key) = container
                 End SyncLock
