@@ -22,18 +22,18 @@ Public Class CFXBStats
         Public ReadOnly Domain As String
         Public ReadOnly AccountType As String
 
-        Public Sub New(ByVal s As String, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As String, ByVal dr As String, ByVal ds As Date, ByVal dt As String, ByVal du As String, ByVal dv As String)
-            UserAgent = s
-            AppName = bm
-            ScreenRes = bt
-            ColorDepth = [by]
-            ClientID = [as]
-            Locale = dr
-            UserID = [do]
-            EventDate = ds
-            AppVersion = dt
-            Domain = du
-            AccountType = dv
+        Public Sub New(ByVal pUserAgent As String, ByVal pClientID As String, ByVal pAppName As String, ByVal pScreenRes As String, ByVal pColorDepth As String, ByVal pUserID As String, ByVal pLocale As String, ByVal pEventDate As Date, ByVal pAppVersion As String, ByVal pDomain As String, ByVal pAccountType As String)
+            UserAgent = pUserAgent
+            AppName = pAppName
+            ScreenRes = pScreenRes
+            ColorDepth = pColorDepth
+            ClientID = pClientID
+            Locale = pLocale
+            UserID = pUserID
+            EventDate = pEventDate
+            AppVersion = pAppVersion
+            Domain = pDomain
+            AccountType = pAccountType
         End Sub
 
     End Class
@@ -52,10 +52,10 @@ Public Class CFXBStats
 
         _readyToSend = False
     End Sub
-    Public Sub New(ByVal s As String, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As String, ByVal dr As String, ByVal ds As Date, ByVal dt As String, ByVal du As String, ByVal dv As String)
+    Public Sub New(ByVal pUserAgent As String, ByVal pAppName As String, ByVal pScreenRes As String, ByVal pColorDepth As String, ByVal pClientID As String, ByVal pUserID As String, ByVal pLocale As String, ByVal pEventDate As Date, ByVal pAppVersion As String, ByVal pDomain As String, ByVal pAccountType As String)
         _trader = Nothing
         ' Without a trader, every recorded stat is built from this read-only identity record.
-        _identity = New CFXBStatsCache(s, [by], [as], bm, bt, [do], dr, ds, dt, du, dv)
+        _identity = New CFXBStatsCache(pUserAgent, pClientID, pAppName, pScreenRes, pColorDepth, pUserID, pLocale, pEventDate, pAppVersion, pDomain, pAccountType)
 
         ' No login step follows in this mode, so the buffer counts as ready at once.
         _readyToSend = True
@@ -189,17 +189,17 @@ Public Class CFXBStatScreenView
 
     <DataMember(Name:="vp")> Public WindowSize As String
 
-    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As String, ByVal bm As Integer, ByVal bt As Integer)
-        MyBase.New(s, [as])
-        ScreenName = [as]
+    Public Sub New(ByRef s As IBridgeTrader, ByVal pScreenName As String, ByVal pWidth As Integer, ByVal pHeight As Integer)
+        MyBase.New(s, pScreenName)
+        ScreenName = pScreenName
         ' The size is set only when both sides are positive. For example, 1280 and 720 give
         ' "1280x720", and a zero leaves WindowSize Nothing.
-        If bm > 0 And bt > 0 Then WindowSize = CStr(bm) & "x" & CStr(bt)
+        If pWidth > 0 And pHeight > 0 Then WindowSize = CStr(pWidth) & "x" & CStr(pHeight)
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As String, ByVal bm As Integer, ByVal bt As Integer)
-        MyBase.New(s, [as])
-        ScreenName = [as]
-        If bm > 0 And bt > 0 Then WindowSize = CStr(bm) & "x" & CStr(bt)
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal pScreenName As String, ByVal pWidth As Integer, ByVal pHeight As Integer)
+        MyBase.New(s, pScreenName)
+        ScreenName = pScreenName
+        If pWidth > 0 And pHeight > 0 Then WindowSize = CStr(pWidth) & "x" & CStr(pHeight)
     End Sub
 End Class
 
@@ -209,15 +209,15 @@ Public Class CFXBStatSession
 
     <DataMember(Name:="sessstart")> Public isSessionStart As Boolean
 
-    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As Boolean)
+    Public Sub New(ByRef s As IBridgeTrader, ByVal pIsSessionStart As Boolean)
         ' This overload always passes "start_session", so only isSessionStart tells a start from
         ' an end.
         MyBase.New(s, "start_session")
-        isSessionStart = [as]
+        isSessionStart = pIsSessionStart
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As Boolean)
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal pIsSessionStart As Boolean)
         MyBase.New(s, "end_session")
-        isSessionStart = [as]
+        isSessionStart = pIsSessionStart
     End Sub
 End Class
 
@@ -230,19 +230,19 @@ Public Class CFXBStatTiming
     <DataMember(Name:="utt")> Public Time_ms As Integer
     <DataMember(Name:="utl")> Public Label As String
 
-    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As Integer)
-        MyBase.New(s, [as])
-        Category = bm
-        Variable = bt
-        Label = [by]
-        Time_ms = [do]
+    Public Sub New(ByRef s As IBridgeTrader, ByVal pScreenName As String, ByVal pCategory As String, ByVal pVariable As String, ByVal pLabel As String, ByVal pTime_ms As Integer)
+        MyBase.New(s, pScreenName)
+        Category = pCategory
+        Variable = pVariable
+        Label = pLabel
+        Time_ms = pTime_ms
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As String, ByVal bm As String, ByVal bt As String, ByVal [by] As String, ByVal [do] As Integer)
-        MyBase.New(s, [as])
-        Category = bm
-        Variable = bt
-        Label = [by]
-        Time_ms = [do]
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal pScreenName As String, ByVal pCategory As String, ByVal pVariable As String, ByVal pLabel As String, ByVal pTime_ms As Integer)
+        MyBase.New(s, pScreenName)
+        Category = pCategory
+        Variable = pVariable
+        Label = pLabel
+        Time_ms = pTime_ms
     End Sub
 End Class
 
@@ -252,14 +252,14 @@ Public Class CFXBStatPageView
 
     <DataMember(Name:="dp")> Public LocationPath As String
 
-    Public Sub New(ByRef s As IBridgeTrader, ByVal [as] As String, ByVal bm As String)
+    Public Sub New(ByRef s As IBridgeTrader, ByVal pLocationPath As String, ByVal pScreenName As String)
         ' The second argument is the screen name passed to the base class, and the first is the
         ' path.
-        MyBase.New(s, bm)
-        LocationPath = [as]
+        MyBase.New(s, pScreenName)
+        LocationPath = pLocationPath
     End Sub
-    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal [as] As String, ByVal bm As String)
-        MyBase.New(s, bm)
-        LocationPath = [as]
+    Friend Sub New(ByRef s As CFXBStats.CFXBStatsCache, ByVal pLocationPath As String, ByVal pScreenName As String)
+        MyBase.New(s, pScreenName)
+        LocationPath = pLocationPath
     End Sub
 End Class
