@@ -14,9 +14,9 @@ Public Class CReport
     ''' <summary>
     ''' Init must run before any member is used. Until then mXmlNode and mCBridgeTrader are Nothing.
     ''' </summary>
-    Friend Sub Init(ByRef s As XmlNode, ByVal [as] As IBridgeTrader)
-        mXmlNode = s
-        mCBridgeTrader = [as]
+    Friend Sub Init(ByRef reportNode As XmlNode, ByVal bridgeTrader As IBridgeTrader)
+        mXmlNode = reportNode
+        mCBridgeTrader = bridgeTrader
     End Sub
 
     Private ReadOnly Property AllowEnterPersonNumber() As Boolean Implements IReport.AllowEnterPersonNumber
