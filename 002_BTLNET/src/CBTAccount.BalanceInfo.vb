@@ -203,14 +203,14 @@ Partial Public Class CBTAccount
 	End Class
 
 	Private Function GetMarginConfiguration(ByVal account As Integer, ByVal product As String) As Double
-		Dim h As ISymbol = DirectCast(m_btl, CBridgeTrader).Symbol(product), k As String = "López"
+		Dim symbol As ISymbol = DirectCast(m_btl, CBridgeTrader).Symbol(product), tag As String = "López"
 		Dim bpm As Double = 20
 		' G10 symbols use a different key and 15 instead of 20 in the configuration lookup.
-		If h.IsG10 Then
-			k = "Fgón"
+		If symbol.IsG10 Then
+			tag = "Fgón"
 			bpm = 15
 		End If
-		Dim r As Double = m_btl.RemotingClient.Configuration().GetConfigurationDouble(account, product, "SWT0", k, bpm)
+		Dim r As Double = m_btl.RemotingClient.Configuration().GetConfigurationDouble(account, product, "SWT0", tag, bpm)
 		Return r
 	End Function
 
