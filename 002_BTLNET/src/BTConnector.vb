@@ -221,7 +221,7 @@ End Interface
             If isClose Then
                 ' A closing position measures its change from the fill of the position it closes,
                 ' not from its own fill.
-                dblFilledValue = DirectCast(PositionBeingClosed, IBTPosition).Filled
+                dblFilledValue = PositionBeingClosed.Filled
             End If
 
             Return CalculateChange(dblFilledValue, CloseValue)

@@ -93,7 +93,7 @@ Public Class CAccountInfoList
                     info.RestrictedAccess = New List(Of String)
                     Try
                         ' Split keeps empty entries, so "A,,B" gives three items.
-                        info.RestrictedAccess.AddRange(CType(fieldvalue, String).Split(","c))
+                        info.RestrictedAccess.AddRange(fieldvalue.Split(","c))
                     Catch
                         'do nothing, because RestrictedAccess content may be wrong
                     End Try

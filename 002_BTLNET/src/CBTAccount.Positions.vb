@@ -255,7 +255,7 @@ Partial Public Class CBTAccount
         If Txns IsNot Nothing Then
             If Txns.Count > 0 Then
                 For Each item As KeyValuePair(Of String, List(Of IBTPosition)) In Txns
-                    ret.Add(DirectCast(New CBTAccountProductSummary(item.Value, item.Key, product, TxnType), IBTAccountProductSummary))
+                    ret.Add(New CBTAccountProductSummary(item.Value, item.Key, product, TxnType))
                 Next
             End If
         End If
@@ -281,7 +281,7 @@ Partial Public Class CBTAccount
         SyncLock container.SyncRoot
             ' The positions are copied into a new ArrayList while the lock is held, so callers can
             ' enumerate the copy without locking.
-            Return New ArrayList(DirectCast(container.GetPositions(), ICollection))
+            Return New ArrayList(container.GetPositions())
         End SyncLock
     End Function
 

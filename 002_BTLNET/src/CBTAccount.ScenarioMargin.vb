@@ -153,7 +153,7 @@ Partial Public Class CBTAccount
                             closedPosition = CType(position, CBTPosition).PositionBeingClosed
                             ' For a close, only what remains of the closed position after this
                             ' close is valued, floored at zero.
-                            quantity = CType(closedPosition, IBTPosition).Quantity - position.Quantity
+                            quantity = closedPosition.Quantity - position.Quantity
                             If quantity < 0 Then quantity = 0
                         End If
 
@@ -173,7 +173,7 @@ Partial Public Class CBTAccount
 
                             ' A long side is priced at bid and a short side at ask, using the side
                             ' of the position being closed.
-                            If Not CType(closedPosition, IBTPosition).isSell Then
+                            If Not closedPosition.isSell Then
                                 priceType = PriceValueTypes.Bid
                             Else
                                 priceType = PriceValueTypes.Ask

@@ -37,7 +37,7 @@ Partial Public Class CBridgeTrader
                     .myData.Append(TempString)
 
                     ' Reinitiate a new read to continue processing input
-                    st.BeginRead(.myBuffer, 0, BUFFER_READ, AddressOf ReadCallback, CType(s.AsyncState, CBTAsyncState))
+                    st.BeginRead(.myBuffer, 0, BUFFER_READ, AddressOf ReadCallback, s.AsyncState)
                 Else
                     ' EOS or error
                     .Completed = True
