@@ -210,8 +210,7 @@ Partial Public Class CBTAccount
 			tag = "Fgón"
 			bpm = 15
 		End If
-		Dim r As Double = m_btl.RemotingClient.Configuration().GetConfigurationDouble(account, product, "SWT0", tag, bpm)
-		Return r
+		Return m_btl.RemotingClient.Configuration().GetConfigurationDouble(account, product, "SWT0", tag, bpm)
 	End Function
 
 

@@ -41,8 +41,7 @@ Partial Public Class CBTAccount
         Dim xmlOpenPositions As CBTAccountPositionsCollection = OpenPositionsContainer
         If xmlOpenPositions IsNot Nothing Then
             SyncLock xmlOpenPositions.SyncRoot
-                Dim balanceInfo = xmlOpenPositions.GetBalanceInfo(AccountNumber)
-                Return balanceInfo
+                Return xmlOpenPositions.GetBalanceInfo(AccountNumber)
             End SyncLock
         Else
             Return Nothing

@@ -138,8 +138,7 @@ Public Class CFXBStats
         SyncLock CType(_stats, ICollection).SyncRoot
             ' The copy and the clear run under one lock, so no stat added in between can be lost
             ' or duplicated.
-            Dim u = Me
-            Dim v = New CFXBStats(u)
+            Dim v = New CFXBStats(Me)
 
             _stats.Clear()
 
