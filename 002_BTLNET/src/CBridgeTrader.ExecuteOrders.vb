@@ -97,7 +97,7 @@ Partial Public Class CBridgeTrader
                         tmp = tmp & ",""ExpireDate"":""" & modBridgeTraderHelper.DateToText(ordOrderOptionItem.ExpireDate)
                         tmp = tmp & """"
                         tmp = tmp & vbCrLf
-                        If ordOrderOptionItem.HedgeType <> 0 Then
+                        If ordOrderOptionItem.HedgeType <> HedgeType.None Then
                             tmp = tmp & ",""HedgeType"":" & ordOrderOptionItem.HedgeType
                         End If
                     End If
