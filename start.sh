@@ -7,7 +7,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all LANG=C.UTF-8
 server=stubs/server/bin/Debug/StandInServer.exe
-program=001_ProTrader/src/bin/Debug/ProTrader.exe
+program=ProTrader/src/bin/Debug/ProTrader.exe
 if [ ! -e "$server" ] || [ ! -e "$program" ]; then
   cc -shared -fPIC -o stubs/native/libkernel32.so stubs/native/kernel32.c
   cc -shared -fPIC -o stubs/native/libwininet.so stubs/native/wininet.c
