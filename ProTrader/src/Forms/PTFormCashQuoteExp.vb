@@ -135,10 +135,10 @@ Namespace Forms
         Protected Overrides Function HasSymbolForUpdate(ByVal Symbol As IxroLor.ISymbol) As Boolean
             Dim rowID As Integer
             For rowID = 0 To PTQuoteGridView.DataRowCount - 1
-                Dim tmpInt As Integer
+                Dim rowSymbolId As Integer
                 ' Rows whose symID is not a whole number are skipped instead of throwing.
-                If Integer.TryParse(PTQuoteGridView.GetRowCellValue(rowID, "symID").ToString, tmpInt) AndAlso _
-                    tmpInt = Symbol.ID Then
+                If Integer.TryParse(PTQuoteGridView.GetRowCellValue(rowID, "symID").ToString, rowSymbolId) AndAlso _
+                    rowSymbolId = Symbol.ID Then
                     Return True
                 End If
             Next

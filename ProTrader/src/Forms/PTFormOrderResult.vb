@@ -705,10 +705,10 @@ Skip:
         columndata("col.result") = resultText
         columndata("col.order.number") = orderNumber
 
-        Dim intVal As Integer
+        Dim parsedGroupNumber As Integer
         ' The group number is written only when it parses as an integer above zero. "", "0" or
         ' non-numeric text leave the cell untouched.
-        If Integer.TryParse(groupOrderNumber, intVal) AndAlso intVal > 0 Then
+        If Integer.TryParse(groupOrderNumber, parsedGroupNumber) AndAlso parsedGroupNumber > 0 Then
             columndata("col.group.order.number") = groupOrderNumber
         End If
 

@@ -127,25 +127,25 @@ Public Class PTFormReports
 
                 ' In contract-spec mode, category "1" is matched by display name against the list.
                 ' If it is missing, the first listed category is used.
-                Dim ct8ReportForMe As Base.PTReports.PTReportCategory = Main.ptApplication.reportsInfo.GetCategory("1")
+                Dim contractSpecCategory As Base.PTReports.PTReportCategory = Main.ptApplication.reportsInfo.GetCategory("1")
                 Dim selectedItem As Models.PTListItem(Of Base.PTReports.PTReportCategory) = Nothing
 
                 For Each item As Models.PTListItem(Of Base.PTReports.PTReportCategory) In cboCategory.Items
-                    If ct8ReportForMe.name = item.display Then
-                        selectedItem = New Models.PTListItem(Of Base.PTReports.PTReportCategory)(ct8ReportForMe, ct8ReportForMe.name)
+                    If contractSpecCategory.name = item.display Then
+                        selectedItem = New Models.PTListItem(Of Base.PTReports.PTReportCategory)(contractSpecCategory, contractSpecCategory.name)
                         Exit For
                     End If
                 Next
 
                 If selectedItem Is Nothing Then
                     selectedItem = cboCategory.Items.Item(0)
-                    ct8ReportForMe = selectedItem.valueObject
+                    contractSpecCategory = selectedItem.valueObject
                 End If
 
                 ' On a DropDownList combo, setting Text selects the matching item. The category
                 ' change rebinds the types, so the type must be set after it.
-                cboCategory.Text = ct8ReportForMe.name
-                cboType.Text = ct8ReportForMe.GetReport("8").name
+                cboCategory.Text = contractSpecCategory.name
+                cboType.Text = contractSpecCategory.GetReport("8").name
 
             Else
                 ' Selecting the first category raises cboCategory_SelectedIndexChanged, which
@@ -935,14 +935,14 @@ Public Class PTFormReports
 
             ' Contract spec always uses category "1", report "8". It stops silently if either is
             ' missing.
-            Dim ct8ReportForMe As Base.PTReports.PTReportCategory = Main.ptApplication.reportsInfo.GetCategory("1")
-            If ct8ReportForMe Is Nothing Then Exit Sub
+            Dim contractSpecCategory As Base.PTReports.PTReportCategory = Main.ptApplication.reportsInfo.GetCategory("1")
+            If contractSpecCategory Is Nothing Then Exit Sub
 
-            Dim ct8ReportType As Base.PTReports.PTReport = ct8ReportForMe.GetReport("8")
-            If ct8ReportType Is Nothing Then Exit Sub
+            Dim contractSpecReport As Base.PTReports.PTReport = contractSpecCategory.GetReport("8")
+            If contractSpecReport Is Nothing Then Exit Sub
 
-            mSelectedCategory = ct8ReportForMe
-            mSelectedReport = ct8ReportType
+            mSelectedCategory = contractSpecCategory
+            mSelectedReport = contractSpecReport
 
             Me.Cursor = Cursors.WaitCursor
             NavigateToReportURL(GetURL, True)
