@@ -858,8 +858,8 @@ Public Class PTFormReports
             form.hyperlink = e.bstrUrl
             form.workspaceGroup = Main.workspace.mainGroup
             Dim newId As Guid = Main.workspace.mainGroup.GetNewFormId
-            Main.workspace.mainGroup.AddForm(CType(form, Form), GetType(workspace.PTWorkspaceWinReports), newId)
-            mainForm.DisplayForm(CType(form, Form), newId)
+            Main.workspace.mainGroup.AddForm(form, GetType(workspace.PTWorkspaceWinReports), newId)
+            mainForm.DisplayForm(form, newId)
 
             'a form's workspace group will be set once it is added to the workspace.
             'Under normal circumstances we let the form set its workspace group (except for when a

@@ -44,7 +44,7 @@ Public Class PTFormLogin
         Controls.AddRange(New Control() {lblUser, txtUser, lblPassword, txtPassword, lblError, ButtonLogin, ButtonCancel})
         AcceptButton = ButtonLogin
         CancelButton = ButtonCancel
-        ActiveControl = If(String.IsNullOrEmpty(user), CType(txtUser, Control), txtPassword)
+        ActiveControl = If(String.IsNullOrEmpty(user), txtUser, txtPassword)
     End Sub
 
     Private Sub ButtonLogin_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonLogin.Click
