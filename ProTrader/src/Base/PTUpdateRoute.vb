@@ -12,8 +12,7 @@ Public Class PTUpdateRoute
     Public Function GetQueryString(ByVal lpID As Integer, ByVal dealer_enabled As Integer) As String
         Dim oInet As New PTInternet
         Dim url As String = mApplication.ApplicationURL & "/servlets/ProTraderUpdateRoute" & "?sessID=" & mApplication.SessionID.ToString & "&lp_id=" & lpID.ToString & "&dealer_enabled=" & dealer_enabled.ToString
-        Dim s As String = "<PTXmlUpdateRoute>" & oInet.GetURLAsString(url, mTimeOutInSec, True) & "</PTXmlUpdateRoute>"
-        Return s
+        Return "<PTXmlUpdateRoute>" & oInet.GetURLAsString(url, mTimeOutInSec, True) & "</PTXmlUpdateRoute>"
     End Function
 
     Protected Function GetQueryResults(ByVal lpID As Integer, ByVal active As Integer) As ArrayList
