@@ -1074,7 +1074,7 @@ Public MustInherit Class PTTicketTabManager
                 lastListItem.WPFTextAlignment = Windows.TextAlignment.Right
                 baseViewModel.LotSizesCollection.Add(lastListItem)
             End If
-            ' PT-2567 : Balance is automatically determined in FxOrderFrameWork. No need to show the balance quantity in the lotsize list.
+            ' Balance is automatically determined in FxOrderFrameWork. No need to show the balance quantity in the lotsize list.
             baseViewModel.LotSizesCollection.Add(customListItem)
             ' The default lot size is clamped to the limit. With a limit of 5 and a default of
             ' 10, LotSize becomes 5.
@@ -1669,7 +1669,7 @@ Public MustInherit Class PTTicketTabManager
         ' call is what starts the next run.
         If isMarginUpdatePending OrElse marginUpdateAttempts < marginUpdateMaxAttempts Then
             ' do await another update when the worker is busy and a new update comes in 
-            ' eg. tick in while updating - fix for pt-286
+            ' eg. tick in while updating
             isMarginUpdatePending = False
         End If
     End Sub
@@ -1764,7 +1764,7 @@ Public MustInherit Class PTTicketTabManager
         ' Restore values after language change.
         baseViewModel.LotSize = lotSize
 
-        ' PT-252 - init loc string
+        ' init loc string
         mBuyText = mStrings.GetValue("wpf.button.buy.titlecase")
         ' UpdateTimeInForce and FillExtCombos read these fields. Displayed entries change only
         ' when those methods run after this.

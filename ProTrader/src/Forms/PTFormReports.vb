@@ -659,7 +659,7 @@ Public Class PTFormReports
 
 
     Private Sub ButtonPrint_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonPrint.Click
-        'FB-PT- 186 - Reports: Printer Dialog
+        ' Prints through the printer dialog.
         Try
 
             Me.Cursor = Cursors.WaitCursor
@@ -728,9 +728,7 @@ Public Class PTFormReports
     Private Sub PTFormReports_FormClosing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.FormClosing
         Try
             AxWebBrowser.Stop()
-            '---- FB-PT-268
             RequestTimer.Enabled = False
-            '---- FB-PT-268
         Catch ex As Exception
             mMsgBox.ErrorMsg(ex)
         End Try
@@ -964,7 +962,7 @@ Public Class PTFormReports
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
-    ''' <remarks>Associated to PT-160 FB</remarks>
+    ''' <remarks></remarks>
     Protected Overrides ReadOnly Property DefaultTitle() As String
         Get
             ' In contract-spec mode the title is the toolbar button text instead of the reports
