@@ -155,7 +155,7 @@ Public Class PTInternet
             logStartTime = ProTrader.Main.ptApplication.GetServerTime
             strLogURL = "[URL] "
             If strURL.IndexOf("/servlets") > 1 Then
-                strLogURL &= strURL.Substring(strURL.IndexOf("/servlets") + 10, strURL.IndexOf("?") - (strURL.IndexOf("/servlets") + 10))
+                strLogURL &= strURL.Substring(strURL.IndexOf("/servlets") + 10, If(strURL.IndexOf("?") < 0, strURL.Length, strURL.IndexOf("?")) - (strURL.IndexOf("/servlets") + 10))
             Else
                 strLogURL &= "?parse?"
             End If
@@ -197,10 +197,16 @@ Public Class PTInternet
             Dim result As IAsyncResult = request.BeginGetResponse(AddressOf RespCallback, state)
 
             Do While (state.isComplete = False)
-                Threading.Thread.Sleep(100)
+                If Not state.Done.WaitOne(timeOutInSec * 1000, False) Then
+                    request.Abort()
+                    Throw New System.Net.WebException("Request timed out", System.Net.WebExceptionStatus.Timeout)
+                End If
             Loop
             requestData = state.RequestData.ToString
             ex = state.Ex
+            If TypeOf ex Is System.Net.WebException AndAlso CType(ex, System.Net.WebException).Status = System.Net.WebExceptionStatus.TrustFailure AndAlso Not mIgnoreCertificate Then
+                RaiseEvent OnInvalidCertificate()
+            End If
 
             request = Nothing
             state = Nothing
@@ -211,6 +217,7 @@ Public Class PTInternet
             End If
 
             requestData = ""
+            ex = wex
         Catch ex1 As Exception
             requestData = ""
             ex = ex1
@@ -255,6 +262,7 @@ Public Class PTInternet
                 strURL = myRequestState.URLForLog
                 myRequestState.isComplete = True
                 myRequestState.Ex = ex
+                myRequestState.Done.Set()
             End If
             Models.Application.ApplicationModel.AppMsgBox.LogErrorMsg("RespCallback (" & strURL & ")", ex)
         End Try
@@ -269,6 +277,7 @@ Public Class PTInternet
         Public URLForLog As String = ""
         Public StreamDecode As Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
         Public Ex As Exception = Nothing
+        Public Done As New Threading.ManualResetEvent(False)
 
         Public Sub New()
             BufferRead = New Byte(BUFFER_SIZE) {}
@@ -285,13 +294,14 @@ Public Class PTInternet
                 Dim charBuffer As Char() = New [Char](BUFFER_SIZE) {}
                 Dim len As Integer = myRequestState.StreamDecode.GetChars(myRequestState.BufferRead, 0, read, charBuffer, 0)
                 Dim str As [String] = New [String](charBuffer, 0, len)
-                myRequestState.RequestData.Append(System.Text.Encoding.ASCII.GetString(myRequestState.BufferRead, 0, read))
+                myRequestState.RequestData.Append(str)
                 Dim asynchronousResult As IAsyncResult = responseStream.BeginRead(myRequestState.BufferRead, 0, BUFFER_SIZE, New AsyncCallback(AddressOf ReadCallBack), myRequestState)
                 Return
 
             Else
                 myRequestState.isComplete = True
                 responseStream.Close()
+                myRequestState.Done.Set()
 
 
             End If
@@ -301,7 +311,12 @@ Public Class PTInternet
             If Not myRequestState Is Nothing Then
                 strURL = myRequestState.URLForLog
                 myRequestState.Ex = ex
+                Try
+                    If Not myRequestState.ResponseStream Is Nothing Then myRequestState.ResponseStream.Close()
+                Catch
+                End Try
                 myRequestState.isComplete = True
+                myRequestState.Done.Set()
             End If
             Models.Application.ApplicationModel.AppMsgBox.LogErrorMsg("readcallback (" & strURL & ")", ex)
         End Try
