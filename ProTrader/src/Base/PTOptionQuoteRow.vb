@@ -173,7 +173,7 @@ Public Class PTOptionQuoteRow
 
             If dblStrike = 0 Then
                 blnStatus = False
-            ElseIf CLng(dblStrike * 100000) Mod CLng(dblStrike * 100000) <> 0 Then
+            ElseIf CLng(mStrikeInc * 100000) <> 0 AndAlso CLng(dblStrike * 100000) Mod CLng(mStrikeInc * 100000) <> 0 Then
                 blnStatus = False
             Else
                 ' Replaces the stored quote, which changes what ExpDate and noOfferThisExpiry
@@ -215,7 +215,7 @@ Public Class PTOptionQuoteRow
 
             If dblStrike = 0 Then
                 blnStatus = False
-            ElseIf CLng(dblStrike * 100000) Mod CLng(dblStrike * 100000) <> 0 Then
+            ElseIf CLng(mStrikeInc * 100000) <> 0 AndAlso CLng(dblStrike * 100000) Mod CLng(mStrikeInc * 100000) <> 0 Then
                 blnStatus = False
             Else
                 mOptQuote = GetOptionQuote(optType, dblStrike, expirationDate, Historical, DateHistory)
