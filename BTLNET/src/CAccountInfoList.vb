@@ -13,9 +13,9 @@ Public Class CAccountInfoList
         Else
             srcStream.MoveToContent()
             SyncLock FAccounts.SyncRoot
-                ' Cleared inside the lock, so readers never see a half-old table; a failing record
-                ' still leaves only the records read before it.
-                FAccounts.Clear()
+                ' Replaced inside the lock, so readers never see a half-old table; a failing record
+                ' leaves the current table as it was.
+                Dim loaded As New Hashtable()
 
                 While srcStream.Read
                     Try
@@ -28,10 +28,11 @@ Public Class CAccountInfoList
                                         values.Add(srcStream.Name, srcStream.Value)
                                     End While
                                 Else
-                                    ' Reads to the end of the stream, so every later start
-                                    ' element's text lands in this one dictionary; a repeated
-                                    ' element name makes Add throw.
-                                    While srcStream.Read()
+                                    ' Reads the child elements up to this record's end tag; a
+                                    ' repeated element name makes Add throw.
+                                    Dim recordDepth As Integer = srcStream.Depth
+                                    Dim isEmptyRecord As Boolean = srcStream.IsEmptyElement
+                                    While Not isEmptyRecord AndAlso srcStream.Read() AndAlso Not (srcStream.MoveToContent() = System.Xml.XmlNodeType.EndElement AndAlso srcStream.Depth = recordDepth)
                                         If (srcStream.IsStartElement) Then
                                             values.Add(srcStream.Name, srcStream.ReadString())
                                         End If
@@ -42,13 +43,18 @@ Public Class CAccountInfoList
                                 ' Keyed by PersonNumber: a later record with the same number
                                 ' replaces the earlier one, and a record without one is stored
                                 ' under 0.
-                                FAccounts(info.PersonNumber) = info
+                                loaded(info.PersonNumber) = info
                             End If
                         End If
                     Catch ex As Exception
                         Throw New Exception("Error in reading customers", ex)
                     End Try
                 End While
+
+                FAccounts.Clear()
+                For Each entry As DictionaryEntry In loaded
+                    FAccounts(entry.Key) = entry.Value
+                Next
             End SyncLock
         End If
 

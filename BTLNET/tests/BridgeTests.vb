@@ -55,6 +55,18 @@ Public Class BridgeTests
     End Sub
 
     <Fact>
+    Public Sub CustomerList_FromElementRecords_DealersWithoutAnOffice_PersonsOfTheOfficeGiven()
+        Dim bt As IBridgeTrader = NewBridgeTrader(New TestConnector())
+        Dim record As String = "<AccountInfo>" & vbLf & "  <PersonType>{0}</PersonType>" & vbLf & "  <PersonNumber>{1}</PersonNumber>" & vbLf &
+            "  <OfficeNumber>0</OfficeNumber>" & vbLf & "</AccountInfo>" & vbLf
+
+        Assert.True(bt.RemotingClient.LoadAccountInfo("<accounts>" & vbLf & String.Format(record, 2, 200) & String.Format(record, 1, 1001) & "</accounts>"))
+
+        Assert.Equal({"200"}, bt.CustomerList(""))
+        Assert.Equal({"1001"}, bt.CustomerList("0"))
+    End Sub
+
+    <Fact>
     Public Sub Errors_CoverageNotOffered_PersonUnreadable()
         Dim connector As New TestConnector With {.LoginAnswer = LoginAnswer("S123456789", UserInfo, PageLayout), .ReportsAnswer = ReportList}
         Dim bt As IBridgeTrader = NewBridgeTrader(connector)
