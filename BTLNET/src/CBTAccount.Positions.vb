@@ -221,6 +221,9 @@ Partial Public Class CBTAccount
         Catch excpt As Exception
             Throw New Exception("GetUnsettledTxns()", excpt)
         End Try
+        If res Is Nothing Then
+            Return New ArrayList()
+        End If
         Return ArrayList.Adapter(res)
     End Function
 
