@@ -163,7 +163,7 @@ Partial Public Class CBTAccount
                         ' volatility. When fixed margin is used, opening sells and closing buys
                         ' skip it as well, because And binds tighter than Or.
                         If position.isSpot Or (position.isOpen And position.isSell Or position.isClose And position.isBuy) And useFixedMargin Then
-                            If position.isSpot Then underlyingPrice = basis
+                            underlyingPrice = basis
                             volatility = 0
                         Else
                             forwardRate = 0
@@ -277,7 +277,7 @@ Partial Public Class CBTAccount
                         ' volatility.
                         If scenarioVolatility <= 0 Then scenarioVolatility = 0.00001
 
-                        If position.isSpot Then
+                        If position.isSpot OrElse data.Quote Is Nothing Then
                             scenarioUnderlying = scenarioPrice
                         Else
                             CType(data.Quote, COptionQuote).OverrideUnderlyingValue = scenarioPrice
