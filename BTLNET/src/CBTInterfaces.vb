@@ -62,7 +62,11 @@ Public Class CBTAccounts
     ''' </summary>
     Public Function GetOpenPosition(ByVal orderNumber As String) As BridgeTraderInterfaces.IBTOpenPosition Implements BridgeTraderInterfaces.IBTAccounts.GetOpenPosition
         Dim Result As IBTOpenPosition = Nothing
-        For Each btaccount As IBTAccount In Me.thisbtaccounts.Values
+        Dim accounts As List(Of CBTAccount)
+        SyncLock CType(thisbtaccounts, ICollection).SyncRoot
+            accounts = New List(Of CBTAccount)(Me.thisbtaccounts.Values)
+        End SyncLock
+        For Each btaccount As IBTAccount In accounts
             If btaccount.OpenPosition(Long.Parse(orderNumber)) IsNot Nothing Then
                 Result = btaccount.OpenPosition(Long.Parse(orderNumber))
                 Exit For
@@ -87,7 +91,7 @@ Public Class CBTPerson
 
     ''' <summary>
     ''' The document is replaced before parsing, so a failed load does not keep the previous
-    ''' session. XML that fails to parse, or whose first top-level node has no children, raises the
+    ''' session. XML that fails to parse, or whose root element has no children, raises the
     ''' session XML error.
     ''' </summary>
     Friend Sub SetSessionXML(ByVal s As String)
@@ -95,7 +99,7 @@ Public Class CBTPerson
         Try
             myXmlDoc = New System.Xml.XmlDocument
             myXmlDoc.LoadXml(s)
-            If myXmlDoc.ChildNodes(0).ChildNodes.Count = 0 Then
+            If myXmlDoc.DocumentElement.ChildNodes.Count = 0 Then
                 hasError = True
             End If
         Catch
