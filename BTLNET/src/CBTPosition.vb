@@ -115,7 +115,7 @@ Imports BridgeTraderInterfaces
         End Set
     End Property
     Private Function SpecificCommission() As Double
-        Dim mv As Integer = Me.m_btl.RemotingClient.Configuration().GetConfigurationInt(1, Me.Product, cfg_name_default_commission_method, cfg_SpecificCommissionMode_perQty, 0)
+        Dim mv As Integer = Me.m_btl.RemotingClient.Configuration().GetConfigurationInt(Me.AccountNumber, Me.Product, cfg_name_default_commission_method, cfg_SpecificCommissionMode_perQty, 0)
         Dim dblGeneralCommission As Double = Me.m_btl.RemotingClient.Configuration().GetConfigurationDouble(Me.AccountNumber, Me.Product, cfg_name_commission, cfg_default_commission_per_qty, 0)
         Dim dblCommission As Double = 0
         ' Mode 1 charges only opening orders, mode 2 charges opening and closing orders, and any
@@ -635,7 +635,7 @@ Imports BridgeTraderInterfaces
         Me.AccountNumber = OpenPosition.AccountNumber
         ' Only a positive override counts here, while an open order accepts any value.
         If (OrderClose.CommissionOverride.GetValueOrDefault > 0.0) Then
-            Me.Fees = Val(OrderClose.CommissionOverride)
+            Me.ComissionPerQty = Val(OrderClose.CommissionOverride)
             Me.m_blnCommissionOverride = True
         End If
         Me.Product = OpenPosition.Product
@@ -686,7 +686,7 @@ Imports BridgeTraderInterfaces
         dblCmsnOverride = OpenOrder.CommissionOverride
         ' Any override value, including 0, marks the commission as overridden.
         If (dblCmsnOverride.HasValue) Then
-            Me.Fees = OpenOrder.CommissionOverride.GetValueOrDefault
+            Me.ComissionPerQty = OpenOrder.CommissionOverride.GetValueOrDefault
             Me.m_blnCommissionOverride = True
         End If
         Me.Product = ProductName

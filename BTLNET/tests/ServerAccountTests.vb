@@ -102,6 +102,21 @@ Public Class ServerAccountTests
     End Sub
 
     <Fact>
+    Public Sub OpenOrderEstimate_ChargesTheCommissionOverrideBesideTheConfiguredCommission()
+        Dim bt As IBridgeTrader = StandInServer.Login("trader", "trader1")
+        bt.ConfigureFxBRemote()
+        WaitFor(Function() bt.RemotingClient.Configuration().GetConfigurationString(1001, "EURUSD", "COMMISSION", "DEFAULT_PER_QTY", "") = "5")
+        Dim order As IOrderOpen = Spot("1001", "EURUSD", 2)
+        order.CommissionOverride = 0.5
+        Dim estimate As New CBTOpenPosition()
+
+        estimate.ImportOpenOrder(order, bt, Date.UtcNow, 1, "USD", 100000, 0)
+
+        ' Commission method 1 charges an opening order the configured 5 a lot on top of the override.
+        Assert.Equal(11.0, estimate.Fees)
+    End Sub
+
+    <Fact>
     Public Sub Quotes_AreAnsweredWithPrices_ACancelledQuoteWithItsStatus()
         Dim bt As IBridgeTrader = StandInServer.Login("trader", "trader1")
         Dim quoted As QuoteResponseEventArgs = Nothing, status As QuoteRequestStatusEventArgs = Nothing
