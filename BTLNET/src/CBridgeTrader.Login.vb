@@ -285,7 +285,7 @@ Partial Public Class CBridgeTrader
                     ' SortedList.Add throws ArgumentException if the same PersonNumber appears
                     ' twice.
                     l.Add(i.PersonNumber, i.PersonNumber)
-                ElseIf (i.OfficeNumber = inumeric AndAlso i.PersonType = 1) Then
+                ElseIf (Not String.IsNullOrEmpty(OfficeNumber) AndAlso i.OfficeNumber = inumeric AndAlso i.PersonType = 1) Then
                     l.Add(i.PersonNumber, i.PersonNumber)
                 End If
             End While
