@@ -113,6 +113,9 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
         Do While Not state.Completed And Now().Subtract(requestStart).TotalMilliseconds <= lngTimeout_ms
             System.Threading.Thread.Sleep(5)
         Loop
+        If Not state.Completed Then
+            request.Abort()
+        End If
 
         Try
             ' If no body was stored, ToString throws here. An error is raised only when the
@@ -181,6 +184,7 @@ Partial Public Class CBridgeTrader : Implements BridgeTraderInterfaces.IBridgeTr
                     ' is ignored, and objStatusCode keeps its earlier value.
                     Dim errorResponse As HttpWebResponse = DirectCast(DirectCast(ex, WebException).Response, HttpWebResponse)
                     state.objStatusCode = errorResponse.StatusCode
+                    errorResponse.Close()
                 Catch innerEx As Exception
                 End Try
             End If
