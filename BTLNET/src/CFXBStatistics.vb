@@ -128,7 +128,7 @@ Public Class CFXBStats
             If sessionEnd Then
                 ' The session-end stat is added inside the same lock, so it goes into this
                 ' serialization and is cleared with the rest.
-                _stats.Add(New CFXBStatSession(_trader, False))
+                If _trader IsNot Nothing Then _stats.Add(New CFXBStatSession(_trader, False)) Else _stats.Add(New CFXBStatSession(_identity, False))
             End If
 
             Return SerializeCore(True)
