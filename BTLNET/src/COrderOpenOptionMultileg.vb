@@ -291,16 +291,18 @@ Public Class COrderOpenOptionMultileg
         Dim cntExecuted, cntTotal As Integer
         Dim Returns As Boolean = False
 
-        ' Count is read once, so a leg added while the loop runs is not checked.
-        cntTotal = Count - 1
-        cntExecuted = 0
+        ' Count is read once while SyncRoot is held, so no leg is added or removed while the loop runs.
+        SyncLock SyncRoot
+            cntTotal = Count - 1
+            cntExecuted = 0
 
-        While cntExecuted <= cntTotal
-            If Not Item(cntExecuted).ExecutionResult Is Nothing Then
-                Returns = True
-            End If
-            cntExecuted += 1
-        End While
+            While cntExecuted <= cntTotal
+                If Not Item(cntExecuted).ExecutionResult Is Nothing Then
+                    Returns = True
+                End If
+                cntExecuted += 1
+            End While
+        End SyncLock
         Return Returns
     End Function
 
