@@ -37,7 +37,7 @@ Imports BridgeTraderInterfaces
      Private _buyIndicator As BridgeTraderBuyIndicator = BridgeTraderBuyIndicator.Buy
      <JsonRequired(), DataMember(Name:="qty")> _
      Private _quantity As Integer
-     <JsonRequired(), DataMember(Name:="requested_price", EmitDefaultValue:=False)> _
+     <DataMember(Name:="requested_price", EmitDefaultValue:=False)> _
    Private _requestedPrice As Double?
    <DataMember(Name:="results", EmitDefaultValue:=False)> _
     Private _executionResult As COrderResult
