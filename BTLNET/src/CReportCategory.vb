@@ -24,10 +24,12 @@ Public Class CReportCatCol
     Dim dlg As RafraichirDeleg
     Dim ar As IAsyncResult
     Friend Sub AttendreRafraichirAsync()
-        If Not ar Is Nothing Then
-            If Not ar.IsCompleted Then
+        Dim d As RafraichirDeleg = dlg
+        Dim a As IAsyncResult = ar
+        If Not a Is Nothing AndAlso Not d Is Nothing Then
+            If Not a.IsCompleted Then
                 ' EndInvoke blocks until Rafraichir has finished.
-                dlg.EndInvoke(CType(ar.AsyncState, BridgeTraderInterfaces.IBridgeTrader), ar)
+                d.EndInvoke(CType(a.AsyncState, BridgeTraderInterfaces.IBridgeTrader), a)
             End If
         End If
     End Sub
@@ -79,6 +81,7 @@ Public Class CReportCatCol
                 rc = Nothing
             Next
         Catch ex As Exception
+            CType(bt, CBridgeTrader).ElsymLog(ex.ToString(), LogLevel.Important, False)
         End Try
     End Sub
     ''' <summary>
