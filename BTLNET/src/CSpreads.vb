@@ -79,8 +79,8 @@ Public Class CSpreads
             ' No resolver, so external entities and DTDs are not fetched.
             b.XmlResolver = Nothing
             b.LoadXml(s)
-            ' Node 0 must be the root element. A leading XML declaration would be node 0 instead.
-            For Each i As XmlNode In b.ChildNodes(0).ChildNodes
+            ' The root element is read directly, so a leading XML declaration is passed over.
+            For Each i As XmlNode In b.DocumentElement.ChildNodes
                 Dim iMarketPlace As Integer = 0
                 Dim sSymbol As String = ""
                 If i.Name = "Spread" Then
@@ -100,6 +100,7 @@ Public Class CSpreads
                     iMarketPlace = CInt(GetNodeText(i, "MarketPlace", "0"))
                     sSymbol = GetNodeText(i, "Symbol", "")
                     For Each j As XmlNode In i.ChildNodes
+                        If j.Name = "MarketPlace" OrElse j.Name = "Symbol" Then Continue For
                         Dim d As New spSpread
                         With d
                             d.sAccountNumber = GetNodeText(j, "AccountNumber", "")
