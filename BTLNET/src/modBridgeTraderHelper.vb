@@ -566,10 +566,10 @@ Public Module modBridgeTraderHelper
 
     Friend Function PositionTypeToTimeInForce(pt As BridgeTraderInterfaces.BridgeTraderPositionType) As BridgeTraderInterfaces.BridgeTraderTimeInForce
         Select Case pt
-            Case 1 : Return BridgeTraderInterfaces.BridgeTraderTimeInForce.BT_TIMEINFORCE_DAY
+            Case 1, 10 : Return BridgeTraderInterfaces.BridgeTraderTimeInForce.BT_TIMEINFORCE_DAY
             Case 2, 4, 9 : Return BridgeTraderInterfaces.BridgeTraderTimeInForce.BT_TIMEINFORCE_IOC
             Case 11, 3, 5 : Return BridgeTraderInterfaces.BridgeTraderTimeInForce.BT_TIMEINFORCE_OPG
-            Case 6, 10 : Return BridgeTraderInterfaces.BridgeTraderTimeInForce.BT_TIMEINFORCE_MOC
+            Case 6 : Return BridgeTraderInterfaces.BridgeTraderTimeInForce.BT_TIMEINFORCE_MOC
             Case 7, 8, 12 : Return BridgeTraderInterfaces.BridgeTraderTimeInForce.BT_TIMEINFORCE_GTC
         End Select
     End Function

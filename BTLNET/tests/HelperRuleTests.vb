@@ -6,6 +6,7 @@ Public Class HelperRuleTests
     <InlineData("6", BridgeTraderOrderType.Stop, BridgeTraderTimeInForce.gtw)>
     <InlineData("4", BridgeTraderOrderType.Limit, BridgeTraderTimeInForce.eod)>
     <InlineData("8", BridgeTraderOrderType.exercise, BridgeTraderTimeInForce.gtc)>
+    <InlineData("9", BridgeTraderOrderType.exercise, BridgeTraderTimeInForce.market)>
     Public Sub PositionType_MapsToOrderTypeAndTimeInForce_AndBack(ByVal tradeType As String, ByVal orderType As BridgeTraderOrderType, ByVal timeInForce As BridgeTraderTimeInForce)
         Dim row As New CBTPosition With {.trade_type = tradeType}
 
