@@ -103,9 +103,9 @@ Partial Public Class CCompanyPrices
 
                 If (feedId >= OptionFeedInfo.BTLP_FEEDID_MULTIPLIER) Then
 
-                    ' "/" is floating-point division and CInt rounds to nearest, ties to even: 2.5
-                    ' times the multiplier gives 2, 2.6 times gives 3.
-                    baseIndex = CInt(feedId / OptionFeedInfo.BTLP_FEEDID_MULTIPLIER)
+                    ' "\" is integer division and discards the remainder: 2.5 and 2.6
+                    ' times the multiplier both give 2.
+                    baseIndex = feedId \ OptionFeedInfo.BTLP_FEEDID_MULTIPLIER
 
                     configValue = GetConfigurationString(account, symbolValue, "", baseIndex.ToString(), "", #9/9/9999#)
 
