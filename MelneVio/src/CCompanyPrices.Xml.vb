@@ -131,7 +131,7 @@ Partial Public Class CCompanyPrices
     End Sub
 
     ''' <summary>
-    ''' Only the first top-level node of the document is imported. Empty or Nothing xml still calls
+    ''' Only the root element of the document is imported. Empty or Nothing xml still calls
     ''' ImportNode with Nothing, which changes nothing.
     ''' </summary>
     Private Sub ImportXmlCore(ByVal xml As String, ByVal replaceAll As Boolean)
@@ -142,7 +142,7 @@ Partial Public Class CCompanyPrices
         If Len(xml) > 0 Then
             vDoc.LoadXml(xml)
             If vDoc.ChildNodes.Count > 0 Then
-                vNodes = vDoc.ChildNodes(0)
+                vNodes = vDoc.DocumentElement
             End If
         End If
         ImportNode(vNodes, replaceAll)
