@@ -573,8 +573,10 @@ Public Class CFXCalendar
   ''' data reloads.
   ''' </summary>
   Private Sub ClearCaches() Handles m_days.DaysReloaded
-    Me.m_expiryCache.Clear()
-    Me.m_dteCache.Clear()
+    SyncLock Me.m_lock
+      Me.m_expiryCache.Clear()
+      Me.m_dteCache.Clear()
+    End SyncLock
   End Sub
 
   Private Class TenorKey
