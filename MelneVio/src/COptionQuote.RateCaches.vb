@@ -42,9 +42,9 @@ Partial Public Class COptionQuote
             Dim primary As New IRValues(first.Domestic, second.Foreign)
             secondary = Nothing
             tertiary = Nothing
-            ' Secondary and tertiary stay Nothing unless at least one input carries both, so
+            ' Secondary and tertiary stay Nothing unless both inputs carry both, so
             ' the result has either all three levels or only the primary one.
-            If (first.SecondaryValues IsNot Nothing AndAlso first.TertiaryValues IsNot Nothing) Or (second.SecondaryValues IsNot Nothing AndAlso second.TertiaryValues IsNot Nothing) Then
+            If (first.SecondaryValues IsNot Nothing AndAlso first.TertiaryValues IsNot Nothing) AndAlso (second.SecondaryValues IsNot Nothing AndAlso second.TertiaryValues IsNot Nothing) Then
                 secondary = New IRValues(first.SecondaryValues.Domestic, second.SecondaryValues.Foreign)
                 tertiary = New IRValues(first.TertiaryValues.Domestic, second.TertiaryValues.Foreign)
             End If
