@@ -121,7 +121,7 @@ Partial Public Class COptionQuote
                 ' The quote counts as unchanged only if the offset model date is later than the
                 ' option date, there are no overrides, and the feed's setting time equals the
                 ' settings' ValueDate.
-                If modelDate.AddMilliseconds(nrOfSecondsToAdd) > quote.GetDateOfOption(False) Then
+                If modelDate.AddSeconds(nrOfSecondsToAdd) > quote.GetDateOfOption(False) Then
                     If Not quote.HasAnyOverride() AndAlso quote._companyPrices2.GetSettingTime(Me.feedInfoUsed(Me.priceTypeForSort)) = Me.PricingSettings.ValueDate Then
                         willChange = False
                     End If
