@@ -72,6 +72,8 @@ Partial Public Class COptionQuote
             End If
             If Not y.settingsDateStale AndAlso Not x.volatility.Status = genericStatus.Success AndAlso y.volatility.Status = genericStatus.Success Then
                 Return 1
+            ElseIf Not x.settingsDateStale AndAlso x.volatility.Status = genericStatus.Success AndAlso Not y.volatility.Status = genericStatus.Success Then
+                Return -1
             End If
             If x.deltaStatus = genericStatus.Success And Not y.deltaStatus = genericStatus.Success Then
                 Return -1
