@@ -199,7 +199,7 @@ Partial Public Class COptionQuote
             ' explicitly. With no settings and no text value, the result is midnight.
             If (Me._cachedTimeSpan.HasValue = False) Then
                 Dim settings As IPricesSettings = Me.lookupModel0Cache
-                If Not Me._cutTimeSettings.TextValue Is Nothing Then
+                If Not Me._cutTimeSettings.TextValue Is Nothing AndAlso Not settings Is Nothing Then
                     Return settings.ExpirationDate.TimeOfDay
                 End If
                 If Not settings Is Nothing Then
