@@ -67,7 +67,7 @@ Partial Public Class COptionQuote
         ' A zero near weight would make the blended value zero, so 0.1 is used in its place.
         If nearWeight = 0 Then nearWeight = 0.1
 
-        _weightedSpotVolatility2 = (volatilities(0) * Math.Sqrt(farDay.calendar / valueDay.daysInYear))
+        _weightedSpotVolatility2 = (volatilities(1) * Math.Sqrt(farDay.calendar / valueDay.daysInYear))
         _weightedSpotVolatility1 = _
             nearWeight * days / (nearWeight * days + farDay.volweight) * _weightedSpotVolatility2 / _
             Math.Sqrt(days / valueDay.daysInYear)
