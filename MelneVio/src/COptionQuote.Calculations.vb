@@ -53,7 +53,7 @@ Partial Public Class COptionQuote
 
         ' The whole expression is divided by daysInYear, so the result is the change per single
         ' day.
-        Return (sign * (foreignRate * foreignDiscount * spot * NormalCdf(sign * d1) - domesticRate * domesticDiscount * strike * NormalCdf(sign * d2)) - foreignDiscount * spot * volatility * NormalPdf(d1) / (2 * Sqrt(yearFraction))) / daysInYear
+        Return (sign * (foreignRate * foreignDiscount * spot * NormalCdf(sign * d1) - domesticRate * domesticDiscount * strike * NormalCdf(sign * d2)) - If(yearFraction > 0, foreignDiscount * spot * volatility * NormalPdf(d1) / (2 * Sqrt(yearFraction)), 0.0)) / daysInYear
     End Function
 
     ''' <summary>
