@@ -94,7 +94,13 @@ Partial Public Class COptionQuote
 
     Default Public ReadOnly Property EntryDateUsed(ByVal PriceType As PriceValueTypes) As Date
         Get
-            Return GetAccountOptionData(PriceType).settingsDate
+            Dim ad As accountOptionDataCache = GetAccountOptionData(PriceType)
+
+            If ad Is Nothing Then
+                Return Nothing
+            End If
+
+            Return ad.settingsDate
         End Get
     End Property
 
@@ -169,7 +175,9 @@ Partial Public Class COptionQuote
 
             Dim x As Object = OverrideMaxTradeableSettingsAgeMilliseconds
 
-            If x Is Nothing Then
+            If x Is Nothing AndAlso _companyPrices2 Is Nothing Then
+                rr = Double.MaxValue
+            ElseIf x Is Nothing Then
                 ' With no configured value the default is Double.MaxValue, which puts no age limit
                 ' in place.
                 rr = _companyPrices2.GetConfigurationDouble("OQT_MAX_MS", "", Double.MaxValue, #9/9/9999#)
@@ -312,11 +320,19 @@ Partial Public Class COptionQuote
     Private Function GetForwardRate(ByVal priceType As PriceValueTypes) As Double
         Dim ad As accountOptionDataCache = GetAccountOptionData(priceType)
 
+        If ad Is Nothing Then
+            Return Nothing
+        End If
+
         Return ad.ForwardRate
     End Function
 
     Private Function GetForwardIntrinsicValue(ByVal priceType As PriceValueTypes) As Double
         Dim ad As accountOptionDataCache = GetAccountOptionData(priceType)
+
+        If ad Is Nothing Then
+            Return Nothing
+        End If
 
         Return ad.ForwardIntrinsicValue
 
@@ -324,6 +340,10 @@ Partial Public Class COptionQuote
 
     Private Function GetSpotIntrinsicValue(ByVal priceType As PriceValueTypes) As Double
         Dim ad As accountOptionDataCache = GetAccountOptionData(priceType)
+
+        If ad Is Nothing Then
+            Return Nothing
+        End If
 
         Return ad.SpotIntrinsicValue
 
