@@ -222,9 +222,11 @@ Public Class COptionQuoteRange
 
     Public Property ExpirationDate As Date Implements IOptionQuoteRange.ExpirationDate
         Get
-            ' Index 1 is the first generated strike but the second entry of a delta or strike
-            ' list. An unavailable quote gives Date.MinValue.
-            Dim O As IOptionQuote = Me.Item(1)
+            ' Index 1 is the first generated strike, while a delta or strike list starts at
+            ' index 0. An unavailable quote gives Date.MinValue.
+            Dim FirstIndex As Integer = 1
+            If (Me.m_Deltas IsNot Nothing AndAlso Me.m_Deltas.Length <> 0) OrElse (Me.m_Strikes IsNot Nothing AndAlso Me.m_Strikes.Length <> 0) Then FirstIndex = 0
+            Dim O As IOptionQuote = Me.Item(FirstIndex)
             If O Is Nothing Then Return Nothing Else Return O.ExpirationDate
         End Get
         Set(value As Date)
@@ -285,7 +287,7 @@ Public Class COptionQuoteRange
                 OQP.CalculateAllPriceTypes = Me.m_CalculateAllPriceTypes
                 OQP.CacheTimeout_ms = Me.CacheTimeout_ms
                 OQP.Delta = Delta
-                OQP.SetStrikeFromDelta(Delta)
+                If Me.m_SetStrikeFromDelta Then OQP.SetStrikeFromDelta(Delta)
                 CType(OQP, COptionQuote).OverrideUnderlyingValue = Me.OverrideUnderlying
                 CType(OQP, COptionQuote).OverrideDateOfOption = Me.OverrideDateOfOption
             Catch ex As Exception
@@ -306,7 +308,7 @@ Public Class COptionQuoteRange
 
     Public Property CalculateAllPriceTypes As Boolean Implements IOptionQuoteRange.CalculateAllPriceTypes
         Get
-            Return False
+            Return Me.m_CalculateAllPriceTypes
         End Get
         Set(value As Boolean)
             'we have a special rule. We are always calculating all instrument types.
