@@ -15,15 +15,15 @@ Partial Public Class COptionQuote
                     rVal = "Filtered out"
                 ElseIf settingsDateStale Then
                     rVal = "Settings date is stale"
-                ElseIf volatility.Status = COptionQuote.genericStatus.InvalidInterpolationData Then
+                ElseIf Not volatility Is Nothing AndAlso volatility.Status = COptionQuote.genericStatus.InvalidInterpolationData Then
                     rVal = "Invalid interpolation data"
-                ElseIf volatility.Status = COptionQuote.genericStatus.OutOfRange Then
+                ElseIf Not volatility Is Nothing AndAlso volatility.Status = COptionQuote.genericStatus.OutOfRange Then
                     rVal = "Volatility out of range"
                 ElseIf dteStatus <> COptionQuote.genericStatus.Success Then
                     rVal = "Days to expiry unavailable"
                 ElseIf deltaStatus <> COptionQuote.genericStatus.Success Then
                     rVal = "Delta unavailable"
-                ElseIf volatility.Status <> COptionQuote.genericStatus.Success Then
+                ElseIf volatility Is Nothing OrElse volatility.Status <> COptionQuote.genericStatus.Success Then
                     rVal = "Volatility unavailable"
                 ElseIf strikeStatus <> COptionQuote.genericStatus.Success Then
                     rVal = "Strike unavailable"
@@ -142,7 +142,9 @@ Partial Public Class COptionQuote
             End If
             SetXmlAttribute(xNode, kStrikePriceNodeName, Strike)
             SetXmlAttribute(xNode, kStrikePriceStatusNodeName, strikeStatus.ToString)
-            SetXmlAttribute(xNode, kStrikeCustomRoundingNodeNAme, settings.Maturity.ToString(standardRateDecPlaces))
+            If Not settings Is Nothing Then
+                SetXmlAttribute(xNode, kStrikeCustomRoundingNodeNAme, settings.Maturity.ToString(standardRateDecPlaces))
+            End If
             ' A zero premium input is treated as absent and not written.
             If PremiumInput <> 0 Then
                 SetXmlAttribute(xNode, kPremiumInputNodeName, PremiumInput)
