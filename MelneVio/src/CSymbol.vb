@@ -323,9 +323,9 @@ Public Class CSymbol
             oXMLDoc.XmlResolver = Nothing
             oXMLDoc.LoadXml(Xml)
 
-            If oXMLDoc.ChildNodes.Count > 0 OrElse oXMLDoc.ChildNodes(0).Attributes.Count > 0 Then
-                'Root node je první node
-                oXMLNode = oXMLDoc.ChildNodes(0)
+            If oXMLDoc.DocumentElement IsNot Nothing Then
+                'Root node je DocumentElement
+                oXMLNode = oXMLDoc.DocumentElement
             End If
 
             ' If oXMLNode is still Nothing, ReadXmlNode clears the fields and then exits.
@@ -528,10 +528,9 @@ Public Class CSymbol
                     Case XML_ATTR_PROCESS_SOURCE_IDS
                         ' Splitting "" gives one empty string, so Count becomes 1 rather than 0.
                         Dim str() As String = a.Value.Split(","c)
-                        ' The adapter wraps the fixed-size split array, so Add or Remove on the
-                        ' resulting list throws NotSupportedException. Setting items in place
-                        ' still works.
-                        mvarProcessSourceIDs = ArrayList.Adapter(str)
+                        ' The split items are copied into a new list, so Add and Remove work on
+                        ' the resulting list.
+                        mvarProcessSourceIDs = New ArrayList(str)
                 End Select
             Next
         Else
@@ -574,9 +573,9 @@ Public Class CSymbol
                         Me.BaseCurrency = x.InnerText
                     Case XML_ELEM_PROCESS_SOURCE_IDS
                         Dim str() As String = x.InnerText.Split(","c)
-                        ' This has the same wrapping behavior as the attribute branch: the list is
-                        ' fixed-size and all of its items are strings.
-                        mvarProcessSourceIDs = ArrayList.Adapter(str)
+                        ' This builds the list the same way as the attribute branch: the list can
+                        ' grow and all of its items are strings.
+                        mvarProcessSourceIDs = New ArrayList(str)
                 End Select
             Next
         End If
