@@ -87,11 +87,12 @@ Public Class CSymbolCollection
             xmldoc.XmlResolver = Nothing
             xmldoc.LoadXml(Xml)
             If xmldoc.ChildNodes.Count > 0 Then
-                root = xmldoc.ChildNodes(0)
+                root = xmldoc.DocumentElement
             End If
 
             ' The import replaces all three collections and discards the earlier symbols. An empty
             ' string leaves them unchanged.
+            SyncLock mThisLock
             mcolSymbols = New ArrayList
             mcolSymbols.Add(Nothing)
             mcolSymHash = New Hashtable
@@ -105,6 +106,7 @@ Public Class CSymbolCollection
                 ISymbolCollection_Add(Sym)
                 i = i + 1
             Loop
+            End SyncLock
         End If
 
     End Sub
@@ -113,7 +115,8 @@ Public Class CSymbolCollection
         Get
             SyncLock mThisLock
                 ' An unknown key returns Nothing rather than raising an error.
-                ISymbolCollection_Item = mcolSymHash(ResolveSymbolKey(Index))
+                Dim tKey As String = ResolveSymbolKey(Index)
+                If tKey IsNot Nothing Then ISymbolCollection_Item = mcolSymHash(tKey)
             End SyncLock
         End Get
     End Property
@@ -121,7 +124,8 @@ Public Class CSymbolCollection
     Private Function ISymbolCollection_Contains(ByVal Index As Object) As Boolean Implements IxroLor.ISymbolCollection.Contains
         Dim tSym As IxroLor.ISymbol
         SyncLock mThisLock
-            tSym = mcolSymHash.Item(ResolveSymbolKey(Index))
+            Dim tKey As String = ResolveSymbolKey(Index)
+            If tKey IsNot Nothing Then tSym = mcolSymHash.Item(tKey)
             If tSym Is Nothing Then
                 ISymbolCollection_Contains = False
             Else
