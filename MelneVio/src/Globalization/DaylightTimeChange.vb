@@ -72,7 +72,7 @@ Namespace Globalization
 
                 ' while we are past the _month, the _dayOfWeekIndex-th dayOfWeek in the _month does not exist,
                 ' so we subtract one week from current date
-                While d.Month > Me._month
+                While d.Month <> Me._month
                     d = d.AddDays(CDbl(-1 * NUM_DAYS_IN_WEEK))
                 End While
                 ' Time is added after the week steps, so the loop compares dates only.
