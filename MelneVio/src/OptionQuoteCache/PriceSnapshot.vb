@@ -72,15 +72,20 @@ Namespace Global.OptionQuoteCache
         End Sub
 
         ''' <summary>
-        ''' The dictionaries are replaced directly rather than through the setters. Clearing the
-        ''' prices here therefore advances no revision and leaves _next alone; only the property
-        ''' sets do that, and only when their values differ.
+        ''' The dictionaries are replaced directly rather than through the setters. Clearing prices
+        ''' or modifiers that held entries advances both revisions and drops _next; the other fields
+        ''' do that only through their property sets, and only when their values differ.
         ''' </summary>
         Private Sub Initialize()
             SyncLock Me.objectLock
                 Identifier = ""
                 Tag = ""
                 Source = ""
+                If _prices IsNot Nothing AndAlso (_prices.Count > 0 OrElse _adjustments.Count > 0) Then
+                    _next = Nothing
+                    AdjustmentsChanged()
+                    CacheCleared()
+                End If
                 _prices = New Dictionary(Of PriceValueTypes, Double)
                 _adjustments = New Dictionary(Of PriceModifierTypes, Double)
                 ' The OLE zero date marks an unset date, and BuildXmlNode leaves out any date
