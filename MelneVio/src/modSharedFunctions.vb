@@ -28,7 +28,7 @@ Public Module modSharedFunctions
 
     Friend Sub SetXmlAttribute(ByRef x As XmlNode, ByVal attributeName As String, ByVal attributeValue As Object)
         Dim xd As XmlDocument
-        xd = New XmlDocument
+        xd = x.OwnerDocument
         Dim attr As XmlAttribute
         attr = xd.CreateAttribute(attributeName)
         attr.Value = attributeValue
@@ -341,6 +341,7 @@ Public Module modSharedFunctions
                     saveCache = False
                 ElseIf dateAddedsecondsZero < currentCacheData.validDate Then
                     currentCacheData = Nothing
+                    saveCache = False
                 End If
             End If
             If Not currentCacheData Is Nothing Or saveCache Then
