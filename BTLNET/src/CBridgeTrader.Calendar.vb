@@ -293,9 +293,9 @@ Partial Public Class CBridgeTrader
             Dim aLanguageItem As System.Xml.XmlNode
 
 
-            ' Each child of the first root node becomes one locale. If there are none,
+            ' Each child of the root element becomes one locale. If there are none,
             ' m_bridgeTraderLocales keeps its previous contents.
-            For Each aLanguageItem In oLocaleF.ChildNodes(0).ChildNodes
+            For Each aLanguageItem In oLocaleF.DocumentElement.ChildNodes
                 If ii = 0 Then
                     ReDim m_bridgeTraderLocales(0)
                 Else

@@ -133,7 +133,7 @@ Partial Public Class CBridgeTrader
 
             Try
                 WriteLog("   user info", ElsymLogger.LogLevel.Info, False)
-                i_node = m_xBTDom.ChildNodes(0).ChildNodes(0)
+                i_node = m_xBTDom.DocumentElement.ChildNodes(0)
                 userinfo = GetNodeText(i_node, "user_info", "")
                 userinfo = System.Web.HttpUtility.HtmlDecode(userinfo)
                 SetUserInfo(userinfo)
@@ -143,7 +143,7 @@ Partial Public Class CBridgeTrader
 
             Try
                 WriteLog("   page layout", ElsymLogger.LogLevel.Info, False)
-                i_node = m_xBTDom.ChildNodes(0).ChildNodes(0)
+                i_node = m_xBTDom.DocumentElement.ChildNodes(0)
                 pagelayoutdef = GetNodeText(i_node, "page_layout_def", "")
                 pagelayoutdef = System.Web.HttpUtility.HtmlDecode(pagelayoutdef)
                 SetPageLayout(pagelayoutdef)

@@ -14,11 +14,11 @@ Public Class CLiquidityProviders : Implements ILiquidityProviders
         xmlDoc.LoadXml(xml)
 
         SyncLock _providers.SyncRoot
-            For iz As Integer = 0 To xmlDoc.ChildNodes(0).ChildNodes.Count - 1
+            For iz As Integer = 0 To xmlDoc.DocumentElement.ChildNodes.Count - 1
                 ' A row with a missing element or non-numeric text is skipped without notice, and
                 ' the remaining rows still load.
                 Try
-                    Dim lpNode = xmlDoc.ChildNodes(0).ChildNodes(iz)
+                    Dim lpNode = xmlDoc.DocumentElement.ChildNodes(iz)
 
                     With lpRow
                         .lpID = CInt(lpNode.SelectSingleNode("lpID").InnerText)

@@ -55,9 +55,9 @@ Public Class CReportCatCol
         Dim rc As CReportCategory = Nothing
         Try
             xd.LoadXml(xml)
-            ' Only the children of the document's first node are read, one report per node,
-            ' grouped by the group attribute.
-            For Each XN As XmlNode In xd.ChildNodes(0).ChildNodes
+            ' Only the children of the root element are read, one report per node, grouped by
+            ' the group attribute.
+            For Each XN As XmlNode In xd.DocumentElement.ChildNodes
                 Dim f As String
                 ' If the lookup throws, rc stays Nothing and a new category is created below.
                 Try

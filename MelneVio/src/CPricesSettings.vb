@@ -275,9 +275,9 @@ Partial Public Class CPricesSettings
         If Len(xml1) > 0 Then
             xmlIn.LoadXml(xml1)
             If xmlIn.ChildNodes.Count > 0 Then
-                ' Only the document's first child is passed on, so the settings element must
-                ' be the first node of the text.
-                x = xmlIn.ChildNodes(0)
+                ' Only the root element is passed on, so a leading XML declaration or comment
+                ' is passed over.
+                x = xmlIn.DocumentElement
             End If
             ImportXmlNode(x, Overwrite)
         End If

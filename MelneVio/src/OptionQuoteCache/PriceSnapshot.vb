@@ -408,10 +408,9 @@ Namespace Global.OptionQuoteCache
                 If r.Length > 0 Then
                     hDoc.LoadXml(r)
                     If hDoc.ChildNodes.Count > 0 Then
-                        ' Only the document's first child is read, so the text must start with the
-                        ' snapshot element. A leading XML declaration or comment would be the node
-                        ' passed on.
-                        hNode = hDoc.ChildNodes(0)
+                        ' Only the root element is read, so a leading XML declaration or comment
+                        ' is passed over.
+                        hNode = hDoc.DocumentElement
                     End If
                     ReadXmlNode(hNode, x)
                 End If
