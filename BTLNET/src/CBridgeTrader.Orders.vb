@@ -47,6 +47,10 @@ Partial Public Class CBridgeTrader
                 ' The error is kept on the state and Completed is set, so whoever waits on it
                 ' stops.
                 .LastError = ex
+                Try
+                    If Not .mySourceStream Is Nothing Then .mySourceStream.Close()
+                Catch
+                End Try
                 ' An error occurred
                 .Completed = True
             End Try
