@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Installs what is missing (Debian packages, as root), builds the solution and runs every test
-# assembly under Mono with xunit.runner.console. Prints "N passed, N failed" and fails on a failure.
+# assembly under Mono with xunit.runner.console, each for at most 20 minutes. Prints
+# "N passed, N failed" and fails on a failure.
 set -euo pipefail
 cd "$(dirname "$0")"
 need=()
@@ -19,7 +20,7 @@ export MONO_IOMAP=all LANG=C.UTF-8
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe 2>/dev/null || true)
 passed=0; failed=0; status=0
 for dll in $(ls */tests/bin/Debug/*Tests.dll 2>/dev/null); do
-  out=$(xvfb-run -a mono "$runner" "$dll" -parallel none 2>&1) || status=1
+  out=$(timeout -k 10 1200 xvfb-run -a mono "$runner" "$dll" -parallel none 2>&1) || status=1
   echo "$out" | grep -E "\[FAIL\]|Total:" || true
   line=$(echo "$out" | grep -E "Total: [0-9]+" | tail -1)
   t=$(echo "$line" | sed -E 's/.*Total: ([0-9]+).*/\1/'); f=$(echo "$line" | sed -E 's/.*Failed: ([0-9]+).*/\1/')

@@ -203,6 +203,7 @@ Public Class PTApplication
         SyncLock mSymbolsToRaise
             symbols = mSymbolsToRaise.ToArray()
         End SyncLock
+        Dim posted As New List(Of IAsyncResult)
         For Each symbol As String In symbols
             Dim prices As ICompanyPrices
             Try
@@ -212,8 +213,14 @@ Public Class PTApplication
                 Continue For
             End Try
             For Each form As Forms.PTFormPrices In forms
-                form.OnFormUpdatePrice(prices)
+                Dim shown As IAsyncResult = form.OnFormUpdatePrice(prices)
+                If shown IsNot Nothing Then posted.Add(shown)
             Next
+        Next
+        ' The next read waits until the windows have shown these prices (at most the link's timeout
+        ' each), so a busy window thread is never handed more than one round.
+        For Each shown As IAsyncResult In posted
+            shown.AsyncWaitHandle.WaitOne(bridgeTrader.Timeout)
         Next
     End Sub
 

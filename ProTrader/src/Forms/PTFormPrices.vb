@@ -33,14 +33,16 @@ Public Class PTFormPrices
     Protected Overridable Sub OnFormUpdatePriceCore(ByVal companyPrice As ICompanyPrices)
     End Sub
 
-    Public Sub OnFormUpdatePrice(ByVal companyPrice As ICompanyPrices)
-        If mClosing OrElse IsDisposed Then Exit Sub
+    ''' <summary>From another thread the call is posted to the window's thread, and the posted call returned.</summary>
+    Public Function OnFormUpdatePrice(ByVal companyPrice As ICompanyPrices) As IAsyncResult
+        If mClosing OrElse IsDisposed Then Return Nothing
         If InvokeRequired Then
-            If IsHandleCreated Then BeginInvoke(New Action(Of ICompanyPrices)(AddressOf OnFormUpdatePrice), companyPrice)
-            Exit Sub
+            If IsHandleCreated Then Return BeginInvoke(New Func(Of ICompanyPrices, IAsyncResult)(AddressOf OnFormUpdatePrice), companyPrice)
+            Return Nothing
         End If
         If companyPrice Is Nothing OrElse HasSymbolForUpdate(companyPrice.Symbol) Then OnFormUpdatePriceCore(companyPrice)
-    End Sub
+        Return Nothing
+    End Function
 
     Public Sub AlertException(ByVal ex As Exception)
         If InvokeRequired Then
