@@ -17,10 +17,13 @@ cc -shared -fPIC -o stubs/native/libkernel32.so stubs/native/kernel32.c
 cc -shared -fPIC -o stubs/native/libwininet.so stubs/native/wininet.c
 flock /tmp/protrader-build.lock dotnet build ProTrader.sln -nologo -v q -clp:ErrorsOnly
 export MONO_IOMAP=all LANG=C.UTF-8
-runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe 2>/dev/null || true)
+# The runner is copied beside each test assembly and runs it in the process's own domain:
+# unloading a test domain while timers run can hang Mono.
+runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472
 passed=0; failed=0; status=0
 for dll in $(ls */tests/bin/Debug/*Tests.dll 2>/dev/null); do
-  out=$(timeout -k 10 1200 xvfb-run -a mono "$runner" "$dll" -parallel none 2>&1) || status=1
+  cp -n "$runner"/* "$(dirname "$dll")/"
+  out=$(timeout -k 10 1200 xvfb-run -a mono "$(dirname "$dll")/xunit.console.exe" "$dll" -noappdomain -parallel none 2>&1) || status=1
   echo "$out" | grep -E "\[FAIL\]|Total:" || true
   line=$(echo "$out" | grep -E "Total: [0-9]+" | tail -1)
   t=$(echo "$line" | sed -E 's/.*Total: ([0-9]+).*/\1/'); f=$(echo "$line" | sed -E 's/.*Failed: ([0-9]+).*/\1/')
