@@ -140,7 +140,8 @@ Partial Public Class CBTAccount
 
         ''' <summary>
         ''' Add changes the positions it receives, so a second collection built from the same
-        ''' positions reads fields the first Add already cleared.
+        ''' positions reads fields the first Add already cleared. The product margins, read from
+        ''' a cleared field there, are taken from this collection.
         ''' </summary>
         Private Function CreateCollection(positions As IEnumerable(Of IBTPosition)) As CBTAccountPositionsCollection
             Dim result As New CBTAccountPositionsCollection(m_BridgeTrader)
@@ -149,6 +150,9 @@ Partial Public Class CBTAccount
                     result.Add(p)
                 Next
             End If
+            For Each key As CBTCompoundKey In result.ValuesByAccountProduct.Keys.ToList()
+                result.ValuesByAccountProduct(key) = ValuesByAccountProduct(key)
+            Next
             Return result
         End Function
 
@@ -229,9 +233,9 @@ Partial Public Class CBTAccount
                             result = Positions.Where(Function(p) search.Contains(p.AccountNumber))
                         Case PositionsFilter.Product
                             ' Product lookups see only positions with a non-zero order number,
-                            ' while account lookups see all of them. The product index is keyed by
-                            ' the trimmed name, but this scan compares the name untrimmed.
-                            result = OrderPositions.Where(Function(p) search.Contains(p.Product))
+                            ' while account lookups see all of them. The scan compares the trimmed
+                            ' name, as the product index is keyed.
+                            result = OrderPositions.Where(Function(p) search.Contains(p.Product.Trim))
                         Case Else
                             result = Enumerable.Empty(Of IBTPosition)()
                     End Select

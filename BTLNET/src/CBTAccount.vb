@@ -147,6 +147,8 @@ Partial Public Class CBTAccount
 
     Public ReadOnly Property MaxAccountLastUpdated() As Date
         Get
+            ' A child account holds no container of its own; the parent's load sets the timestamp.
+            If m_parentAcct IsNot Nothing Then Return m_parentAcct.MaxAccountLastUpdated
             SyncLock m_openPositions.SyncRoot
                 Return m_maxAccountLastUpdated
             End SyncLock

@@ -123,9 +123,9 @@ Partial Public Class CBridgeTrader
                             If itemClose.Quantity.HasValue Then
                                 tmp = tmp & """,""Quantity"":" & itemClose.Quantity
                             Else
-                                tmp = tmp & ","
+                                tmp = tmp & """"
                             End If
-                            tmp = tmp & "}" & modBridgeTraderHelper.FormatNullableDouble(itemClose.RequestedPrice, 0)
+                            tmp = tmp & ",""RequestedPrice"":" & modBridgeTraderHelper.FormatNullableDouble(itemClose.RequestedPrice, 0)
                             tmp = tmp & "},"
                         ElseIf TypeOf closeItem Is IOrderCancel Then
                             Dim itemCancel As IOrderCancel = CType(closeItem, IOrderCancel)

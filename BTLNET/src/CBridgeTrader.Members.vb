@@ -189,7 +189,7 @@ Partial Public Class CBridgeTrader
         ' A non-empty session ID reuses that session and sends no password. Otherwise the password
         ' is URL-encoded.
         If Len(SessionID) > 0 Then
-            sData = sUSERID & SessionID
+            sData = sSESSIONID & SessionID
         Else
             sData = sUSERID & UserID & sPWD & System.Web.HttpUtility.UrlEncode(Password)
         End If

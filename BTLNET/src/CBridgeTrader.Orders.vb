@@ -98,8 +98,12 @@ Partial Public Class CBridgeTrader
         Dim Results As List(Of IOrderResult)
         With CType(s, System.Runtime.Remoting.Messaging.AsyncResult)
             ' EndInvoke completes the delegate call, and an exception from ExecuteOrders is raised
-            ' again here.
-            CType(.AsyncDelegate, ExecuteOrdersDelegate).EndInvoke(s)
+            ' again here. It is logged, and the status is still raised below.
+            Try
+                CType(.AsyncDelegate, ExecuteOrdersDelegate).EndInvoke(s)
+            Catch ex As Exception
+                LogError("BridgeTraderLink.CBridgeTrader.ExecuteCallback: ", ex, ElsymLogger.LogLevel.[Error])
+            End Try
             Results = Nothing
             If Not s.AsyncState Is Nothing Then
                 Results = CType(s.AsyncState, IOrders).UnknownResults
@@ -117,15 +121,18 @@ Partial Public Class CBridgeTrader
             If Not s Is Nothing Then
                 ClientOrdersID = s.ClientOrdersID
             End If
-            ' If s is Nothing the key stays Guid.Empty.
-            If m_waitHandles.ContainsKey(ClientOrdersID) Then
-                With m_waitHandles.Item(ClientOrdersID)
-                    ' The result is stored before Set so the woken waiter can find it.
-                    m_orders(ClientOrdersID) = s
-                    m_waitHandles.Remove(s.ClientOrdersID)
-                    .Set()
-                End With
-            End If
+            ' If s is Nothing the key stays Guid.Empty. Results arrive on callback threads, so
+            ' both tables are used under the wait handles' lock.
+            SyncLock m_waitHandles
+                If m_waitHandles.ContainsKey(ClientOrdersID) Then
+                    With m_waitHandles.Item(ClientOrdersID)
+                        ' The result is stored before Set so the woken waiter can find it.
+                        m_orders(ClientOrdersID) = s
+                        m_waitHandles.Remove(s.ClientOrdersID)
+                        .Set()
+                    End With
+                End If
+            End SyncLock
             RecordTiming("", "CBridgeTrader.ReTranslatEventArgs", CType(s, COrders).PerformanceVariable, CType(s, COrders).PerformanceLabel, CType(s, COrders).PerformanceStart, Date.UtcNow)
         Catch ex As Exception
             LogError("BridgeTraderLink.CBridgeTrader.ReTranslateEventArgs: ", ex, ElsymLogger.LogLevel.[Error])
@@ -159,7 +166,9 @@ Partial Public Class CBridgeTrader
                 ' The wait handle is registered before the remote call, so a result that arrives
                 ' before WaitOne still finds it, and the AutoResetEvent stays set until waited on.
                 mreWakeup = New System.Threading.AutoResetEvent(False)
-                m_waitHandles.Item(s.ClientOrdersID) = mreWakeup
+                SyncLock m_waitHandles
+                    m_waitHandles.Item(s.ClientOrdersID) = mreWakeup
+                End SyncLock
             End If
             CType(s, COrders).PerformanceLabel &= ""
             RemotingClient.ExecuteAsync(s)
@@ -167,12 +176,14 @@ Partial Public Class CBridgeTrader
                 If mreWakeup.WaitOne(Timeout, False) Then
                     ' TryGetValue writes through the ByRef parameter, so the caller gets back the
                     ' processed collection instead of the one it sent.
-                    If m_orders.TryGetValue(s.ClientOrdersID, s) Then
-                        m_orders.Remove(s.ClientOrdersID)
-                    Else
-                        PrintLog("", ElsymLogger.LogLevel.[Error], False)
-                        Throw New Exception("")
-                    End If
+                    SyncLock m_waitHandles
+                        If m_orders.TryGetValue(s.ClientOrdersID, s) Then
+                            m_orders.Remove(s.ClientOrdersID)
+                        Else
+                            PrintLog("", ElsymLogger.LogLevel.[Error], False)
+                            Throw New Exception("")
+                        End If
+                    End SyncLock
                 Else
                     PrintLog("", ElsymLogger.LogLevel.[Error], False)
                     Throw New Exception("")

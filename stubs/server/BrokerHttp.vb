@@ -118,15 +118,14 @@ Public Class BrokerHttp
     End Function
 
     ''' <summary>
-    ''' Logs in with user and password, or, with a session id in place of the user and no password,
-    ''' renews that session. The answer holds the user and session ids and the HTML-encoded user
+    ''' Logs in with user and password, or, with a session id and no password, renews that session. The answer holds the user and session ids and the HTML-encoded user
     ''' info; its page layout is empty, so the client reads the tab privileges. A refusal carries no
     ''' session.
     ''' </summary>
     Private Function Login(ByVal args As NameValueCollection, ByVal request As HttpListenerRequest) As String
         Dim user As String = args(Name(sUSERID))
         Dim password As String = args(Name(sPWD))
-        Dim s As BrokerSession = If(password Is Nothing, _data.Session(user), _data.Login(user, password))
+        Dim s As BrokerSession = If(password Is Nothing, _data.Session(args(Name(sSESSIONID))), _data.Login(user, password))
         If s Is Nothing Then Return <login><message>Invalid login or password</message></login>.ToString()
         Dim info As String
         SyncLock _data
