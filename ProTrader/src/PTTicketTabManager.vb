@@ -1238,7 +1238,7 @@ Public MustInherit Class PTTicketTabManager
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     Private Sub OnUpDownLimitValueChanged(ByVal sender As Object, ByVal e As EventArgs)
-        Dim orderType = baseViewModel.SelectedOrderType.valueObject
+        Dim orderType = baseViewModel.SelectedOrderType?.valueObject
         If orderType = BridgeTraderOrderType.stop OrElse _
                orderType = BridgeTraderOrderType.limit Then
             baseViewModel.SellPrice = baseViewModel.RequestedPrice.ToString

@@ -41,6 +41,7 @@ Public Class PTFormOrderResult
             m_orders = OrdersToProcess
             If m_orders Is Nothing OrElse m_orders.Count = 0 Then
                 Me.Close()
+                Exit Sub
             End If
 
             ' Example: 3 orders with AppendTitle "X" give " (3) - X", which is appended to the
