@@ -118,9 +118,9 @@ Public Class BrokerHttp
     End Function
 
     ''' <summary>
-    ''' Logs in with user and password, or, with a session id and no password, renews that session. The answer holds the user and session ids and the HTML-encoded user
-    ''' info; its page layout is empty, so the client reads the tab privileges. A refusal carries no
-    ''' session.
+    ''' Logs in with user and password, or, with a session id and no password, renews that session.
+    ''' The answer holds the user and session ids and the HTML-encoded user info; its page layout is
+    ''' empty, so the client reads the tab privileges. A refusal carries no session.
     ''' </summary>
     Private Function Login(ByVal args As NameValueCollection, ByVal request As HttpListenerRequest) As String
         Dim user As String = args(Name(sUSERID))
